@@ -1,0 +1,34 @@
+''' <summary>The main window: its menu opens each bill form and the product list.</summary>
+Public Class MainFm
+    Inherits Form
+
+    Friend WithEvents MainMenu As New MenuStrip
+    Friend BillMenu As New ToolStripMenuItem("单据")
+    Private myLogin As Meclass.Share.Login
+    Private mycls As Meclass.MeClass
+    Private objcnn As SqlConnection
+
+    Public Sub New(ByVal login As Meclass.Share.Login, ByRef mc As Meclass.MeClass, ByRef c As SqlConnection)
+        myLogin = login
+        mycls = mc
+        objcnn = c
+        Text = "Erp - " & login.UserName & " (" & login.BmName & ")"
+        IsMdiContainer = True
+        WindowState = FormWindowState.Maximized
+        MainMenu.Items.Add(BillMenu)
+        MainMenu.MdiWindowListItem = BillMenu
+        Controls.Add(MainMenu)
+        MainMenuStrip = MainMenu
+    End Sub
+
+    ''' <summary>Adds a menu entry that opens the form made by create.</summary>
+    Private Sub AddEntry(ByVal text As String, ByVal create As Func(Of Form))
+        Dim item As New ToolStripMenuItem(text)
+        AddHandler item.Click, Sub()
+                                   Dim fm As Form = create()
+                                   fm.MdiParent = Me
+                                   fm.Show()
+                               End Sub
+        BillMenu.DropDownItems.Add(item)
+    End Sub
+End Class
