@@ -1,0 +1,144 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' What every test starts from, as the program starts: Erp.config, the connection, the licence
+''' check (a fresh database is in the trial), the login of the first-start user.
+''' Derive a test class from ErpTest: it answers the message boxes and dialogs the code shows.
+''' </summary>
+Public Module Env
+    Private _cnn As SqlConnection
+    Private _mc As Meclass.MeClass
+    Private _login As Meclass.Share.Login
+
+    Private Sub Init()
+        If _cnn IsNot Nothing Then Exit Sub
+        Dim cnn As SqlConnection = Erp.Start.Connect()
+        If Not New RegSoft.RegManager(cnn, Erp.Start.Setting("ConnectionString"), Erp.Start.Setting("SoftCode"), Erp.Start.Setting("Company"), Erp.Start.Setting("Key")).isTry() Then
+            Throw New InvalidOperationException("The licence check refuses to start: tests begin in the trial.")
+        End If
+        _mc = New Meclass.MeClass(cnn)
+        _login = Meclass.Share.Login.CheckLogin("admin", "admin", _mc, cnn)
+        _cnn = cnn
+    End Sub
+
+    ''' <summary>The open connection the start made.</summary>
+    Public Function Cnn() As SqlConnection
+        Init()
+        Return _cnn
+    End Function
+
+    Public Function Mc() As Meclass.MeClass
+        Init()
+        Return _mc
+    End Function
+
+    ''' <summary>The first-start user, who holds every right.</summary>
+    Public Function Admin() As Meclass.Share.Login
+        Init()
+        Return _login
+    End Function
+
+    ''' <summary>Runs SQL with @p0, @p1 … parameters on a connection of its own.</summary>
+    Public Function Sql(ByVal text As String, ByVal ParamArray values() As Object) As DataTable
+        Init()
+        Dim dt As New DataTable
+        Using cn As New SqlConnection(_mc.SqlCnnTxt)
+            cn.Open()
+            Dim cmd As New SqlCommand(text, cn)
+            For i As Integer = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            If text.TrimStart.StartsWith("select", StringComparison.OrdinalIgnoreCase) Then
+                Dim adp As New SqlDataAdapter(cmd)
+                adp.Fill(dt)
+            Else
+                cmd.ExecuteNonQuery()
+            End If
+        End Using
+        Return dt
+    End Function
+
+    ''' <summary>A value that no earlier run used, for bill and row numbers.</summary>
+    Public Function Unique(ByVal prefix As String) As String
+        Return prefix & (Date.Now.Ticks \ 10000 Mod 100000000).ToString("00000000") & Threading.Interlocked.Increment(counter).ToString
+    End Function
+    Private counter As Integer
+End Module
+
+''' <summary>
+''' Base of the tests. While a test runs, every message box is answered with the next queued
+''' answer (else its first button), and its text is kept in Messages; a form that opens is handed
+''' to the action given with OnForm for its type.
+''' </summary>
+Public MustInherit Class ErpTest
+    Implements IDisposable
+
+    Public Messages As New List(Of String)
+    Private Answers As New Queue(Of DialogResult)
+    Private Handlers As New List(Of KeyValuePair(Of Type, Action(Of Form)))
+    Private Seen As New HashSet(Of Form)
+    Private WithEvents Watch As New System.Windows.Forms.Timer With {.Interval = 50}
+
+    Public Sub New()
+        Watch.Start()
+    End Sub
+
+    ''' <summary>The answers for the next message boxes, in turn.</summary>
+    Public Sub Answer(ByVal ParamArray results() As DialogResult)
+        For Each r As DialogResult In results
+            Answers.Enqueue(r)
+        Next
+    End Sub
+
+    ''' <summary>When a form of type T opens, action gets it (once per handler).</summary>
+    Public Sub OnForm(Of T As Form)(ByVal action As Action(Of T))
+        Handlers.Add(New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(f) action(DirectCast(f, T))))
+    End Sub
+
+    Private Sub Watch_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Watch.Tick
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+            If Seen.Contains(f) OrElse Not f.Visible Then Continue For
+            If f.GetType.Name = "MessageBoxForm" Then
+                Seen.Add(f)
+                Messages.Add(MessageText(f))
+                Dim r As DialogResult = If(Answers.Count > 0, Answers.Dequeue, DialogResult.None)
+                If r = DialogResult.None Then
+                    f.AcceptButton.PerformClick()
+                Else
+                    f.DialogResult = r
+                End If
+                Continue For
+            End If
+            For i As Integer = 0 To Handlers.Count - 1
+                If Handlers(i).Key.IsInstanceOfType(f) Then
+                    Seen.Add(f)
+                    Dim act As Action(Of Form) = Handlers(i).Value
+                    Handlers.RemoveAt(i)
+                    act(f)
+                    Exit For
+                End If
+            Next
+        Next
+    End Sub
+
+    Private Shared Function MessageText(ByVal f As Form) As String
+        For Each fi As Reflection.FieldInfo In f.GetType.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+            If fi.FieldType Is GetType(String) AndAlso fi.Name.Contains("text") Then Return CStr(fi.GetValue(f))
+        Next
+        Return f.Text
+    End Function
+
+    ''' <summary>Lets the forms handle their queued events.</summary>
+    Public Shared Sub Pump()
+        For i As Integer = 1 To 5
+            Application.DoEvents()
+        Next
+    End Sub
+
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
+        Watch.Stop()
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+            f.Close()
+        Next
+    End Sub
+End Class
