@@ -7,7 +7,8 @@ Imports System.Windows
 ''' </summary>
 Public Class EditProduct
     Inherits Product.NewProduct
-    Public Sub New(ByVal LoginInformation As Share.Login, ByVal Node As System.Windows.Forms.TreeNode, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByVal Node As System.Windows.Forms.TreeNode, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+        InitializeComponent()
         mylogin = LoginInformation
         myCls = meClassObj
         objcnn = c

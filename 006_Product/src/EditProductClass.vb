@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 ''' </summary>
 Public Class EditProductClass
     Inherits Product.ProductClass
-    Public Sub New(ByVal LoginInformation As Share.Login, ByVal node As System.Windows.Forms.TreeNode, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByVal node As System.Windows.Forms.TreeNode, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
         mylogin = LoginInformation
         mycls = meClassObj
         objcnn = c

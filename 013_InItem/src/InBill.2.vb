@@ -134,11 +134,11 @@ Partial Public Class InBill
             ' The next number is taken from the highest No within the department selected in
             ' cmbBmNo. The second argument comes from the InNo setting.
             No = mycls.GetNO("select max(No) as no from c_InBill where bmno='" & cmbBmNo.SelectedValue.ToString & "'", mycls.GetLongSet("InNo"))
-            ' This replaces the first two characters with the login's department number, e.g.
+            ' This replaces the first two characters with the selected department's number, e.g.
             ' "XX0012" with BmNo "A1" becomes "A10012". No must have at least two characters, or
             ' Substring throws.
             If NoIsError(No) Then
-                No = myLogin.BmNo.Trim & No.Trim.Substring(2, No.Length - 2)
+                No = cmbBmNo.SelectedValue.ToString.Trim & No.Trim.Substring(2, No.Length - 2)
             End If
 
             Dim str As String = "INSERT INTO c_InBill (No, BmNo, EmployeeNo,UserNo ,Date, Note, InSortNo, ProvideNo, PayableNo,MoneySortNo,ExchangeRate, RowGuid) " & _
@@ -170,10 +170,10 @@ Partial Public Class InBill
                 For Each r In dtgView.Rows
 
 
-                    ' The sign is added as text, so a quantity of "5" is written as "-5". The
+                    ' The quantity is negated, so "5" is written as "-5" and "-5" as "5". The
                     ' price keeps its sign, so each reversal line's amount is the negative of the
                     ' original line's amount.
-                    NumberStr = "-" & r.Cells("数量").Value.ToString.Trim
+                    NumberStr = (-Val(r.Cells("数量").Value.ToString.Trim)).ToString
                     If r.Cells("数量").Value Is Nothing OrElse r.Cells("数量").Value Is System.DBNull.Value Then
                         NumberStr = "0"
                     End If
@@ -386,13 +386,13 @@ Partial Public Class InBill
     End Sub
 #End Region
 
-    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtNote.TextChanged
         If txtNote.Text.ToString.Trim <> String.Empty Then
             ErrPro.SetError(txtNote, "")           '只用于在Errpro中清除出错原因。
         End If
     End Sub
 
-    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolGoto.Click
         Try
 
             ' FindDan receives the current number and returns the chosen one through this
@@ -504,7 +504,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
         If CurrentDisplayBillNo IsNot Nothing Then
             DisplayInBill(CurrentDisplayBillNo)
         End If
@@ -512,7 +512,7 @@ Partial Public Class InBill
 
 #Region "删除单据"
 
-    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 废除当前单据ToolStripMenuItem.Click
 
         If CurrentDisplayBillNo Is Nothing OrElse CurrentDisplayBillNo.ToString.Trim = String.Empty Then
             Exit Sub
@@ -529,6 +529,7 @@ Partial Public Class InBill
                     mskNO.Text = String.Empty
                     ' An empty number makes this handler exit early on the next click.
                     CurrentDisplayBillNo = String.Empty
+                    IsEditView = False
                     mskProvideNo.Text = String.Empty
                     txtProvideName.Text = String.Empty
                     txtLinkMan.Text = String.Empty
@@ -539,7 +540,7 @@ Partial Public Class InBill
     End Sub
 #End Region
 
-    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
         End If
@@ -611,7 +612,7 @@ Partial Public Class InBill
         End If
     End Sub
 
-    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
         End If
@@ -625,35 +626,35 @@ Partial Public Class InBill
         SetAuditingBtn()       '设置审核按钮
     End Sub
 
-    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 新增行ToolStripMenuItem.Click
         ToolAddRow_Click(sender, e)
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem1.Click
         删除行ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 选择ToolStripMenuItem.Click
         ToolSelect_Click(sender, e)
     End Sub
 
-    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 保存ToolStripMenuItem.Click
         ToolSave_Click(sender, e)
     End Sub
 
-    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 指定到入库单ToolStripMenuItem.Click
         ToolGoto_Click(sender, e)
     End Sub
 
-    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 刷新ToolStripMenuItem.Click
         ToolRefresh_Click(sender, e)
     End Sub
 
-    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 全选ToolStripMenuItem.Click
         dtgView.SelectAll()
     End Sub
 
-    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 设置已处理ToolStripMenuItem1.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
         End If

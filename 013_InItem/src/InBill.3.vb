@@ -10,7 +10,7 @@ Partial Public Class InBill
     Friend WithEvents lbRate As System.Windows.Forms.Label
 
 
-    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反处理ToolStripMenuItem2.Click
         ' With no bill displayed there is nothing to undo.
         If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
         ' The company text is cleared only when the undo succeeds.
@@ -20,7 +20,7 @@ Partial Public Class InBill
     End Sub
 
 
-    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dtgView.MouseDown
         If dtgView.SelectedRows.Count <= 0 Then Exit Sub
         ' VB arrays are declared by upper bound, so this array holds exactly SelectedRows.Count
         ' elements.
@@ -47,7 +47,7 @@ Partial Public Class InBill
         Me.DoDragDrop(ProductSets, DragDropEffects.Copy)
     End Sub
 
-    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragDrop
         Try
             If e.Data.GetDataPresent(GetType(Product.ProductSet())) Then
                 ' In DragDrop the mouse button is already released, so KeyState 8 means only Ctrl
@@ -82,7 +82,7 @@ Partial Public Class InBill
     End Sub
 
 
-    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragEnter
         Try
             ' KeyState 9 is left button (1) plus Ctrl (8). With any other combination, Effect
             ' stays None and the grid refuses the drop.
@@ -96,7 +96,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbMoneySortNo.SelectedIndexChanged
         ' The base currency always has rate 1, so the rate field is hidden. Any other currency
         ' shows its stored rate.
         If Me.cmbMoneySortNo.SelectedValue.ToString.Trim = Me.CurrentMoneySortNo.Trim Then
@@ -110,7 +110,7 @@ Partial Public Class InBill
         End If
     End Sub
 
-    Private Sub 币别汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 币别汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 币别汇率设置ToolStripMenuItem.Click
         Try
             Dim Fm As New Meclass.MoneyExchangeRate(myLogin, mycls, objcnn)
             Fm.ShowDialog()
@@ -126,7 +126,7 @@ Partial Public Class InBill
     End Sub
 
     '入库类型设置
-    Private Sub 入库类型设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 入库类型设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 入库类型设置ToolStripMenuItem.Click
         Try
             Dim Fm As New Meclass.InSort(myLogin, mycls, objcnn)
             Fm.ShowDialog()
@@ -138,7 +138,7 @@ Partial Public Class InBill
     End Sub
 
     '设置表样样式
-    Private Sub 表样样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 表样样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 表样样式设置ToolStripMenuItem.Click
         Try
             colM.SetColumnFm()
         Catch ex As Exception
@@ -149,11 +149,11 @@ Partial Public Class InBill
     ''' <summary>
     ''' This entry reuses the column-style handler so both menu items behave the same.
     ''' </summary>
-    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem1.Click
         Call 表样样式设置ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbBmNo.SelectedIndexChanged
         Try
             Dim dt As New DataTable
             Meclass.Share.Data.SetCmbEmployeeNo(cmbEmployeeNo, dt, cmbBmNo.SelectedValue.ToString.Trim, mycls, objcnn)
@@ -173,7 +173,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub dtgViewMenu_Opening(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub dtgViewMenu_Opening(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles dtgViewMenu.Opening
         Try
             ' Generating a reversing bill is only offered while the grid is in edit view.
             If Me.IsEditView Then
@@ -187,7 +187,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 生成ToolStripMenuItem1.Click
         Try
             Me.RedInsert()
 
@@ -197,7 +197,7 @@ Partial Public Class InBill
         End Try
     End Sub
     '直接打印
-    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolPrint.ButtonClick
         Try
             If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
             Share.PrintBill(myLogin, Me.CurrentDisplayBillNo, False, mycls, objcnn)
@@ -208,7 +208,7 @@ Partial Public Class InBill
     End Sub
 
     '打印预览
-    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打印预览ToolStripMenuItem.Click
         Try
             If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
             Share.PrintBill(myLogin, Me.CurrentDisplayBillNo.Trim, True, mycls, objcnn)
@@ -216,6 +216,83 @@ Partial Public Class InBill
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
+    End Sub
+
+
+    ''' <summary>是否在显示已保存的单据，是则保存时修改，否则新增。</summary>
+    Private Property IsEditView As Boolean
+
+    ''' <summary>
+    ''' 把入库单InNo的条目填充到Items表并显示在表格中。空单号得到新单据用的空表。
+    ''' </summary>
+    Private Sub FilldtgView(ByVal InNo As String)
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            Dim str As String = "SELECT c_InItems.ProductNo AS 产品编号, b_Product.ProductName AS 产品名称, b_dw.dwName AS 单位, " & _
+                "b_Product.ClassNo AS 类别编号, '' AS 类别名称, c_InItems.Number AS 数量, c_InItems.UnitPrice AS 单价, c_InItems.Note AS 备注 " & _
+                "FROM c_InItems LEFT OUTER JOIN b_Product ON c_InItems.ProductNo = b_Product.No " & _
+                "LEFT OUTER JOIN b_dw ON b_Product.DwNo = b_dw.dwNO where c_InItems.InBillNo=@InNo"
+            objadp.SelectCommand = New SqlClient.SqlCommand(str, objcnn)
+            objadp.SelectCommand.Parameters.AddWithValue("@InNo", InNo.Trim)
+            If objds.Tables("Items") IsNot Nothing Then
+                objds.Tables("Items").Clear()
+            End If
+            objadp.Fill(objds, "Items")
+
+            With objds.Tables("Items")
+                If Not .Columns.Contains("合计金额") Then
+                    .Columns.Add("合计金额", GetType(Double), "[数量]*[单价]").SetOrdinal(.Columns("备注").Ordinal)
+                End If
+                AddColLeather()
+                For Each row As DataRow In .Rows
+                    row("类别名称") = Product.Share.GetFullClassName(row("类别编号").ToString.Trim, "\", mycls, objcnn)
+                Next
+                .AcceptChanges()
+            End With
+            If dtgView.DataSource Is Nothing Then
+                dtgView.DataSource = objds.Tables("Items")
+                dtgView.Columns("合计金额").ReadOnly = True
+            End If
+            For Each r As DataGridViewRow In dtgView.Rows
+                FillLeatherPropertyCell(r)
+            Next
+            SumJe()
+            RedSet()
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
+
+    ''' <summary>填充下拉框，保留原来选择的值。</summary>
+    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal sql As String, ByVal ValueMember As String, ByVal DisplayMember As String)
+        Dim OldValue As Object = cmb.SelectedValue
+        Dim dt As New DataTable
+        objadp.SelectCommand = New SqlClient.SqlCommand(sql, objcnn)
+        objadp.Fill(dt)
+        cmb.DisplayMember = DisplayMember
+        cmb.ValueMember = ValueMember
+        cmb.DataSource = dt
+        If OldValue IsNot Nothing Then
+            cmb.SelectedValue = OldValue
+        End If
+    End Sub
+
+    ''' <summary>填充入库类别。</summary>
+    Private Sub SetcmbInSortNo()
+        SetCmb(cmbInSortNo, "select InSortNo,InSortName from b_InSort order by InSortNo", "InSortNo", "InSortName")
+    End Sub
+
+    ''' <summary>填充币别，没有选择时为基本币别。</summary>
+    Private Sub SetcmbMoneySortNo()
+        Dim OldValue As Object = cmbMoneySortNo.SelectedValue
+        SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
+        If OldValue Is Nothing OrElse cmbMoneySortNo.SelectedIndex < 0 Then
+            cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
+        End If
     End Sub
 
 End Class

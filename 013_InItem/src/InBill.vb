@@ -33,6 +33,62 @@ Partial Public Class InBill
     Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
     Friend WithEvents cmbMoneySortNo As System.Windows.Forms.ComboBox
     Friend WithEvents txtRate As System.Windows.Forms.TextBox
+    Dim BillNoToShow As String '打开窗体时要显示的单据编号，新建单据时为Nothing
+
+    ''' <summary>新建入库单。</summary>
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+        InitializeComponent()
+        myLogin = LoginInformation
+        mycls = meClassObj
+        objcnn = c
+        cnnTxt = mycls.SqlCnnTxt
+        objadp = New SqlDataAdapter
+        objds = New DataSet
+    End Sub
+
+    ''' <summary>打开并显示入库单BillNo。</summary>
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByVal BillNo As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+        Me.New(LoginInformation, meClassObj, c)
+        BillNoToShow = BillNo
+    End Sub
+
+    Private Sub InBill_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            isLeather = Meclass.Share.SystemConfig.SystemSet.GetSysKey("ShowLeatherProperty", mycls, objcnn)
+            If isLeather Then LeatherClass = New PropertyLeather(myLogin, mycls, objcnn)
+
+            '部门先于单号、收货人和操作员，缺省为当前用户的部门。
+            SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            cmbBmNo.SelectedValue = myLogin.BmNo.Trim
+            SetcmbInSortNo()
+            SetCmb(cmbPayableNo, "select No,PayableName from b_PayableSet order by No", "No", "PayableName")
+            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            '基本币别要先于币别列表，cmbMoneySortNo_SelectedIndexChanged要用到它。
+            CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
+            SetcmbMoneySortNo()
+
+            FilldtgView(String.Empty)      '新单据的空表格
+            colM = New ColumnsManager.ColumnsManagerClass(myLogin, Me.Text, dtgView, mycls)
+            colM.ReadSet()
+
+            dtpDate.Value = DateTime.Now
+            DisplayAuditing(DateTime.Now, "No")
+            txtComp.Text = String.Empty
+            IsEditView = False
+            SetAuditingBtn()
+
+            If BillNoToShow IsNot Nothing AndAlso BillNoToShow.Trim <> String.Empty Then
+                DisplayInBill(BillNoToShow.Trim)
+            End If
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
 
     ''' <summary>填充皮类属性的单元格</summary>
     ''' <remarks></remarks>
@@ -143,15 +199,15 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolClose.Click
         Me.Close()
     End Sub
 
-    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolHelp.Click
         mycls.Help(Me.Text.Trim)
     End Sub
 
-    Private Sub ToolAddRow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolAddRow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolAddRow.Click
         AddRow()
     End Sub
 
@@ -164,7 +220,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem.Click
         DeleteRows()
     End Sub
 
@@ -194,7 +250,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub ToolSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSelect.Click
         If mskProvideNo.Focused = True Or txtProvideName.Focused = True Or txtLinkMan.Focused Then
             SelectOnProvide()
         ElseIf dtgView.CurrentCell IsNot Nothing Then
@@ -285,7 +341,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs)
+    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs) Handles dtgView.CellValidating
         Try
             If dtgView.Columns(e.ColumnIndex).Name = "产品编号" Then
                 Dim oldValue As String = dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString.Trim
@@ -308,11 +364,11 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs)
+    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" & ControlChars.Cr & ControlChars.Cr & "按Esc取消。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示窗口")
     End Sub
 
-    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
 
         ' The Boolean result is not used here. The call only refreshes the error text on each cell
         ' of the row.
@@ -366,7 +422,7 @@ Partial Public Class InBill
 
     End Function
 
-    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskProvideNo.LostFocus
         If mskProvideNo.Text.ToString.Trim = String.Empty Then Exit Sub
         Dim myset As New Provide.Share.ProvideSet(mskProvideNo.Text.ToString.Trim, mycls, objcnn)
         If myset.isOk Then
@@ -382,11 +438,11 @@ Partial Public Class InBill
 
     End Sub
 
-    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.MouseHover
         Me.ToolTip.SetToolTip(mskNO, "双击此输入框可自动生成编号。")
     End Sub
 
-    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.DoubleClick
         Try
             If Me.cmbBmNo.SelectedValue Is Nothing Then
                 MsgBox("当前没有选择部门，不能生成编号。")
@@ -397,9 +453,9 @@ Partial Public Class InBill
             Dim st As String = mycls.GetNO("select max(No) as no from c_InBill where bmno='" & Me.cmbBmNo.SelectedValue.ToString.Replace("'", "''") & "'", mycls.GetLongSet("InNo"))
             If NoIsError(st) Then
                 ' If the generated number does not start with the selected department, its first
-                ' two characters are dropped and the login's department code is put in front. For
+                ' two characters are dropped and the selected department's code is put in front. For
                 ' example, "XX0015" becomes BmNo & "0015".
-                st = Me.myLogin.BmNo.Trim & st.Trim.Substring(2, st.Length - 2)
+                st = Me.cmbBmNo.SelectedValue.ToString.Trim & st.Trim.Substring(2, st.Length - 2)
             End If
             Me.mskNO.Text = st
 
@@ -409,7 +465,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub mskNO_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mskNO.TextChanged
         Try
 
             If Me.cmbBmNo.SelectedValue Is Nothing Then
@@ -453,7 +509,7 @@ Partial Public Class InBill
         Return nise
     End Function
 
-    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSave.Click
         ' DelErrOrRows runs before validation, so the row count checked below is the count left
         ' after it.
         DelErrOrRows()

@@ -139,7 +139,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub ToolRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolRefresh_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
         Else
@@ -147,7 +147,7 @@ Partial Public Class OutBill
         End If
     End Sub
 
-    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 废除当前单据ToolStripMenuItem.Click
         ' Unlike the other actions, delete also rejects an empty bill number, which this handler
         ' sets after a successful delete.
         If CurrentDisplayBillNo Is Nothing OrElse CurrentDisplayBillNo.ToString.Trim = String.Empty Then
@@ -165,6 +165,7 @@ Partial Public Class OutBill
                     ' Set to an empty string, not Nothing. Checks that only test Is Nothing still
                     ' pass for it.
                     CurrentDisplayBillNo = String.Empty
+                    IsEditView = False
                     mskClientNo.Text = String.Empty
                     txtClientName.Text = String.Empty
                     txtLinkMan.Text = String.Empty
@@ -184,7 +185,7 @@ Partial Public Class OutBill
         End If
     End Sub
 
-    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
 
@@ -275,7 +276,7 @@ Partial Public Class OutBill
         End If
     End Sub
 
-    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then
             Exit Sub
         End If
@@ -295,40 +296,40 @@ Partial Public Class OutBill
         SetAuditingBtn()
     End Sub
 
-    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 新增行ToolStripMenuItem.Click
         ToolAddRow_Click(sender, e)
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem1.Click
         删除行ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 选择ToolStripMenuItem.Click
         ToolSelect_Click(sender, e)
 
     End Sub
 
-    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 保存ToolStripMenuItem.Click
         ToolSave_Click(sender, e)
 
     End Sub
 
 
-    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 指定到入库单ToolStripMenuItem.Click
         ToolGoto_Click(sender, e)
     End Sub
-    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 刷新ToolStripMenuItem.Click
         ToolRefresh_Click(sender, e)
     End Sub
 
 
 
-    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 全选ToolStripMenuItem.Click
         dtgView.SelectAll()
     End Sub
 
 
-    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 设置已处理ToolStripMenuItem1.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
 
         ' The handled text reflects the current user name only locally. It is not reread from the
@@ -339,14 +340,14 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反处理ToolStripMenuItem2.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         If CancelDisposalBill(myLogin, CurrentDisplayBillNo, True, mycls, objcnn) Then
             txtComp.Text = ""
         End If
     End Sub
 
-    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dtgView.MouseDown
         If dtgView.SelectedRows.Count > 0 Then
             Dim ItemCount As Integer = dtgView.SelectedRows.Count - 1
             Dim R(ItemCount) As Product.ProductSet
@@ -380,7 +381,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragDrop
         Try
             ' At drop time the mouse button is already released, so only Ctrl (8) remains in
             ' KeyState. Dropping without Ctrl does nothing.
@@ -412,7 +413,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragEnter
         Try
 
             ' KeyState 9 is the left mouse button (1) plus Ctrl (8), so a drag is only accepted
@@ -426,7 +427,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub txtRealSumPrice_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub txtRealSumPrice_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles txtRealSumPrice.Validating
         Try
 
             ' Reformats the typed value with two decimals, for example 1234.5 becomes 1,234.50
@@ -442,7 +443,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub 打折率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打折率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打折率设置ToolStripMenuItem.Click
         Try
             Dim tmprebate As Client.Rebate
             tmprebate = New Client.Rebate(myLogin)
@@ -454,7 +455,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub 手动打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 手动打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 手动打折ToolStripMenuItem.Click
 
         ' Each click flips the state, so a second click locks the total again.
         txtRealSumPrice.ReadOnly = Not txtRealSumPrice.ReadOnly
@@ -462,7 +463,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub 进行打打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 进行打打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 进行打打折ToolStripMenuItem.Click
         Try
             ' The customer's rebate multiplies the item total, for example 0.9 × 1,000.00 =
             ' 900.00.
@@ -474,7 +475,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem1.Click
         Try
             ' Resets the real total to the undiscounted item total.
             Dim tmpdata As Double = SumTotal()
@@ -485,7 +486,7 @@ Partial Public Class OutBill
 
         End Try
     End Sub
-    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbMoneySortNo.SelectedIndexChanged
         ' Choosing the same currency as CurrentMoneySortNo needs no conversion, so the rate is
         ' hidden and fixed at 1. Any other currency shows its stored exchange rate.
         If cmbMoneySortNo.SelectedValue.ToString.Trim = CurrentMoneySortNo.Trim Then
@@ -500,7 +501,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 汇率设置ToolStripMenuItem.Click
         Try
             Dim MoneyExRateFrm As Meclass.MoneyExchangeRate
             MoneyExRateFrm = New Meclass.MoneyExchangeRate(myLogin, mycls, objcnn)
@@ -517,7 +518,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 表格样式设置ToolStripMenuItem.Click
         Try
             colM.SetColumnFm()
 
@@ -528,11 +529,11 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem2.Click
         表格样式设置ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbBmNo.SelectedIndexChanged
         Try
             Dim tmpTB As New DataTable
 
@@ -557,7 +558,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 生成ToolStripMenuItem1.Click
         Try
             ' A red reversal entry is only generated for an audited bill.
             If Share.IsAuditingOutBill(CurrentDisplayBillNo.Trim, mycls, objcnn) Then
@@ -576,7 +577,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub dtgViewMenu_Opening(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub dtgViewMenu_Opening(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles dtgViewMenu.Opening
         Try
             ' IsEditView is set once a bill has been displayed, so generating is offered only for
             ' a loaded bill.
@@ -594,7 +595,7 @@ Partial Public Class OutBill
 
     End Sub
 
-    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打印预览ToolStripMenuItem.Click
         Try
             If CurrentDisplayBillNo Is Nothing Then
                 Exit Sub
@@ -610,7 +611,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolPrint.ButtonClick
         Try
             If CurrentDisplayBillNo Is Nothing Then
                 Exit Sub
@@ -626,7 +627,7 @@ Partial Public Class OutBill
     End Sub
 
     '查看红字冲帐成本，不能修改成本...
-    Private Sub 查看红字冲帐成本不能修改成本ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 查看红字冲帐成本不能修改成本ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 查看红字冲帐成本不能修改成本ToolStripMenuItem.Click
         Try
             If IsRedBill() Then
                 ' False opens the red-bill costs for viewing only. The grid's current data source
@@ -645,7 +646,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub ToolStripMenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem3.Click
         查看红字冲帐成本不能修改成本ToolStripMenuItem_Click(sender, e)
 
     End Sub

@@ -31,7 +31,7 @@ Partial Public Class OutBill
     Friend WithEvents txtRate As System.Windows.Forms.TextBox
 
 
-    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.DoubleClick
         Try
             If Me.cmbBmNo.SelectedValue Is Nothing Then
                 MsgBox("当前没有选择部门，不能生成编号。", MsgBoxStyle.Exclamation, "提示窗口")
@@ -43,10 +43,10 @@ Partial Public Class OutBill
             Dim strSQL As String = "select max(No) as no from c_OutBill where bmno='" & Me.cmbBmNo.SelectedValue.ToString().Replace("'", "''") & "'"
             Dim No As String = mycls.GetNO(strSQL, mycls.GetLongSet("OutNo"))
             If NoIsError(No) Then
-                ' The first two characters are replaced with the logged-in user's department code,
+                ' The first two characters are replaced with the selected department's code,
                 ' e.g. "XX0015" becomes BmNo & "0015". A number shorter than two characters makes
                 ' Substring throw, and the Catch reports it.
-                No = Me.myLogin.BmNo.Trim & No.Trim.Substring(2, No.Length - 2)
+                No = Me.cmbBmNo.SelectedValue.ToString.Trim & No.Trim.Substring(2, No.Length - 2)
             End If
             Me.mskNO.Text = No
         Catch ex As Exception
@@ -56,7 +56,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.TextChanged
         Try
             ' The message does not end the handler; with no department, NoIsError also returns
             ' True below.
@@ -100,7 +100,7 @@ Partial Public Class OutBill
         Return mbool
     End Function
 
-    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSave.Click
         Try
             ' Blank rows are removed first so they neither fail the row checks nor count toward
             ' the row total tested below.
@@ -109,7 +109,7 @@ Partial Public Class OutBill
             If Not Me.IsAllRowErrorAndOtherError Then
                 If Me.dtgView.Rows.Count > 0 Then
                     If Me.IsEditView Then
-                        Call SaveUpdate()  '更新
+                        If Not SaveUpdate() Then Exit Sub '更新
                         ' For a reversing bill, the cost-link form opens on the saved number.
                         ' Otherwise any earlier reversing-cost items for this bill are deleted, so
                         ' a bill that is no longer a reversal drops its links.
@@ -123,7 +123,7 @@ Partial Public Class OutBill
                     Else
                         ' On success, SaveInsert sets CurrentDisplayBillNo to the new number,
                         ' which the cost-link form below then receives.
-                        Call SaveInsert()  '新增
+                        If Not SaveInsert() Then Exit Sub '新增
                         If Me.IsRedBill() Then   '弹出红冲成本钩管界面
                             Dim rdSet As New RedBillCostSet(True, CurrentDisplayBillNo.Trim, Me.dtgView.DataSource, Me.myLogin, Me.mycls, Me.objcnn)
                             rdSet.Show()
@@ -141,7 +141,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub SaveUpdate()
+    Private Function SaveUpdate() As Boolean
         Try
             ' The connection is opened only if closed and is left open for the later commands and
             ' forms that share it.
@@ -155,11 +155,11 @@ Partial Public Class OutBill
             ' written.
             If Not Share.IsCanUpdateOutBill(Me.myLogin, Me.CurrentDisplayBillNo.Trim, e, Me.mycls, Me.objcnn) Then
                 MsgBox(e.Message, MsgBoxStyle.Exclamation, "提示窗口")
-                Exit Sub
+                Exit Function
             End If
             If Share.IsAuditingOutBill(Me.CurrentDisplayBillNo, Me.mycls, Me.objcnn) = True Then
                 MsgBox("此单据已审核，不能修改已审核的单据。", MsgBoxStyle.Exclamation, "提示窗口")
-                Exit Sub
+                Exit Function
             End If
             ' The WHERE uses CurrentNo, the number the bill was loaded with, so the bill number
             ' itself can be changed here; No takes the value now typed in mskNO.
@@ -209,6 +209,7 @@ Partial Public Class OutBill
                 Next
                 MsgBox("修改完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
+                SaveUpdate = True
                 Me.CurrentDisplayBillNo = Me.mskNO.Text.ToString.Trim
 
                 mycls.WriteSqlLog(Me.myLogin.UserName, Date.Now, "修改出库单［" & Me.mskNO.Text.ToString.Trim & "］的条目。")
@@ -226,9 +227,9 @@ Partial Public Class OutBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
 
-    End Sub
+    End Function
 
-    Private Sub SaveInsert()
+    Private Function SaveInsert() As Boolean
         Try
 
             If Me.objcnn.State = ConnectionState.Closed Then
@@ -275,6 +276,7 @@ Partial Public Class OutBill
                 Next
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
+                SaveInsert = True
                 Me.CurrentDisplayBillNo = Me.mskNO.Text.ToString.Trim
 
                 '添加出库单的行项目的日志记录
@@ -290,7 +292,7 @@ Partial Public Class OutBill
             MsgBox("出库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
-    End Sub
+    End Function
 
     Private Sub RedInsert()
         Try
@@ -308,7 +310,7 @@ Partial Public Class OutBill
             Dim strSQL As String = "select max(No) as no from c_OutBill where bmno='" & Me.cmbBmNo.SelectedValue.ToString().Replace("'", "''") & "'"
             Dim NewNO As String = mycls.GetNO(strSQL, mycls.GetLongSet("OutNo"))
             If NoIsError(NewNO) Then
-                NewNO = Me.myLogin.BmNo.Trim & NewNO.Trim.Substring(2, NewNO.Length - 2)
+                NewNO = Me.cmbBmNo.SelectedValue.ToString.Trim & NewNO.Trim.Substring(2, NewNO.Length - 2)
             End If
 
             Dim SQL As String = "INSERT INTO c_OutBill (No, BmNo, EmployeeNo,UserNo ,Date, Note, OutSortNo, ClientNO, ReceivableNo,MoneySortNo,RealSumPrice,ExchangeRate, RowGuid) VALUES (@No, @BmNo, @EmployeeNo, @UserNo, @Date, @Note, @OutSortNo, @ClientNo, @ReceivableNo, @MoneySortNo, @RealSumPrice, @ExchangeRate, NEWID())"
@@ -336,9 +338,9 @@ Partial Public Class OutBill
             '添加出库单的行项目
             Try
                 For Each dtgRow As DataGridViewRow In dtgView.Rows
-                    ' Reversal prefixes each quantity with "-", while the unit price stays as it
+                    ' Reversal negates each quantity, while the unit price stays as it
                     ' is. For example, 5 at 12.00 becomes -5 at 12.00, a line amount of -60.00.
-                    Dim Num As String = "-" & dtgRow.Cells("数量").Value.ToString.Trim
+                    Dim Num As String = dtgRow.Cells("数量").Value.ToString.Trim
                     If dtgRow.Cells("数量").Value Is Nothing OrElse dtgRow.Cells("数量").Value Is System.DBNull.Value Then Num = "0"
                     Dim UnitPrice As String = dtgRow.Cells("单价").Value.ToString.Trim
                     If dtgRow.Cells("单价").Value Is Nothing OrElse dtgRow.Cells("单价").Value Is System.DBNull.Value Then UnitPrice = "0"
@@ -346,14 +348,14 @@ Partial Public Class OutBill
                     Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@OutBillNo", NewNO.Trim)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@ProductNo", dtgRow.Cells("产品编号").Value.ToString.Trim())
-                    Me.objadp.InsertCommand.Parameters.AddWithValue("@Number", CDec(Num))
+                    Me.objadp.InsertCommand.Parameters.AddWithValue("@Number", -CDec(Num))
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@UnitPrice", CDec(UnitPrice))
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@Note", dtgRow.Cells("备注").Value.ToString.Trim())
                     Me.objadp.InsertCommand.ExecuteNonQuery()
                 Next
                 MsgBox("自动生成完成，请核对并审核。", MsgBoxStyle.Information, "提示窗口")
                 '添加出库单的行项目的日志记录
-                mycls.WriteSqlLog(Me.myLogin.UserName, Date.Now, "新增红字冲帐出库单［" & Me.mskNO.Text.ToString.Trim & "］的条目。")
+                mycls.WriteSqlLog(Me.myLogin.UserName, Date.Now, "新增红字冲帐出库单［" & NewNO.Trim & "］的条目。")
 
                 ' The new reversing bill opens in its own form for checking and auditing; this
                 ' form keeps showing the original.
@@ -501,12 +503,12 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub txtNote_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtNote_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtNote.TextChanged
         ' The note error is only cleared here, never set.
         If Me.txtNote.Text.ToString.Trim <> String.Empty Then Me.ErrPro.SetError(Me.txtNote, "")
     End Sub
 
-    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolGoto.Click
         Try
             ' The TextBox serves as an in/out holder for FindDan. It is filled with the current
             ' number, and whatever text it holds after the dialog closes is loaded.

@@ -360,7 +360,7 @@ NextLoop:
     ''' <summary>
     ''' Only clears the error. Setting it is left to IsAllRowErrorAndOtherError.
     ''' </summary>
-    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtNote.TextChanged
         If Me.txtNote.Text.ToString.Trim <> String.Empty Then
             Me.ErrPro.SetError(Me.txtNote, "")
         End If
@@ -370,7 +370,7 @@ NextLoop:
     ''' Prefills the find dialog with the current number and reads the chosen number back from SBill
     ''' once the dialog closes. An empty result leaves the form as it is.
     ''' </summary>
-    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolGoto.Click
         Try
             Dim SBill As System.Windows.Forms.TextBox = New System.Windows.Forms.TextBox
             SBill.Text = Me.CurrentDisplayBillNo
@@ -479,7 +479,7 @@ NextLoop:
     End Sub
 
     '刷新
-    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
         ' Reloads from the database and drops unsaved edits. After a delete, the number is an
         ' empty string rather than Nothing, so a refresh then shows the not-found message.
         If Not Me.CurrentDisplayBillNo Is Nothing Then
@@ -488,7 +488,7 @@ NextLoop:
     End Sub
 
     '删除
-    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 废除当前单据ToolStripMenuItem.Click
         ' Button2 makes No the default answer, so pressing Enter does not delete.
         If Not Me.CurrentDisplayBillNo Is Nothing AndAlso Me.CurrentDisplayBillNo.ToString.Trim <> String.Empty Then
             If MessageBox.Show("确定要删除报价单［" & Me.CurrentDisplayBillNo & "］吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then

@@ -30,7 +30,7 @@ Partial Public Class QuoteBill
     Friend WithEvents lbPercent As System.Windows.Forms.Label
 
 #Region "审核  反审核"
-    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
 
         If QUOTE.Share.Quote.AuditingBill(myLogin, CurrentDisplayBillNo, True, True, mycls, objcnn) Then
@@ -112,7 +112,7 @@ Partial Public Class QuoteBill
             保存ToolStripMenuItem.Enabled = True
         End If
     End Sub
-    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         ' If cancelling fails, the display is left as it was. SetAuditingBtn below reapplies the
         ' current lock either way.
@@ -124,36 +124,36 @@ Partial Public Class QuoteBill
     End Sub
 #End Region
 #Region "新增行  保存 ..."
-    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 新增行ToolStripMenuItem.Click
         ToolAddRow_Click(sender, e)
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem1.Click
         删除行ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 选择ToolStripMenuItem.Click
         ToolSelect_Click(sender, e)
     End Sub
 
-    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 保存ToolStripMenuItem.Click
         ToolSave_Click(sender, e)
     End Sub
 
-    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 指定到报价单ToolStripMenuItem.Click
         ToolGoto_Click(sender, e)
     End Sub
 
-    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 刷新ToolStripMenuItem.Click
         ToolRefresh_Click(sender, e)
     End Sub
 
-    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 全选ToolStripMenuItem.Click
         dtgView.SelectAll()
     End Sub
 #End Region
 
-    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 设置已处理ToolStripMenuItem1.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         If QUOTE.Share.Quote.DisposalBill(myLogin, CurrentDisplayBillNo, True, True, mycls, objcnn) Then
             ' Example: a user named Wang sees "已处理［Wang］". The name is trimmed first.
@@ -161,7 +161,7 @@ Partial Public Class QuoteBill
         End If
     End Sub
 
-    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反处理ToolStripMenuItem2.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         If QUOTE.Share.Quote.CancelDisposalBill(myLogin, CurrentDisplayBillNo, True, mycls, objcnn) Then
             ' Clearing the text is the only sign on the form that the bill is no longer handled.
@@ -170,7 +170,7 @@ Partial Public Class QuoteBill
     End Sub
 
     '拖放效果
-    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dtgView.MouseDown
         Dim i As Integer
         Dim myProduct As ProductSet()
         Dim myRowCount As Integer
@@ -201,7 +201,7 @@ Partial Public Class QuoteBill
         ' exact type.
         DoDragDrop(myProduct, DragDropEffects.Copy)
     End Sub
-    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragDrop
         Try
             If e.Data.GetDataPresent(GetType(ProductSet())) Then
                 ' At drop time the mouse button is already released, so KeyState 8 means only Ctrl
@@ -231,7 +231,7 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragEnter
         Try
             ' KeyState 9 is the left button (1) plus Ctrl (8). With any other key combination no
             ' effect is set, so the grid refuses the drop.
@@ -245,7 +245,7 @@ Partial Public Class QuoteBill
         End Try
     End Sub
 #Region "币别设置 汇率"
-    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbMoneySortNo.SelectedIndexChanged
         ' CurrentMoneySortNo is the base currency. Choosing it hides the rate and forces it to
         ' "1". Any other currency shows its stored exchange rate.
         If cmbMoneySortNo.SelectedValue.ToString.Trim = CurrentMoneySortNo.Trim Then
@@ -259,7 +259,7 @@ Partial Public Class QuoteBill
             txtRate.Text = Meclass.Share.MoneySort.GetExchangeRateFromMoneyNo(cmbMoneySortNo.SelectedValue.ToString.Trim, mycls, objcnn)
         End If
     End Sub
-    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 汇率设置ToolStripMenuItem.Click
         Try
             Dim myset As New Meclass.MoneyExchangeRate(myLogin, mycls, objcnn)
             myset.ShowDialog()
@@ -274,7 +274,7 @@ Partial Public Class QuoteBill
     End Sub
 #End Region
 #Region "报价类型设置"
-    Private Sub 报价类型设置_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 报价类型设置_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem1.Click
         Try
             Dim MyBillSort As New Meclass.BjSort(myLogin, mycls, objcnn)
             MyBillSort.ShowDialog()
@@ -286,7 +286,7 @@ Partial Public Class QuoteBill
     End Sub
 #End Region
 #Region "预计成交时间 提醒"
-    Private Sub chkRemind_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub chkRemind_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkRemind.CheckedChanged
         If chkRemind.Checked Then
             ' The reminder time can only be edited while the reminder is switched on.
             dtpRemindDateTime.Enabled = True
@@ -296,7 +296,7 @@ Partial Public Class QuoteBill
     End Sub
 #End Region
 #Region "设置成交百分比"
-    Private Sub barPercent_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub barPercent_Scroll(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles barPercent.Scroll
         SetBarMessage()
     End Sub
     Private Sub SetBarMessage()
@@ -310,7 +310,7 @@ Partial Public Class QuoteBill
     End Sub
 #End Region
 #Region "表格样式定制"
-    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 表格样式设置ToolStripMenuItem.Click
         Try
             colM.SetColumnFm()
         Catch ex As Exception
@@ -319,12 +319,12 @@ Partial Public Class QuoteBill
         End Try
     End Sub
 
-    Private Sub ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem2.Click
         表格样式设置ToolStripMenuItem_Click(sender, e)
     End Sub
 #End Region
 #Region "SetcmbQuoteEmployeeNo"
-    Private Sub cmbQuoteBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbQuoteBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbQuoteBmNo.SelectedIndexChanged
         Try
             ' Employees and users are loaded in separate Try blocks, so a failure loading one list
             ' still fills the other.
@@ -348,7 +348,7 @@ Partial Public Class QuoteBill
 #End Region
 
 #Region "打印单据"
-    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打印预览ToolStripMenuItem.Click
         Try
             If CurrentDisplayBillNo Is Nothing Then Exit Sub
             ' True here is used for the preview menu. The toolbar print button below passes False.
@@ -359,7 +359,7 @@ Partial Public Class QuoteBill
         End Try
     End Sub
 
-    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolPrint.ButtonClick
         Try
             If CurrentDisplayBillNo Is Nothing Then Exit Sub
             QUOTE.Share.Quote.PrintBill(myLogin, CurrentDisplayBillNo.Trim, False, mycls, objcnn)

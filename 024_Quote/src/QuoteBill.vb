@@ -138,13 +138,13 @@ Partial Public Class QuoteBill
         End Try
         Return temp
     End Function
-    Private Sub ToolClose_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolClose_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolClose.Click
         Me.Close()
     End Sub
-    Private Sub ToolHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolHelp_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolHelp.Click
         mycls.Help(Me.Text.Trim)
     End Sub
-    Private Sub ToolAddRow_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolAddRow_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolAddRow.Click
         AddRow()
     End Sub
     Private Sub AddRow()
@@ -155,7 +155,7 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem.Click
         DeleteRows()
     End Sub
     Private Sub DeleteRows()
@@ -181,7 +181,7 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub ToolSelect_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolSelect_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolSelect.Click
         '判断是否是单头部分
         If mskClientNo.Focused OrElse txtClientName.Focused OrElse txtLinkMan.Focused Then
             SelectOnClient()
@@ -262,7 +262,7 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs)
+    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs) Handles dtgView.CellValidating
         Try
             If Me.dtgView.Columns(e.ColumnIndex).Name = "产品编号" Then
                 Dim oldvalue As String = Me.dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString.Trim  '原先的值
@@ -278,12 +278,12 @@ Partial Public Class QuoteBill
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
         End Try
     End Sub
-    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs)
+    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
         ' Handling this event replaces the grid's default error dialog. The bad value stays in the
         ' cell until Esc is pressed.
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" & vbCr & vbCr & "按Esc取消。", MsgBoxStyle.Exclamation, "提示窗口")
     End Sub
-    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
         ' Every validated cell rechecks its whole row. The total is recalculated only after
         ' quantity or price edits.
         IsRowError(dtgView.Rows(e.RowIndex))
@@ -324,7 +324,7 @@ Partial Public Class QuoteBill
         End Try
         Return result
     End Function
-    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskClientNo.LostFocus
         If Me.mskClientNo.Text.ToString.Trim = String.Empty Then Exit Sub
         Dim tempClient As New Client.Share.ClientSet(Me.mskClientNo.Text.ToString.Trim, mycls, objcnn)
         If tempClient.isOK = True Then
@@ -339,10 +339,10 @@ Partial Public Class QuoteBill
             Me.txtLinkMan.Text = ""
         End If
     End Sub
-    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.MouseHover
         ToolTip.SetToolTip(Me.mskNO, "双击此输入框可自动生成编号。")
     End Sub
-    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.DoubleClick
         Try
             If cmbQuoteBmNo.SelectedValue Is Nothing Then
                 MsgBox("当前没有选择部门，不能生成编号。")
@@ -363,7 +363,7 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.TextChanged
         Try
             chkMskNo()
         Catch ex As Exception
@@ -406,7 +406,7 @@ Partial Public Class QuoteBill
         End If
         Return tempresult
     End Function
-    Private Sub ToolSave_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolSave_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolSave.Click
         ' Rows are cleaned before validation, so the row count below counts only what remains.
         DelErrOrRows()
         If Not IsAllRowErrorAndOtherError() Then

@@ -133,6 +133,11 @@ Public Class MeClass
         End If
     End Sub
 
+    ''' <summary>Sends the report to the printer that Erp.config's Printer setting names.</summary>
+    Public Sub PrinterSet(ByVal report As CrystalDecisions.CrystalReports.Engine.ReportDocument, ByVal reportName As String)
+        report.PrintOptions.PrinterName = Config.ConifgManager.ReadAppSettingsSection(Config.ConifgManager.OpenConfigFile("Erp.config"), "Printer").Trim
+    End Sub
+
     ''' <summary>Whether the user holds the right.</summary>
     Public Function ReadImpower(ByVal userNo As String, ByVal right As String) As Boolean
         Return GetTable("select ImpowerName from b_UserImpower where UserNo=@p0 and ImpowerName=@p1", userNo.Trim, right).Rows.Count > 0

@@ -39,6 +39,8 @@ Public Class MoneyExchangeRate
 
     Private Sub MoneyExchangeRate_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
         Try
+            ' IsCurrent holds 1 for the base currency; it shows as a check box.
+            dt.Columns.Add("本位币", GetType(Boolean))
             Using cn As New SqlConnection(mycls.SqlCnnTxt)
                 Dim adp As New SqlDataAdapter("select No as 编号,MoneySortName as 币别名称,Sign as 标示,ExchangeRate as 汇率,IsCurrent as 本位币 from b_MoneySort order by No", cn)
                 adp.Fill(dt)
@@ -65,7 +67,7 @@ Public Class MoneyExchangeRate
                     MsgBox("币别［" & dr("编号").ToString.Trim & "］的汇率要大于零。", MsgBoxStyle.Exclamation, "提示窗口")
                     Exit Sub
                 End If
-                If Not IsDBNull(dr("本位币")) AndAlso CBool(dr("本位币")) Then CurrentCount += 1
+                If dr("本位币").Equals(True) Then CurrentCount += 1
             Next
             If CurrentCount <> 1 Then
                 MsgBox("请指定一种而且只能指定一种本位币。", MsgBoxStyle.Exclamation, "提示窗口")
@@ -80,7 +82,7 @@ Public Class MoneyExchangeRate
                         .AddWithValue("@MoneySortName", dr("币别名称").ToString.Trim)
                         .AddWithValue("@Sign", dr("标示").ToString.Trim)
                         .AddWithValue("@ExchangeRate", CDbl(dr("汇率")))
-                        .AddWithValue("@IsCurrent", Not IsDBNull(dr("本位币")) AndAlso CBool(dr("本位币")))
+                        .AddWithValue("@IsCurrent", If(dr("本位币").Equals(True), 1, 0))
                         .AddWithValue("@No", dr("编号").ToString.Trim)
                     End With
                     cmd.ExecuteNonQuery()

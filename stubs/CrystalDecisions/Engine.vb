@@ -12,6 +12,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Inherits Component
 
         Private mFileName As String = ""
+        Public ReadOnly PrintOptions As New PrintOptions
         Private mData As New DataSet
         Private ReadOnly mParameterNames As New List(Of String)
         Private ReadOnly mParameterValues As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
@@ -89,7 +90,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Sub PrintToPrinter(ByVal nCopies As Integer, ByVal collated As Boolean, ByVal startPageN As Integer, ByVal endPageN As Integer)
             Dim folder As String = PrintFolder()
             Directory.CreateDirectory(folder)
-            Dim stem As String = Path.Combine(folder, Name & "_" & DateTime.Now.ToString("yyyyMMddHHmmssfff"))
+            Dim stem As String = Path.Combine(folder, If(PrintOptions.PrinterName = "", "", PrintOptions.PrinterName & "_") & Name & "_" & DateTime.Now.ToString("yyyyMMddHHmmssfff"))
             Dim fileName As String = stem & ".txt"
             Dim i As Integer = 1
             While File.Exists(fileName)
@@ -116,6 +117,11 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Return Path.Combine(baseDir, folder)
         End Function
 
+    End Class
+
+    ''' <summary>The printer a report goes to; its name leads the printed file's name.</summary>
+    Public Class PrintOptions
+        Public PrinterName As String = ""
     End Class
 
     ''' <summary>Base of the typed reports, which name their layout by ResourceName instead of

@@ -170,25 +170,25 @@ Namespace Microsoft.Office.Interop.Excel
                 w.WriteStartElement("", "Styles", Ns)
                 For i As Integer = 0 To fonts.Count - 1
                     w.WriteStartElement("", "Style", Ns)
-                    w.WriteAttributeString("ID", Ns, "s" & (i + 1))
+                    w.WriteAttributeString("ss", "ID", Ns, "s" & (i + 1))
                     w.WriteStartElement("", "Font", Ns)
-                    w.WriteAttributeString("FontName", Ns, fonts(i))
+                    w.WriteAttributeString("ss", "FontName", Ns, fonts(i))
                     w.WriteEndElement()
                     w.WriteEndElement()
                 Next
                 w.WriteEndElement()
                 For Each s As Worksheet In book.Sheets
                     w.WriteStartElement("", "Worksheet", Ns)
-                    w.WriteAttributeString("Name", Ns, s.Name)
+                    w.WriteAttributeString("ss", "Name", Ns, s.Name)
                     w.WriteStartElement("", "Table", Ns)
                     For Each r In s.CellRows
                         w.WriteStartElement("", "Row", Ns)
-                        w.WriteAttributeString("Index", Ns, r.Key.ToString(CultureInfo.InvariantCulture))
+                        w.WriteAttributeString("ss", "Index", Ns, r.Key.ToString(CultureInfo.InvariantCulture))
                         For Each c In r.Value
                             w.WriteStartElement("", "Cell", Ns)
-                            w.WriteAttributeString("Index", Ns, c.Key.ToString(CultureInfo.InvariantCulture))
+                            w.WriteAttributeString("ss", "Index", Ns, c.Key.ToString(CultureInfo.InvariantCulture))
                             If c.Value.FontName IsNot Nothing Then
-                                w.WriteAttributeString("StyleID", Ns, "s" & (fonts.IndexOf(c.Value.FontName) + 1))
+                                w.WriteAttributeString("ss", "StyleID", Ns, "s" & (fonts.IndexOf(c.Value.FontName) + 1))
                             End If
                             If c.Value.Value IsNot Nothing Then WriteData(w, c.Value.Value)
                             w.WriteEndElement()
@@ -207,13 +207,13 @@ Namespace Microsoft.Office.Interop.Excel
             w.WriteStartElement("", "Data", Ns)
             Select Case Type.GetTypeCode(value.GetType)
                 Case TypeCode.Byte, TypeCode.Int16, TypeCode.Int32, TypeCode.Int64, TypeCode.Single, TypeCode.Double, TypeCode.Decimal
-                    w.WriteAttributeString("Type", Ns, "Number")
+                    w.WriteAttributeString("ss", "Type", Ns, "Number")
                     w.WriteString(Convert.ToString(value, CultureInfo.InvariantCulture))
                 Case TypeCode.Boolean
-                    w.WriteAttributeString("Type", Ns, "Boolean")
+                    w.WriteAttributeString("ss", "Type", Ns, "Boolean")
                     w.WriteString(If(CBool(value), "1", "0"))
                 Case Else
-                    w.WriteAttributeString("Type", Ns, "String")
+                    w.WriteAttributeString("ss", "Type", Ns, "String")
                     w.WriteString(Convert.ToString(value, CultureInfo.InvariantCulture))
             End Select
             w.WriteEndElement()

@@ -43,29 +43,25 @@ CREATE OR REPLACE FUNCTION datediff(text, timestamp, timestamp) RETURNS integer 
  WHEN 'minute' THEN floor(extract(epoch FROM date_trunc('minute', $3) - date_trunc('minute', $2)) / 60)
  WHEN 'second' THEN floor(extract(epoch FROM date_trunc('second', $3) - date_trunc('second', $2)))
  ELSE $3::date - $2::date END)::integer $$;
-CREATE OR REPLACE FUNCTION tsql_datetime(v anyelement, s integer) RETURNS timestamp LANGUAGE plpgsql STABLE AS $$
-DECLARE t text;
+CREATE OR REPLACE FUNCTION tsql_datetime(timestamp, integer) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE OR REPLACE FUNCTION tsql_datetime(v text, s integer) RETURNS timestamp LANGUAGE plpgsql STABLE AS $$
+DECLARE t text := btrim(v);
 BEGIN
-  IF v IS NULL THEN RETURN NULL; END IF;
-  IF pg_typeof(v) IN ('timestamp'::regtype, 'timestamptz'::regtype, 'date'::regtype) THEN RETURN v::timestamp; END IF;
-  t := btrim(v::text);
   IF t = '' THEN RETURN timestamp '1900-01-01'; END IF;
   IF s IN (3, 4, 5, 103, 104, 105) THEN RETURN to_timestamp(t, CASE WHEN length(t) <= 10 THEN 'DD MM YYYY' ELSE 'DD MM YYYY HH24 MI SS' END)::timestamp; END IF;
   IF t ~ '^\d{8}$' THEN RETURN to_timestamp(t, 'YYYYMMDD')::timestamp; END IF;
   RETURN t::timestamp;
 END $$;
-CREATE OR REPLACE FUNCTION tsql_str(v anyelement, s integer) RETURNS text LANGUAGE plpgsql STABLE AS $$
-BEGIN
-  IF v IS NULL THEN RETURN NULL; END IF;
-  IF pg_typeof(v) IN ('timestamp'::regtype, 'timestamptz'::regtype, 'date'::regtype) THEN
-    RETURN to_char(v::timestamp, CASE WHEN s IN (20, 120) THEN 'YYYY-MM-DD HH24:MI:SS' WHEN s IN (21, 121, 126) THEN 'YYYY-MM-DD HH24:MI:SS.MS'
-      WHEN s = 23 THEN 'YYYY-MM-DD' WHEN s IN (1, 101) THEN 'MM/DD/YYYY' WHEN s = 102 THEN 'YYYY.MM.DD' WHEN s = 103 THEN 'DD/MM/YYYY'
-      WHEN s = 104 THEN 'DD.MM.YYYY' WHEN s = 105 THEN 'DD-MM-YYYY' WHEN s = 111 THEN 'YYYY/MM/DD' WHEN s = 112 THEN 'YYYYMMDD'
-      WHEN s IN (8, 108) THEN 'HH24:MI:SS' ELSE 'Mon DD YYYY FMHH12:MIAM' END);
-  END IF;
-  IF pg_typeof(v) = 'boolean'::regtype THEN RETURN CASE WHEN v::text = 'true' THEN '1' ELSE '0' END; END IF;
-  RETURN v::text;
-END $$;
+CREATE OR REPLACE FUNCTION tsql_str(text, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE OR REPLACE FUNCTION tsql_str(double precision, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text $$;
+CREATE OR REPLACE FUNCTION tsql_str(numeric, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT $1::text $$;
+CREATE OR REPLACE FUNCTION tsql_str(uuid, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT upper($1::text) $$;
+CREATE OR REPLACE FUNCTION tsql_str(boolean, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT CASE WHEN $1 THEN '1' ELSE '0' END $$;
+CREATE OR REPLACE FUNCTION tsql_str(timestamp, integer) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT to_char($1, CASE
+  WHEN $2 IN (20, 120) THEN 'YYYY-MM-DD HH24:MI:SS' WHEN $2 IN (21, 121, 126) THEN 'YYYY-MM-DD HH24:MI:SS.MS' WHEN $2 = 23 THEN 'YYYY-MM-DD'
+  WHEN $2 IN (1, 101) THEN 'MM/DD/YYYY' WHEN $2 = 102 THEN 'YYYY.MM.DD' WHEN $2 = 103 THEN 'DD/MM/YYYY' WHEN $2 = 104 THEN 'DD.MM.YYYY'
+  WHEN $2 = 105 THEN 'DD-MM-YYYY' WHEN $2 = 111 THEN 'YYYY/MM/DD' WHEN $2 = 112 THEN 'YYYYMMDD' WHEN $2 IN (8, 108) THEN 'HH24:MI:SS'
+  ELSE 'Mon DD YYYY FMHH12:MIAM' END) $$;
 CREATE OR REPLACE FUNCTION tsql_booleq(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1 = ($2 <> 0) $$;
 CREATE OR REPLACE FUNCTION tsql_boolne(boolean, integer) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1 <> ($2 <> 0) $$;
 CREATE OR REPLACE FUNCTION tsql_dayadd(timestamp, double precision) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$ SELECT $1 + $2 * interval '1 day' $$;
@@ -91,7 +87,7 @@ END $$;"
             Environment.Exit(2)
         End If
         Dim port = CInt(args(0))
-        PgConnString = args(1)
+        PgConnString = New NpgsqlConnectionStringBuilder(args(1)) With {.IncludeErrorDetail = True}.ConnectionString
         Prepare(If(args.Length > 2, args(2), Nothing))
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()

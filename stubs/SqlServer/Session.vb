@@ -5,7 +5,7 @@ Imports NpgsqlTypes
 Public Class Session
     Private ReadOnly Tcp As TcpClient
     Private ReadOnly Net As NetworkStream
-    Private Pg As NpgsqlConnection
+    Private Db As NpgsqlConnection
     Private PacketSize As Integer = 4096
     Private PacketId As Byte = 1
     Private ReadOnly Out As New MemoryStream
@@ -38,7 +38,7 @@ Public Class Session
         Catch ex As Exception
             Console.Error.WriteLine("SqlServer: session ended: " & ex.ToString())
         Finally
-            If Pg IsNot Nothing Then Pg.Dispose()
+            If Db IsNot Nothing Then Db.Dispose()
             Tcp.Close()
         End Try
     End Sub
@@ -130,7 +130,7 @@ Public Class Session
     Private Sub Login(msg As Byte())
         Dim asked = BitConverter.ToInt32(msg, 8)
         If asked >= 512 AndAlso asked <= 32767 Then PacketSize = asked
-        Pg = Open()
+        Db = Open()
         Token(&HE3, Sub()
                         W1(1) : BVar("Erp") : BVar("master")
                     End Sub)
@@ -297,7 +297,7 @@ Public Class Session
                 pg = tr.Statement(stmts(i))
                 If Trace Then Console.WriteLine("T-SQL: " & sql & vbLf & "  PG: " & pg)
                 If pg Is Nothing Then Done(tok, more, 0, 0) : Continue For
-                Using cmd As New NpgsqlCommand(pg, Pg)
+                Using cmd As New NpgsqlCommand(pg, Db)
                     For Each name In tr.ParamOrder
                         cmd.Parameters.Add(MakeParam(args(name)))
                     Next
@@ -334,7 +334,8 @@ Public Class Session
     End Sub
 
     Private Shared Function CurCmd(kind As String) As Integer
-        Return Array.IndexOf({"select", "", "insert", "delete", "update"}, kind) + &HC1
+        Dim i = Array.IndexOf({"select", "?", "insert", "delete", "update"}, kind)
+        Return If(i < 0, 0, i + &HC1)
     End Function
 
     Private Shared Function MakeParam(v As Object) As NpgsqlParameter

@@ -257,7 +257,7 @@ Public Class Translator
             Next
             args.Add(MapType(t, a.Item1 + 1, e))
         Next
-        Dim r = FindTop(t, "returns", c), asI = FindTop(t, "as", r)
+        Dim r = FindTop(t, "returns", c + 1), asI = FindTop(t, "as", r)
         If r < 0 OrElse asI < 0 Then Throw New TsqlException("CREATE FUNCTION: RETURNS … AS expected.")
         Dim ret = MapType(t, r + 1, asI)
         Dim b = asI + 1, e2 = t.Count
@@ -309,7 +309,7 @@ Public Class Translator
             Dim eq = FindOp(t, "=", a.Item1)
             If Not first Then sb.Append(", ")
             first = False
-            sb.Append(Ident(t(eq - 1), Nothing)).Append(" = ").Append(Expr(t, eq + 1, a.Item2))
+            sb.Append(Q(t(eq - 1).Low)).Append(" = ").Append(Expr(t, eq + 1, a.Item2))
         Next
         If f > 0 Then
             Dim q = Qualify : Qualify = Nothing
@@ -431,7 +431,7 @@ Public Class Translator
 
     Public Shared Function MapType(t As List(Of Tok), a As Integer, b As Integer) As String
         Dim n = t(a).Low
-        Dim arg = If(b - a > 2 AndAlso t(a + 1).Text = "(", String.Join(",", t.GetRange(a + 2, b - a - 3).Select(Function(x) x.Text)), "")
+        Dim arg = If(b - a > 2 AndAlso t(a + 1).Text = "(", String.Concat(t.GetRange(a + 2, b - a - 3).Select(Function(x) x.Text)), "")
         Dim isMax = arg.Equals("max", StringComparison.OrdinalIgnoreCase)
         Select Case n
             Case "nvarchar", "varchar", "sysname" : Return If(arg = "" OrElse isMax, "text", "varchar(" & arg & ")")
