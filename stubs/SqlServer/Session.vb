@@ -297,19 +297,11 @@ Public Class Session
                 pg = tr.Statement(stmts(i))
                 If Trace Then Console.WriteLine("T-SQL: " & sql & vbLf & "  PG: " & pg)
                 If pg Is Nothing Then Done(tok, more, 0, 0) : Continue For
-                Using cmd As New NpgsqlCommand(pg, Db)
-                    For Each name In tr.ParamOrder
-                        cmd.Parameters.Add(MakeParam(args(name)))
-                    Next
-                    Using rd = cmd.ExecuteReader()
-                        If rd.FieldCount > 0 Then
-                            Dim n = SendRows(rd, tr)
-                            Done(tok, &H10 Or more, &HC1, n)
-                        Else
-                            Done(tok, &H10 Or more, CurCmd(tr.Kind), Math.Max(rd.RecordsAffected, 0))
-                        End If
-                    End Using
-                End Using
+                Try
+                    Run(pg, tr, args, False, tok, more)
+                Catch ex As PostgresException When (ex.SqlState = "42883" OrElse ex.SqlState = "42804") AndAlso tr.ParamOrder.Count > 0
+                    Run(pg, tr, args, True, tok, more)   ' as SQL Server would, compare a number with a text column as text
+                End Try
             Catch ex As Exception
                 Dim number = 50000, text = ex.Message
                 Dim pex = TryCast(ex, PostgresException)
@@ -331,6 +323,23 @@ Public Class Session
                 Done(tok, 2 Or more, 0, 0)
             End Try
         Next
+    End Sub
+
+    Private Sub Run(pg As String, tr As Translator, args As Dictionary(Of String, Object), asText As Boolean, tok As Integer, more As Integer)
+        Using cmd As New NpgsqlCommand(pg, Db)
+            For Each name In tr.ParamOrder
+                Dim v = args(name)
+                cmd.Parameters.Add(MakeParam(If(asText AndAlso Not TypeOf v Is DBNull AndAlso Not TypeOf v Is Byte(), ToText(v), v)))
+            Next
+            Using rd = cmd.ExecuteReader()
+                If rd.FieldCount > 0 Then
+                    Dim n = SendRows(rd, tr)
+                    Done(tok, &H10 Or more, &HC1, n)
+                Else
+                    Done(tok, &H10 Or more, CurCmd(tr.Kind), Math.Max(rd.RecordsAffected, 0))
+                End If
+            End Using
+        End Using
     End Sub
 
     Private Shared Function CurCmd(kind As String) As Integer
@@ -453,6 +462,7 @@ Public Class Session
     End Sub
 
     Private Shared Function ToText(v As Object) As String
+        If TypeOf v Is Boolean Then Return If(CBool(v), "1", "0")
         If TypeOf v Is IFormattable Then Return DirectCast(v, IFormattable).ToString(Nothing, Globalization.CultureInfo.InvariantCulture)
         Return v.ToString()
     End Function

@@ -274,7 +274,7 @@ Public Class Translator
         Dim s = FindTop(t, "set", 1)
         Dim f = FindTop(t, "from", s), w = FindTop(t, "where", If(f > 0, f, s))
         Dim setEnd = If(f > 0, f, If(w > 0, w, t.Count))
-        Dim target = NameAt(t, setI:=s)
+        Dim target = t(s - 1).Low
         Dim real As String = Nothing, ref As String = Nothing
         If f > 0 Then
             Dim fEnd = If(w > 0, w, t.Count), depth = 0
@@ -462,6 +462,11 @@ Public Class Translator
         ElseIf Not Names.ContainsKey(lw) Then
             Names(lw) = k.Text
         End If
+        If Encoding.UTF8.GetByteCount(lw) > 63 Then   ' PostgreSQL keeps 63 bytes of a name
+            Dim cut = lw
+            While Encoding.UTF8.GetByteCount(cut) > 63 : cut = cut.Substring(0, cut.Length - 1) : End While
+            If Not Names.ContainsKey(cut) Then Names(cut) = k.Text
+        End If
         If Qualify IsNot Nothing AndAlso Qualify.Contains(lw) AndAlso (pv Is Nothing OrElse (pv.Text <> "." AndAlso Not pv.Iss("as"))) Then
             Return Q(QualifyWith) & "." & Q(lw)
         End If
@@ -487,11 +492,6 @@ Public Class Translator
     Private Shared Function Prev(t As List(Of Tok), i As Integer, a As Integer) As Tok
         If i - 2 >= a AndAlso t(i - 1).Text = "." AndAlso t(i - 2).Low = "dbo" Then i -= 2
         Return If(i - 1 >= a, t(i - 1), Nothing)
-    End Function
-
-    ' The lower-case name just before SET in "UPDATE [dbo.]name SET".
-    Private Shared Function NameAt(t As List(Of Tok), setI As Integer) As String
-        Return t(setI - 1).Low
     End Function
 
     Private Shared Function Close(t As List(Of Tok), p As Integer) As Integer

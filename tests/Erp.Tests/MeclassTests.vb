@@ -20,7 +20,7 @@ Public Class MeclassTests
         Dim bm As String = Unique("B")
         Dim sqlMax As String = "select max(No) as no from c_InBill where bmno='" & bm & "'"
         Assert.Equal("00000001", Mc.GetNO(sqlMax, 8))
-        Sql("insert into c_InBill (No,BmNo) values (@p0,@p1)", bm.Substring(0, 2) & "000019", bm)
+        Sql("insert into c_InBill (No,BmNo,Date) values (@p0,@p1,getdate())", bm.Substring(0, 2) & "000019", bm)
         Assert.Equal(bm.Substring(0, 2) & "000020", Mc.GetNO(sqlMax, 8))
     End Sub
 
