@@ -74,10 +74,8 @@ Public Class CoutPay
             If dt.Rows.Count > 0 Then
                 ' A null HireDate throws here, and the catch block then returns 0.
                 Dim HireDate As Date = dt.Rows(0).Item("HireDate")
-                ' "/" yields a Double, which is rounded to the nearest whole year on assignment,
-                ' with ties going to even, rather than truncated. For example, 547 days is 1.499
-                ' and gives 1, while 548 days is 1.501 and gives 2. Leap days are not counted.
-                I = (ServerNowDate - HireDate).Days / 365
+                ' Whole years of service: 548 days gives 1. Leap days are not counted.
+                I = (ServerNowDate - HireDate).Days \ 365
 
             Else
                 I = 0
