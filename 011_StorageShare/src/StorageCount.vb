@@ -298,7 +298,7 @@ Public Class StorageCount
     Public Function SaveCurrentStorage() As Boolean
         Dim bl As Boolean = False
         Try
-            If Not isCanSaveAndDeleteStorage(myLogin, mycls, objcnn) Then
+            If Not Share.isCanSaveAndDeleteStorage(myLogin, mycls, objcnn) Then
                 MsgBox("您没有权限保存库存点。", MsgBoxStyle.Exclamation, "提示窗口")
                 Exit Function
             End If
@@ -378,7 +378,7 @@ Public Class StorageCount
     Public Function DeleteStorageOnThisDate(ByVal DateStorate As DateTime, ByVal StorageBmNo As String) As Boolean
         DeleteStorageOnThisDate = False
         Try
-            If Not isCanSaveAndDeleteStorage(myLogin, mycls, objcnn) Then
+            If Not Share.isCanSaveAndDeleteStorage(myLogin, mycls, objcnn) Then
                 MsgBox("您没有权限删除库存点。", MsgBoxStyle.Exclamation, "提示窗口")
                 Exit Function
             End If
