@@ -38,6 +38,9 @@ Partial Public Class InBill
     ''' <summary>新建入库单。</summary>
     Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
         InitializeComponent()
+        ' Joined here, not by Handles: Mono raises TextChanged while InitializeComponent sets the
+        ' mask, before the department list the handler reads exists.
+        AddHandler mskNO.TextChanged, AddressOf mskNO_TextChanged
         myLogin = LoginInformation
         mycls = meClassObj
         objcnn = c
@@ -330,7 +333,10 @@ Partial Public Class InBill
                 '如果是产品编号列，选择后，焦点移到“数量”设置为默认输入状态 
                 If ProductInformation.ProductNo IsNot Nothing Then
                     If ProductInformation.ProductNo.ToString.Trim <> String.Empty Then
-                        dtgView.CurrentCell = dtgView.Rows(e.RowIndex).Cells("数量")
+                        ' Moved once the grid is done: inside CellValidating an immediate move is a
+                        ' reentrant change of the current cell, which breaks the grid's own edit.
+                        Dim RowIndex As Integer = e.RowIndex
+                        Me.BeginInvoke(New MethodInvoker(Sub() dtgView.CurrentCell = dtgView.Rows(RowIndex).Cells("数量")))
                     End If
                 End If
 
@@ -465,7 +471,7 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    Private Sub mskNO_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mskNO.TextChanged
+    Private Sub mskNO_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Try
 
             If Me.cmbBmNo.SelectedValue Is Nothing Then

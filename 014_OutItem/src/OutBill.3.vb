@@ -40,6 +40,9 @@ Partial Public Class OutBill
             ' The department comes first: the number check and the employee lists read it.
             SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
             cmbBmNo.SelectedValue = myLogin.BmNo
+            ' Joined here, not with Handles: Mono raises TextChanged when InitializeComponent sets
+            ' the mask, before there is a department to check the number against.
+            AddHandler mskNO.TextChanged, AddressOf mskNO_TextChanged
             SetCmb(cmbOutSortNo, "select OutSortNo,OutSortName from b_OutSort order by OutSortNo", "OutSortNo", "OutSortName")
             SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
             SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
@@ -131,7 +134,7 @@ Partial Public Class OutBill
     End Function
 
     ''' <summary>填充皮类属性的单元格</summary>
-    Private Sub FillLeatherPropertyCell(ByRef r As DataGridViewRow)
+    Private Sub FillLeatherPropertyCell(ByVal r As DataGridViewRow)
         Try
             If isLeather Then
                 LeatherClass.Read(r.Cells("产品编号").Value.ToString.Trim())
@@ -177,8 +180,6 @@ Partial Public Class OutBill
     Private Function SumTotal() As Double
         Dim temp As Double = 0.0
         Try
-            ' Ends the pending row edits, so the totals include the value just typed.
-            objds.Tables("Items").AcceptChanges()
             For Each r As DataGridViewRow In dtgView.Rows
                 If r.Cells("合计金额").Value IsNot DBNull.Value Then
                     temp += r.Cells("合计金额").Value
@@ -289,7 +290,7 @@ Partial Public Class OutBill
     End Sub
 
     ''' <summary>把产品信息填充到单元格所在的行。</summary>
-    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByRef e As DataGridViewCell)
+    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByVal e As DataGridViewCell)
         Try
             If ProductInformation.ProductNo IsNot Nothing Then
                 If ProductInformation.ProductNo.Trim = String.Empty Then Exit Sub
@@ -301,13 +302,14 @@ Partial Public Class OutBill
 
                 FillLeatherPropertyCell(e.OwningRow)
 
-                ' A product number cell still in edit gets the chosen number, so ending the edit
-                ' does not write the typed text back over it.
+                If ProductInformation.Count > 0 Then dtgView.Rows(e.RowIndex).Cells("数量").Value = ProductInformation.Count
+                ' A product number cell still in edit is being validated: its editor gets the
+                ' found number and the grid moves on by itself. Otherwise the cursor goes to 数量.
                 If dtgView.CurrentCell IsNot Nothing AndAlso dtgView.CurrentCell.OwningColumn.Name.Trim = "产品编号" AndAlso dtgView.CurrentCell.IsInEditMode Then
                     dtgView.CurrentCell.InitializeEditingControl(e.RowIndex, ProductInformation.ProductNo, dtgView.CurrentCell.Style)
+                Else
+                    dtgView.CurrentCell = dtgView.Rows(e.RowIndex).Cells("数量")
                 End If
-                If ProductInformation.Count > 0 Then dtgView.Rows(e.RowIndex).Cells("数量").Value = ProductInformation.Count
-                dtgView.CurrentCell = dtgView.Rows(e.RowIndex).Cells("数量")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
@@ -336,7 +338,11 @@ Partial Public Class OutBill
 
     Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
         IsRowError(dtgView.Rows(e.RowIndex))
-        ' A new quantity or price recomputes the bill total and the received total.
+    End Sub
+
+    Private Sub dtgView_CellEndEdit(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellEndEdit
+        ' A new quantity or price recomputes the bill total and the received total. Done once the
+        ' edit has ended, since Mono validates a cell before it writes the value.
         If dtgView.Columns(e.ColumnIndex).Name = "数量" OrElse dtgView.Columns(e.ColumnIndex).Name = "单价" Then
             SumJe()
             txtRealSumPrice.Text = SumTotal().ToString("N2")

@@ -56,7 +56,7 @@ Partial Public Class OutBill
         End Try
     End Sub
 
-    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.TextChanged
+    Private Sub mskNO_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         Try
             ' The message does not end the handler; with no department, NoIsError also returns
             ' True below.

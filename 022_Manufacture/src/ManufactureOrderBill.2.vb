@@ -355,7 +355,7 @@ Partial Public Class ManufactureOrderBill
 
     End Sub
 
-    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub txtNote_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtNote.TextChanged
 
         If txtNote.Text.ToString.Trim <> String.Empty Then
             ErrPro.SetError(txtNote, "")
@@ -364,7 +364,7 @@ Partial Public Class ManufactureOrderBill
 
     End Sub
 
-    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolGoto.Click
         Try
             ' A temporary TextBox carries the current number into FindDan. The chosen number is
             ' read back from it after the dialog closes.
@@ -487,7 +487,7 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
 
         ' After a void this is String.Empty. That passes this test, so DisplayBill then reports
         ' that the bill was not found.
@@ -499,7 +499,7 @@ Partial Public Class ManufactureOrderBill
     End Sub
 
 
-    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 废除当前单据ToolStripMenuItem.Click
 
         If CurrentDisplayBillNo IsNot Nothing AndAlso CurrentDisplayBillNo.ToString.Trim <> String.Empty Then
 
@@ -512,6 +512,8 @@ Partial Public Class ManufactureOrderBill
                     objds.Tables("Items").Clear()
                     mskNO.Text = String.Empty
                     CurrentDisplayBillNo = String.Empty
+                    IsEditView = False
+                    SumJe()
                     mskClientNo.Text = String.Empty
                     txtClientName.Text = String.Empty
                     txtLinkMan.Text = String.Empty
@@ -525,7 +527,7 @@ Partial Public Class ManufactureOrderBill
 
     End Sub
 
-    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 审核ToolStripMenuItem.Click
 
         If CurrentDisplayBillNo IsNot Nothing Then
 

@@ -22,7 +22,7 @@ Partial Public Class ManufactureOrderBill
     Friend WithEvents cmbEmployeeNo As System.Windows.Forms.ComboBox
 
 #Region "撤消单据"
-    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反审核ToolStripMenuItem.Click
         ' Nothing happens until a bill is displayed.
         If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
         If CancelAuditingBill(Me.myLogin, Me.CurrentDisplayBillNo, True, Me.mycls, Me.objcnn) Then
@@ -35,33 +35,33 @@ Partial Public Class ManufactureOrderBill
         SetAuditingBtn()
     End Sub
 
-    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 新增行ToolStripMenuItem.Click
         ToolAddRow_Click(sender, e)
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem1.Click
         删除行ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 选择ToolStripMenuItem.Click
         ToolSelect_Click(sender, e)
     End Sub
-    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 保存ToolStripMenuItem.Click
         ToolSave_Click(sender, e)
     End Sub
 
-    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 指定到入库单ToolStripMenuItem.Click
         ToolGoto_Click(sender, e)
     End Sub
-    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 刷新ToolStripMenuItem.Click
         ToolRefresh_Click(sender, e)
     End Sub
 
-    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 全选ToolStripMenuItem.Click
         Me.dtgView.SelectAll()
     End Sub
 
-    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 设置已处理ToolStripMenuItem1.Click
         If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
         If Not DisposalBill(Me.myLogin, Me.CurrentDisplayBillNo, True, True, Me.mycls, Me.objcnn) Then Exit Sub
         ' The status text changes only after DisposalBill reports success, and it names the user
@@ -69,7 +69,7 @@ Partial Public Class ManufactureOrderBill
         Me.txtComp.Text = "已处理［" & Me.myLogin.UserName.Trim & "］"
     End Sub
 
-    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反处理ToolStripMenuItem2.Click
         If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
         If Not CancelDisposalBill(Me.myLogin, Me.CurrentDisplayBillNo, True, Me.mycls, Me.objcnn) Then Exit Sub
         ' The status text is cleared only when CancelDisposalBill succeeds. On failure the old
@@ -79,7 +79,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "拖动操作"
-    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dtgView.MouseDown
         ' Dragging starts only when at least one row is selected.
         If Me.dtgView.SelectedRows.Count <= 0 Then Exit Sub
         ' count is the upper index, so the array holds one entry per selected row. For example, 3
@@ -106,7 +106,7 @@ Partial Public Class ManufactureOrderBill
         Me.DoDragDrop(objProductSet, DragDropEffects.Copy)
     End Sub
 
-    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragDrop
         Try
             If Not e.Data.GetDataPresent(GetType(Product.ProductSet())) Then Exit Sub
             ' By drop time the mouse button is released, so only Ctrl (8) remains in KeyState.
@@ -169,7 +169,7 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragEnter
         Try
             ' KeyState 9 is the left mouse button (1) plus Ctrl (8). Because the match is exact,
             ' the copy cursor appears only for a plain Ctrl+left drag, and holding Shift or Alt as
@@ -184,7 +184,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "币别选择"
-    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbMoneySortNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbMoneySortNo.SelectedIndexChanged
         ' Choosing the current money sort fixes the rate at 1 and hides it. Any other currency
         ' shows the rate looked up for that money sort.
         IF Me.cmbMoneySortNo.SelectedValue.ToString.Trim = Me.CurrentMoneySortNo.Trim Then
@@ -200,7 +200,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "设置汇率"
-    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 汇率设置ToolStripMenuItem.Click
         Try
             Dim ObjMoneyExchangeRate As New Meclass.MoneyExchangeRate(Me.myLogin, Me.mycls, Me.objcnn)
             ObjMoneyExchangeRate.ShowDialog()
@@ -216,7 +216,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "送货地址"
-    Private Sub txtDeliveryAddress_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub txtDeliveryAddress_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtDeliveryAddress.TextChanged
         ' The error is cleared only once text is entered. Emptying the box does not set the error
         ' again here.
         If Me.txtDeliveryAddress.Text.ToString.Trim <> String.Empty Then
@@ -226,7 +226,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "表格样式设置"
-    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 表格样式设置ToolStripMenuItem.Click
         Try
             colM.SetColumnFm()
         Catch ex As Exception
@@ -237,13 +237,13 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "标准菜单操作"
-    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem1.Click
         表格样式设置ToolStripMenuItem_Click(sender, e)
     End Sub
 #End Region
 
 #Region "部门指定"
-    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub cmbBmNo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmbBmNo.SelectedIndexChanged
         Try
             Dim objdt As New DataTable
             ' The employee list and the user list load in separate Try blocks, so a failure in one
@@ -266,7 +266,7 @@ Partial Public Class ManufactureOrderBill
 #End Region
 
 #Region "打印单据"
-    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打印预览ToolStripMenuItem.Click
         Try
             If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
             ' For the same bill, the preview menu passes True here and ToolPrint_ButtonClick
@@ -278,7 +278,7 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub ToolPrint_ButtonClick(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolPrint_ButtonClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolPrint.ButtonClick
         Try
             If Me.CurrentDisplayBillNo Is Nothing Then Exit Sub
             PrintBill(Me.myLogin, Me.CurrentDisplayBillNo, False, Me.mycls, Me.objcnn)

@@ -7,10 +7,133 @@ Partial Public Class ManufactureOrderBill
 
     Private objcnn As SqlClient.SqlConnection
 
-    Private mycls As MeClass
+    Private mycls As Meclass.MeClass
 
-    Private myLogin As Share.Login
+    Private myLogin As Meclass.Share.Login
+
+    Private cnnTxt As String
+
+    Private objadp As SqlClient.SqlDataAdapter
+
+    ''' <summary>The order to show when the form opens; Nothing for a new order.</summary>
+    Private OpenBillNo As String
 #End Region
+
+    ''' <summary>新建生产定单。</summary>
+    Public Sub New(ByRef LoginInformation As Meclass.Share.Login, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlClient.SqlConnection)
+        InitializeComponent()
+        ' Joined here, not by Handles: setting the mask in InitializeComponent raises TextChanged,
+        ' before there is a department to check the number against.
+        AddHandler mskNO.TextChanged, AddressOf mskNO_TextChanged
+        myLogin = LoginInformation
+        mycls = meClassObj
+        objcnn = c
+        cnnTxt = mycls.SqlCnnTxt
+        objadp = New SqlClient.SqlDataAdapter
+        objds = New DataSet
+    End Sub
+
+    ''' <summary>显示生产定单BillNo。</summary>
+    Public Sub New(ByRef LoginInformation As Meclass.Share.Login, ByVal BillNo As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlClient.SqlConnection)
+        Me.New(LoginInformation, meClassObj, c)
+        OpenBillNo = BillNo
+    End Sub
+
+    Private Sub ManufactureOrderBill_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            isLeather = Meclass.Share.SystemConfig.SystemSet.GetSysKey("ShowLeatherProperty", mycls, objcnn)
+            If isLeather Then LeatherClass = New leather.PropertyLeather(myLogin, mycls, objcnn)
+
+            ' The department comes first: the number check and the employee and user lists read it.
+            SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            cmbBmNo.SelectedValue = myLogin.BmNo.Trim
+            cmbUserNo.SelectedValue = myLogin.UserNo.Trim
+            SetCmb(cmbManufactureSortNo, "select ManufactureSortNo,SortName from b_ManufactureOrderSort order by ManufactureSortNo", "ManufactureSortNo", "SortName")
+            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
+            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            ' The base currency is read before the currency combo fires its change handler.
+            CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
+            SetcmbMoneySortNo()
+
+            FilldtgView(String.Empty)
+            colM = New ColumnsManager.ColumnsManagerClass(myLogin, Me.Text, dtgView, mycls)
+            colM.ReadSet()
+
+            dtpDate.Value = Date.Now
+            dtpDeliveryDate.Value = Date.Now
+            DisplayAuditing(Date.Now, "No")
+            IsEditView = False
+            SetAuditingBtn()
+
+            If OpenBillNo IsNot Nothing Then DisplayBill(OpenBillNo)
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
+
+    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal CmdTxt As String, ByVal ValueMember As String, ByVal DisplayMember As String)
+        Dim tb As New DataTable
+        objadp.SelectCommand = New SqlClient.SqlCommand(CmdTxt, objcnn)
+        objadp.Fill(tb)
+        ' The members are set before the source, so SelectedValue is the code in every change event.
+        cmb.DisplayMember = DisplayMember
+        cmb.ValueMember = ValueMember
+        cmb.DataSource = tb
+    End Sub
+
+    Private Sub SetcmbMoneySortNo()
+        Try
+            Dim OldNo As Object = cmbMoneySortNo.SelectedValue
+            SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
+            If OldNo IsNot Nothing Then cmbMoneySortNo.SelectedValue = OldNo
+            If OldNo Is Nothing OrElse cmbMoneySortNo.SelectedValue Is Nothing Then cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
+
+    ''' <summary>把生产定单BillNo的条目读入Items表；空的单号得到新单据的空表。</summary>
+    Private Sub FilldtgView(ByVal BillNo As String)
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            Dim CmdTxt As String = "SELECT d_ManufactureOrderItems.ProductNo AS 产品编号, b_Product.ProductName AS 产品名称, b_dw.dwName AS 单位," & _
+                                   " b_Product.ClassNo AS 类别编号, d_ManufactureOrderItems.Number AS 数量, d_ManufactureOrderItems.UnitPrice AS 单价," & _
+                                   " '' AS 类别名称, d_ManufactureOrderItems.Note AS 备注" & _
+                                   " FROM d_ManufactureOrderItems LEFT OUTER JOIN b_Product ON d_ManufactureOrderItems.ProductNo = b_Product.No" & _
+                                   " LEFT OUTER JOIN b_dw ON b_Product.DwNo = b_dw.dwNO" & _
+                                   " WHERE d_ManufactureOrderItems.ManufactureOrderNO=@BillNo"
+            objadp.SelectCommand = New SqlClient.SqlCommand(CmdTxt, objcnn)
+            objadp.SelectCommand.Parameters.AddWithValue("@BillNo", BillNo.Trim)
+
+            ' The table stays bound to the grid: it is emptied and refilled, keeping its columns.
+            If objds.Tables("Items") IsNot Nothing Then objds.Tables("Items").Clear()
+            objadp.Fill(objds, "Items")
+            Dim tb As DataTable = objds.Tables("Items")
+            ' 合计金额 follows 单价, in the column order FillTables adds rows in.
+            If Not tb.Columns.Contains("合计金额") Then tb.Columns.Add("合计金额", GetType(Double), "数量*单价").SetOrdinal(6)
+            AddColLeather()
+            For Each r As DataRow In tb.Rows
+                r("类别名称") = Product.Share.GetFullClassName(r("类别编号").ToString.Trim, "\", mycls, objcnn)
+            Next
+            If dtgView.DataSource Is Nothing Then dtgView.DataSource = tb
+            For Each r As DataGridViewRow In dtgView.Rows
+                FillLeatherPropertyCell(r)
+            Next
+            SumJe()
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
 
 
 #Region "窗体"
@@ -152,14 +275,13 @@ Partial Public Class ManufactureOrderBill
     Private Function SumTotal() As Double
         Dim st As Double = 0
         Try
-            ' AcceptChanges commits pending edits and drops rows marked Deleted, so the loop never
-            ' reads a deleted row. It also resets every row state to Unchanged, so row states
-            ' can't be used afterwards to find new or edited lines.
-            objds.Tables("Items").AcceptChanges()
+            ' Rows removed from the grid stay in the table marked Deleted and are skipped. (An
+            ' AcceptChanges here resets the bound grid, which re-enters this sum while a cell is
+            ' still being committed.)
             For Each row As DataRow In objds.Tables("Items").Rows
                 ' Lines with no amount are skipped. An empty table gives 0, and any failure shows
                 ' the message and returns 0.
-                If Not row("合计金额") Is DBNull.Value Then
+                If row.RowState <> DataRowState.Deleted AndAlso Not row("合计金额") Is DBNull.Value Then
                     st += row("合计金额")
                 End If
             Next
@@ -188,14 +310,14 @@ Partial Public Class ManufactureOrderBill
     End Function
 #Region "工具栏"
 
-    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolClose.Click
         Me.Close()
     End Sub
-    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolHelp.Click
         mycls.Help(Me.Text.Trim)
     End Sub
 
-    Private Sub ToolAddRow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolAddRow_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolAddRow.Click
         AddRow()
     End Sub
     Private Sub AddRow()
@@ -209,7 +331,7 @@ Partial Public Class ManufactureOrderBill
 
 #End Region
 
-    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem.Click
         DeleteRows()
     End Sub
     Private Sub DeleteRows()
@@ -234,6 +356,7 @@ Partial Public Class ManufactureOrderBill
                     MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")
                 End If
             End If
+            SumJe()
         Catch ex As Exception
             MsgBox("没有要删除的行。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
@@ -241,7 +364,7 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub ToolSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSelect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSelect.Click
         ' Focus on any client field opens the client picker. Otherwise the product picker fills
         ' the current row.
         If mskClientNo.Focused = True OrElse txtClientName.Focused = True OrElse txtLinkMan.Focused = True Then
@@ -349,7 +472,7 @@ Partial Public Class ManufactureOrderBill
     End Sub
 
 
-    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs)
+    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs) Handles dtgView.CellValidating
 
         Try
             If dtgView.Columns(e.ColumnIndex).Name = "产品编号" Then
@@ -360,7 +483,8 @@ Partial Public Class ManufactureOrderBill
                 If e.FormattedValue.ToString.Trim <> dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString.Trim AndAlso e.FormattedValue.ToString.Trim <> String.Empty Then
                     Dim ProductInformation As Product.ProductSet = New Product.ProductSet(e.FormattedValue.ToString.Trim, mycls, objcnn)
                     Dim ee As DataGridViewCell = dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex)
-                    FillCells(ProductInformation, ee)
+                    ' Filled once the cell is left: the grid refuses a move to 数量 while it validates.
+                    Me.BeginInvoke(New MethodInvoker(Sub() FillCells(ProductInformation, ee)))
                 End If
             End If
         Catch ex As Exception
@@ -369,14 +493,20 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs)
+    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
 
         ' Handling DataError replaces the grid's default exception dialog with this message.
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" & vbCr & vbCr & "按Esc取消。", MsgBoxStyle.Exclamation, "提示窗口")
 
     End Sub
 
-    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
+        ' Under Mono the grid raises CellValidated before the cell holds its new value, so the
+        ' check and the total run once it does.
+        Me.BeginInvoke(New MethodInvoker(Sub() If e.RowIndex < dtgView.Rows.Count Then CellValidated(e)))
+    End Sub
+
+    Private Sub CellValidated(ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
         ' The row is rechecked after every cell edit. The total is only recomputed when quantity
         ' or price changes.
         IsRowError(dtgView.Rows(e.RowIndex))
@@ -439,7 +569,7 @@ Partial Public Class ManufactureOrderBill
 
     End Function
 
-    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskClientNo.LostFocus
 
         ' An empty client number is not checked, so no error mark is set.
         If mskClientNo.Text.ToString.Trim = String.Empty Then Exit Sub
@@ -465,11 +595,11 @@ Partial Public Class ManufactureOrderBill
         End If
 
     End Sub
-    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.MouseHover
         ToolTip.SetToolTip(mskNO, "双击此输入框可自动生成编号。")
     End Sub
 
-    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub MaskedTextBox2_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mskNO.DoubleClick
         Try
             If cmbBmNo.SelectedValue Is Nothing Then
                 MsgBox("当前没有选择部门，不能生成编号。")
@@ -480,10 +610,10 @@ Partial Public Class ManufactureOrderBill
             Dim no As String = mycls.GetNO("select max(No) as no from d_ManufactureOrderBill where bmno='" & cmbBmNo.SelectedValue.ToString.Replace("'", "''") & "'", mycls.GetLongSet("ManufactureOrderNo"))
             If NoIsError(no) Then
                 ' If the result doesn't start with the department code, its first two characters
-                ' are replaced by the login's department code, e.g. "XX0001" with "AB" becomes
+                ' are replaced by the selected department's code, e.g. "XX0001" with "AB" becomes
                 ' "AB0001". A result shorter than two characters throws here and is reported by
                 ' the Catch.
-                no = myLogin.BmNo.Trim & no.Trim.Substring(2, no.Length - 2)
+                no = cmbBmNo.SelectedValue.ToString.Trim & no.Trim.Substring(2, no.Length - 2)
             End If
             mskNO.Text = no
 
@@ -529,7 +659,7 @@ Partial Public Class ManufactureOrderBill
 
 
 
-    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSave.Click
 
         ' This runs before the check, so the check and the row count only see the rows left after
         ' it.

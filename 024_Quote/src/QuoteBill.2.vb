@@ -478,6 +478,50 @@ NextLoop:
         End Try
     End Sub
 
+    ''' <summary>
+    ''' 把报价单BillNo的条目填充到Items表并显示在表格中。空单号得到新单据用的空表。
+    ''' </summary>
+    Private Sub FilldtgView(ByVal BillNo As String)
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            Dim MsSql As String = "SELECT c_QuoteItems.ProductNo AS 产品编号, b_Product.ProductName AS 产品名称, b_dw.dwName AS 单位, " & _
+                "b_Product.ClassNo AS 类别编号, '' AS 类别名称, c_QuoteItems.Number AS 数量, c_QuoteItems.UnitPrice AS 单价, c_QuoteItems.Note AS 备注 " & _
+                "FROM c_QuoteItems LEFT OUTER JOIN b_Product ON c_QuoteItems.ProductNo = b_Product.No " & _
+                "LEFT OUTER JOIN b_dw ON b_Product.DwNo = b_dw.dwNO where c_QuoteItems.QuoteBillNo=@BillNo"
+            objadp.SelectCommand = New SqlCommand(MsSql, objcnn)
+            objadp.SelectCommand.Parameters.AddWithValue("@BillNo", BillNo.Trim)
+            If objds.Tables("Items") Is Nothing = False Then
+                objds.Tables("Items").Clear()
+            End If
+            objadp.Fill(objds, "Items")
+
+            With objds.Tables("Items")
+                If Not .Columns.Contains("合计金额") Then
+                    .Columns.Add("合计金额", GetType(Double), "[数量]*[单价]").SetOrdinal(.Columns("备注").Ordinal)
+                End If
+                AddColLeather()
+                For Each Row As DataRow In .Rows
+                    Row("类别名称") = Product.Share.GetFullClassName(Row("类别编号").ToString.Trim, "\", mycls, objcnn)
+                Next
+                .AcceptChanges()
+            End With
+            If Me.dtgView.DataSource Is Nothing Then
+                Me.dtgView.DataSource = objds.Tables("Items")
+                Me.dtgView.Columns("合计金额").ReadOnly = True
+            End If
+            For Each r As DataGridViewRow In Me.dtgView.Rows
+                FillLeatherPropertyCell(r)
+            Next
+            SumJe()
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
+
     '刷新
     Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
         ' Reloads from the database and drops unsaved edits. After a delete, the number is an
@@ -501,6 +545,7 @@ NextLoop:
                         ' Emptying the number means a later save or refresh does not target the
                         ' deleted bill.
                         Me.CurrentDisplayBillNo = String.Empty
+                        Me.IsEditView = False
                         Me.mskClientNo.Text = String.Empty
                         Me.txtClientName.Text = String.Empty
                         Me.txtLinkMan.Text = String.Empty

@@ -121,9 +121,9 @@ Partial Class QuoteBill
         '
         Me.mskNO.Anchor = CType((System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
         Me.mskNO.Location = New System.Drawing.Point(600, 3)
+        Me.mskNO.PromptChar = Global.Microsoft.VisualBasic.ChrW(32)
         Me.mskNO.Mask = "9000000000"
         Me.mskNO.Name = "mskNO"
-        Me.mskNO.PromptChar = Global.Microsoft.VisualBasic.ChrW(32)
         Me.mskNO.Size = New System.Drawing.Size(113, 21)
         Me.mskNO.TabIndex = 28
         '

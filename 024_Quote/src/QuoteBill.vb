@@ -19,6 +19,66 @@ Partial Public Class QuoteBill
     Private objds As DataSet
     Private isLeather As Boolean      '是否是皮料
     Private LeatherClass As leather.PropertyLeather
+    ''' <summary>是否在显示已保存的单据，是则保存时修改，否则新增。</summary>
+    Private Property IsEditView As Boolean
+    Private BillNoToShow As String    '打开窗体时要显示的报价单号，新建单据时为Nothing
+
+    ''' <summary>新建报价单。</summary>
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+        InitializeComponent()
+        myLogin = LoginInformation
+        mycls = meClassObj
+        objcnn = c
+        cnnTxt = mycls.SqlCnnTxt
+        objadp = New SqlDataAdapter
+        objds = New DataSet
+    End Sub
+
+    ''' <summary>打开并显示报价单BillNo。</summary>
+    Public Sub New(ByVal LoginInformation As Meclass.Share.Login, ByVal BillNo As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
+        Me.New(LoginInformation, meClassObj, c)
+        BillNoToShow = BillNo
+    End Sub
+
+    Private Sub QuoteBill_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Try
+            If objcnn.State = ConnectionState.Closed Then
+                objcnn.ConnectionString = cnnTxt
+                objcnn.Open()
+            End If
+            isLeather = Meclass.Share.SystemConfig.SystemSet.GetSysKey("ShowLeatherProperty", mycls, objcnn)
+            If isLeather Then LeatherClass = New leather.PropertyLeather(myLogin, mycls, objcnn)
+
+            '报价部门先于单号、报价人和操作员，缺省为当前用户的部门。
+            SetCmb(cmbQuoteBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            cmbQuoteBmNo.SelectedValue = myLogin.BmNo.Trim
+            SetcmbBjSortNo()
+            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
+            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            '基本币别要先于币别列表，cmbMoneySortNo_SelectedIndexChanged要用到它。
+            CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
+            SetcmbMoneySortNo()
+
+            FilldtgView(String.Empty)      '新单据的空表格
+            SetReadOnlyOnLeatherCol()
+            colM = New ColumnsManager.ColumnsManagerClass(myLogin, Me.Text, dtgView, mycls)
+            colM.ReadSet()
+
+            dtpDate.Value = DateTime.Now
+            dtpRemindDateTime.Enabled = chkRemind.Checked
+            SetBarMessage()
+            DisplayAuditing(DateTime.Now, "No")
+            IsEditView = False
+            SetAuditingBtn()
+
+            If BillNoToShow IsNot Nothing AndAlso BillNoToShow.Trim <> String.Empty Then
+                DisplayBill(BillNoToShow.Trim)
+            End If
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
+            mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+        End Try
+    End Sub
 
     Private Sub SetReadOnlyOnLeatherCol()
         Try
@@ -255,7 +315,12 @@ Partial Public Class QuoteBill
                 End If
                 ' A Count of zero or less keeps whatever quantity the row already has.
                 If ProductInformation.Count > 0 Then Me.dtgView.Rows(e.RowIndex).Cells("数量").Value = ProductInformation.Count  '如果指定了数量，填充数量列
-                If ProductInformation.ProductNo IsNot Nothing AndAlso ProductInformation.ProductNo.ToString.Trim <> String.Empty Then Me.dtgView.CurrentCell = Me.dtgView.Rows(e.RowIndex).Cells("数量")   '如果产品编号不为空，定位光标在数量列
+                If ProductInformation.ProductNo IsNot Nothing AndAlso ProductInformation.ProductNo.ToString.Trim <> String.Empty Then   '如果产品编号不为空，定位光标在数量列
+                    ' The move waits until the grid has finished the cell change in progress: from
+                    ' CellValidating the grid cannot move its current cell.
+                    Dim RowIndex As Integer = e.RowIndex
+                    Me.BeginInvoke(New MethodInvoker(Sub() If RowIndex < Me.dtgView.Rows.Count Then Me.dtgView.CurrentCell = Me.dtgView.Rows(RowIndex).Cells("数量")))
+                End If
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
@@ -373,12 +438,14 @@ Partial Public Class QuoteBill
     End Sub
     Private Sub chkMskNo()
         Try
+            ' An empty number needs no check: setting the mask raises TextChanged with blank text
+            ' while the form is being built, before any department is listed.
+            If Me.mskNO.Text.ToString.Trim = String.Empty Then Exit Sub
             If Me.cmbQuoteBmNo.SelectedValue Is Nothing Then
                 ' This warns on every text change while no department is selected, and the check
                 ' below then passes.
                 MsgBox("当前没有选择报价部门，不能生成编号。")
             End If
-            If Me.mskNO.Text.ToString.Trim = String.Empty Then Exit Sub
             If NoIsError(Me.mskNO.Text.ToString.Trim) = True Then
                 ErrPro.SetError(mskNO, "单号的前两位必需为部门编号：" & Me.cmbQuoteBmNo.SelectedValue.ToString.Trim)
             Else

@@ -114,7 +114,8 @@ Public MustInherit Class ErpTest
                     Seen.Add(f)
                     Dim act As Action(Of Form) = Handlers(i).Value
                     Handlers.RemoveAt(i)
-                    act(f)
+                    ' Run after this tick, so a message box the action opens is answered too.
+                    f.BeginInvoke(Sub() act(f))
                     Exit For
                 End If
             Next
