@@ -110,7 +110,7 @@ Public Class ProductManager
     ''' up, and each product under its category. A category or product whose parent is missing
     ''' hangs under ROOT.
     ''' </summary>
-    Public Sub FillTree()
+    Private Sub FillTree()
         Try
             If objcnn.State = ConnectionState.Closed Then
                 objcnn.ConnectionString = mycls.SqlCnnTxt
@@ -212,6 +212,7 @@ Public Class ProductManager
         Try
             fm.StartPosition = FormStartPosition.CenterParent
             fm.ShowDialog(Me)
+            fm.Dispose()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)

@@ -14,7 +14,13 @@ Public Class MainFm
         objcnn = c
         Text = "Erp - " & login.UserName & " (" & login.BmName & ")"
         IsMdiContainer = True
+        Size = New Size(1024, 740)
         WindowState = FormWindowState.Maximized
+        AddEntry("入库单", Function() New InItem.InBill(myLogin, mycls, objcnn))
+        AddEntry("出库单", Function() New OutItem.OutBill(myLogin, mycls, objcnn))
+        AddEntry("报价单", Function() New Quote.QuoteBill(myLogin, mycls, objcnn))
+        AddEntry("生产定单", Function() New Manufacture.ManufactureOrderBill(myLogin, mycls, objcnn))
+        AddEntry("产品", Function() New Product.ProductManager(myLogin, New Product.ProductSet(mycls, objcnn), mycls, objcnn))
         MainMenu.Items.Add(BillMenu)
         MainMenu.MdiWindowListItem = BillMenu
         Controls.Add(MainMenu)
