@@ -234,6 +234,7 @@ Partial Public Class OutBill
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")
             End If
             SumJe()
+            txtRealSumPrice.Text = SumTotal().ToString("N2")
         Catch ex As Exception
             MsgBox("没有要删除的行。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
@@ -333,6 +334,12 @@ Partial Public Class OutBill
     End Sub
 
     Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
+        ' An emptied number cell is no error but an empty value (Mono reports it here).
+        If dtgView.IsCurrentCellInEditMode AndAlso dtgView.EditingControl IsNot Nothing AndAlso dtgView.EditingControl.Text.Trim = String.Empty Then
+            dtgView.CancelEdit()
+            dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = DBNull.Value
+            Exit Sub
+        End If
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" & vbCr & vbCr & "按Esc取消。", MsgBoxStyle.Exclamation, "提示窗口")
     End Sub
 

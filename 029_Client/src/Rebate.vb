@@ -84,6 +84,7 @@ Public Class Rebate
     Private Sub Save()
         Try
             Me.dtgView.EndEdit()
+            Me.BindingContext(objdt).EndCurrentEdit()
             Dim changed As DataTable = objdt.GetChanges(DataRowState.Modified)
             If changed Is Nothing Then Exit Sub
             For Each dr As DataRow In changed.Rows

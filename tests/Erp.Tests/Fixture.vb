@@ -58,9 +58,13 @@ Public Module Env
         Return dt
     End Function
 
-    ''' <summary>A value that no earlier run used, for bill and row numbers.</summary>
+    ''' <summary>
+    ''' A new number for a row the test makes: ten digits led by "00", so it sorts below every
+    ''' bill number a form gives department 01 and leaves the forms' numbering as it is. The prefix
+    ''' only names what the number is for.
+    ''' </summary>
     Public Function Unique(ByVal prefix As String) As String
-        Return prefix & (Date.Now.Ticks \ 10000 Mod 100000000).ToString("00000000") & Threading.Interlocked.Increment(counter).ToString
+        Return "00" & ((Date.Now.Ticks \ 10000000 Mod 100000) * 1000 + Threading.Interlocked.Increment(counter) Mod 1000).ToString("00000000")
     End Function
     Private counter As Integer
 End Module
