@@ -14,7 +14,7 @@ Partial Public Class ShopSale
 
 #Region "重算实收金额"
 
-    Private Sub ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem1.Click
         Try
             Dim OutItemsRealSumPrice As Double
             OutItemsRealSumPrice = SumTotal()
@@ -29,7 +29,7 @@ Partial Public Class ShopSale
 #End Region
 
 #Region "手动打折"
-    Private Sub 手动打折ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 手动打折ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 手动打折ToolStripMenuItem.Click
         ' Each click flips the lock. The first click allows a manual discount and the second locks
         ' the box again without recalculating.
         Me.txtRealSumPrice.ReadOnly = Not Me.txtRealSumPrice.ReadOnly
@@ -38,7 +38,7 @@ Partial Public Class ShopSale
 #End Region
 
 #Region "汇率设置和表格"
-    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 汇率设置ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 汇率设置ToolStripMenuItem.Click
         Try
             Dim frmExchangeRate As Meclass.MoneyExchangeRate
             frmExchangeRate = New Meclass.MoneyExchangeRate(Me.MyLogin, Me.mycls, Me.objcnn)
@@ -53,7 +53,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 表格样式设置ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 表格样式设置ToolStripMenuItem.Click
         Try
             Me.colM.SetColumnFm()
         Catch ex As Exception
@@ -65,31 +65,31 @@ Partial Public Class ShopSale
 
 #Region "调用工具栏操作"
 
-    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 新增行ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 新增行ToolStripMenuItem.Click
         ToolAddRow_Click(sender, e)
     End Sub
 
-    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem1.Click
         删除行ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 选择ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 选择ToolStripMenuItem.Click
         ToolSelect_Click(sender, e)
     End Sub
 
-    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 保存ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 保存ToolStripMenuItem.Click
         ToolSave_Click(sender, e)
     End Sub
 
-    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 指定到入库单ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 指定到入库单ToolStripMenuItem.Click
         ToolGoto_Click(sender, e)
     End Sub
 
-    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 刷新ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 刷新ToolStripMenuItem.Click
         ToolRefresh_Click(sender, e)
     End Sub
 
-    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 设置已处理ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 设置已处理ToolStripMenuItem1.Click
         ' With no bill displayed, nothing is marked. On success the box shows the user who
         ' processed it.
         If Me.CurrentDisplayBillNo IsNot Nothing Then
@@ -99,7 +99,7 @@ Partial Public Class ShopSale
         End If
     End Sub
 
-    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 反处理ToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 反处理ToolStripMenuItem2.Click
         If Me.CurrentDisplayBillNo IsNot Nothing Then
             If OutItem.Share.CancelDisposalBill(Me.MyLogin, Me.CurrentDisplayBillNo, True, Me.mycls, Me.objcnn) = True Then
                 ' The processed marker is cleared only when cancelling succeeds.
@@ -110,7 +110,7 @@ Partial Public Class ShopSale
 #End Region
 
 #Region "生成红字冲帐 "
-    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 生成ToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 生成ToolStripMenuItem1.Click
         Try
             ' Only an audited bill may be reversed. With no bill displayed, the Trim call throws
             ' and the error is shown by the handler below.
@@ -204,7 +204,7 @@ Partial Public Class ShopSale
                     Me.objadp.InsertCommand.ExecuteNonQuery()
                 Next
                 MsgBox("自动生成完成，请核对并审核。", MsgBoxStyle.Information, "提示窗口")
-                Me.mycls.WriteSqlLog(Me.MyLogin.UserName, Date.Now, "新增红字冲帐出库单［" & Me.mskNO.Text.ToString.Trim & "］的条目。")
+                Me.mycls.WriteSqlLog(Me.MyLogin.UserName, Date.Now, "新增红字冲帐出库单［" & outNo.Trim & "］的条目。")
                 ' The new bill opens for checking. It still has to be audited separately.
                 Dim frm As OutItem.OutBill = New OutItem.OutBill(Me.MyLogin, outNo.Trim(), Me.mycls, Me.objcnn)
                 frm.Show()
@@ -228,16 +228,16 @@ Partial Public Class ShopSale
     ''' <summary>
     ''' This opens the grid layout settings, the same as the style menu item.
     ''' </summary>
-    Private Sub ToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ToolStripMenuItem2.Click
         表格样式设置ToolStripMenuItem_Click(sender, e)
     End Sub
 
-    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub 全选ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles 全选ToolStripMenuItem.Click
         Me.dtgView.SelectAll()
     End Sub
 #End Region
 
-    Private Sub dtgViewMenu_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub dtgViewMenu_Opening(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles dtgViewMenu.Opening
         Try
             ' Generating a reversal is offered only in edit view.
             If Me.IsEditView = True Then
@@ -255,7 +255,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub txtRealSumPrice_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Private Sub txtRealSumPrice_Validating(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles txtRealSumPrice.Validating
         Try
             ' This normalises the amount to two decimals with group separators. For example,
             ' "1234.5" becomes "1,234.50" in a culture that uses commas, and CDbl later reads it
@@ -269,7 +269,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragEnter(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragEnter
         Try
             'DragDropEffects.Copy
             '    在被拖放到目标中时，源数据被复制。
@@ -283,7 +283,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs)
+    Private Sub dtgView_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles dtgView.DragDrop
         Try
             ' At drop time the mouse button is already released, so Ctrl alone gives KeyState 8.
             If e.Data.GetDataPresent(GetType(Product.ProductSet())) = True AndAlso e.KeyState = 8 Then
@@ -315,7 +315,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub dtgView_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles dtgView.MouseDown
         '如果选择了行
         If Me.dtgView.SelectedRows.Count > 0 Then
             ' A VB array is declared by upper bound. For example, 3 selected rows give len 2 and
@@ -343,7 +343,7 @@ Partial Public Class ShopSale
         End If
     End Sub
 
-    Private Sub txtNote_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub txtNote_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtNote.TextChanged
         ' The error mark is cleared only once the note is non-blank. Clearing the text does not
         ' set it again.
         If Me.txtNote.Text.ToString().Trim() <> String.Empty Then
@@ -374,11 +374,11 @@ Partial Public Class ShopSale
 
     End Sub
 
-    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskNO_MouseHover(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskNO.MouseHover
         Me.ToolTip.SetToolTip(Me.mskNO, "双击此输入框可自动生成编号。")
     End Sub
 
-    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub mskProvideNo_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles mskClientNo.LostFocus
         ' A blank client number leaves the name and contact fields untouched.
         If Me.mskClientNo.Text.ToString().Trim() = String.Empty Then
             Return
@@ -400,7 +400,7 @@ Partial Public Class ShopSale
 
 
 
-    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs)
+    Private Sub dtgView_CellValidating(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellValidatingEventArgs) Handles dtgView.CellValidating
         Try
             If Me.dtgView.Columns(e.ColumnIndex).Name = "产品编号" Then
                 Dim OldProductNo As String = Me.dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString.Trim
@@ -417,11 +417,11 @@ Partial Public Class ShopSale
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
         End Try
     End Sub
-    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs)
+    Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
         ' Only a message is shown. The grid keeps the cell in edit until Esc or valid input.
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" + vbCr + vbCr + "按Esc取消。", MsgBoxStyle.Exclamation, "提示窗口")
     End Sub
-    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs)
+    Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
 
         Me.IsRowError(Me.dtgView.Rows(e.RowIndex))
         ' Totals are recomputed only after a quantity or price edit. The row check and RedSet run

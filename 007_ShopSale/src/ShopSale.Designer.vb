@@ -1,6 +1,18 @@
 Partial Class ShopSale
     Inherits System.Windows.Forms.Form
 
+    'Form 重写 Dispose，以清理组件列表。
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing AndAlso components IsNot Nothing Then
+            components.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Windows 窗体设计器所必需的
+    Private components As System.ComponentModel.IContainer
+
     '注意: 以下过程是 Windows 窗体设计器所必需的
     '可以使用 Windows 窗体设计器修改它。不要使用代码编辑器修改它。
     <System.Diagnostics.DebuggerStepThrough()> _
@@ -310,6 +322,7 @@ Partial Class ShopSale
         '
         'dtgView
         '
+        Me.dtgView.AllowDrop = True
         Me.dtgView.AllowUserToAddRows = False
         Me.dtgView.AllowUserToDeleteRows = False
         DataGridViewCellStyle1.BackColor = System.Drawing.Color.FromArgb(CType(CType(224, Byte), Integer), CType(CType(224, Byte), Integer), CType(CType(224, Byte), Integer))
@@ -936,4 +949,80 @@ Partial Class ShopSale
         Me.ResumeLayout(False)
 
     End Sub
+
+    Friend WithEvents AuditingTime As System.Windows.Forms.Label
+    Friend WithEvents Label1 As System.Windows.Forms.Label
+    Friend WithEvents Label10 As System.Windows.Forms.Label
+    Friend WithEvents Label11 As System.Windows.Forms.Label
+    Friend WithEvents Label12 As System.Windows.Forms.Label
+    Friend WithEvents Label13 As System.Windows.Forms.Label
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents Label15 As System.Windows.Forms.Label
+    Friend WithEvents Label16 As System.Windows.Forms.Label
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents Label2 As System.Windows.Forms.Label
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents Label4 As System.Windows.Forms.Label
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents Label6 As System.Windows.Forms.Label
+    Friend WithEvents Label7 As System.Windows.Forms.Label
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents Label9 As System.Windows.Forms.Label
+    Friend WithEvents StatusStrip1 As System.Windows.Forms.StatusStrip
+    Friend WithEvents ToolAddRow As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolAuditing As System.Windows.Forms.ToolStripDropDownButton
+    Friend WithEvents ToolClose As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolDelete As System.Windows.Forms.ToolStripDropDownButton
+    Friend WithEvents ToolGoto As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolHelp As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolPrint As System.Windows.Forms.ToolStripSplitButton
+    Friend WithEvents ToolRefresh As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolSave As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolSelect As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStrip2 As System.Windows.Forms.ToolStrip
+    Friend WithEvents ToolStripContainer1 As System.Windows.Forms.ToolStripContainer
+    Friend WithEvents ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator10 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator11 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator12 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator13 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator14 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator15 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator2 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator3 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator4 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator5 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator6 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator7 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator8 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripSeparator9 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents ToolStripStatusLabel1 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents cmbAuditingUserNo As System.Windows.Forms.ComboBox
+    Friend WithEvents dtgViewMenu As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents lbRate As System.Windows.Forms.Label
+    Friend WithEvents lbSum As System.Windows.Forms.Label
+    Friend WithEvents pic As System.Windows.Forms.PictureBox
+    Friend WithEvents toolSet As System.Windows.Forms.ToolStripDropDownButton
+    Friend WithEvents 保存ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 全选ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 删除行ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 删除行ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 刷新ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 反处理ToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 反审核ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 审核ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 废除当前单据ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 手动打折ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 打印预览ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 打折率设置ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 指定到入库单ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 新增行ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 汇率设置ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 表格样式设置ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 设置已处理ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 进行打打折ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 选择ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents 默认值设置ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
 End Class

@@ -27,7 +27,7 @@ Partial Public Class ShopSale
     Friend WithEvents txtRate As System.Windows.Forms.TextBox
     Friend WithEvents txtRealSumPrice As System.Windows.Forms.TextBox
 
-    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 删除行ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 删除行ToolStripMenuItem.Click
         DeleteRows()
     End Sub
     Private Sub DeleteRows()
@@ -54,7 +54,7 @@ Partial Public Class ShopSale
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 废除当前单据ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 废除当前单据ToolStripMenuItem.Click
         If CurrentDisplayBillNo IsNot Nothing Then
             If CurrentDisplayBillNo.ToString.Trim = String.Empty Then Exit Sub
             If MessageBox.Show("确定要删除出库单［" & CurrentDisplayBillNo & "］吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
@@ -67,6 +67,7 @@ Partial Public Class ShopSale
                         ' Set to an empty string, not Nothing. Handlers that test only IsNot
                         ' Nothing still run after a delete and receive an empty number.
                         CurrentDisplayBillNo = String.Empty
+                        IsEditView = False
                         mskClientNo.Text = String.Empty
                         txtClientName.Text = String.Empty
                         txtLinkMan.Text = String.Empty
@@ -76,7 +77,7 @@ Partial Public Class ShopSale
             End If
         End If
     End Sub
-    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolSave.Click
         ' Blank rows are removed before validation so they are not flagged as errors. If every row
         ' was blank, the count below is 0 and nothing is saved.
         DelErrOrRows()                          '添加或修改前，要删除全空的行或标记为错误的行。
@@ -435,7 +436,7 @@ Partial Public Class ShopSale
         End Try
         Return mys
     End Function
-    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         If OutItem.Share.AuditingOutBill(MyLogin, CurrentDisplayBillNo, True, True, mycls, objcnn) = True Then
             DisplayAuditing(Date.Now, MyLogin.UserNo)
@@ -448,7 +449,7 @@ Partial Public Class ShopSale
         ' state.
         SetAuditingBtn()
     End Sub
-    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 反审核ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 反审核ToolStripMenuItem.Click
         If CurrentDisplayBillNo Is Nothing Then Exit Sub
         If OutItem.Share.CancelAuditingOutBill(MyLogin, CurrentDisplayBillNo, True, mycls, objcnn) = True Then
             DisplayAuditing(Date.Now, "No")
@@ -456,7 +457,7 @@ Partial Public Class ShopSale
         End If
         SetAuditingBtn()
     End Sub
-    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolGoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolGoto.Click
         Try
             ' The text box carries the number in and out of the find dialog. It starts with the
             ' current number, and its text after the dialog is the one to load.
@@ -474,11 +475,11 @@ Partial Public Class ShopSale
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolRefresh_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolRefresh.Click
         '刷新
         If CurrentDisplayBillNo IsNot Nothing Then DisplayOutBill(CurrentDisplayBillNo)
     End Sub
-    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打印预览ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打印预览ToolStripMenuItem.Click
         Try
             If CurrentDisplayBillNo IsNot Nothing Then OutItem.Share.PrintBill(MyLogin, CurrentDisplayBillNo, True, mycls, objcnn)
         Catch ex As Exception
@@ -486,7 +487,7 @@ Partial Public Class ShopSale
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolPrint_ButtonClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolPrint.ButtonClick
         Try
             If CurrentDisplayBillNo IsNot Nothing Then OutItem.Share.PrintBill(MyLogin, CurrentDisplayBillNo, False, mycls, objcnn)
         Catch ex As Exception
@@ -494,15 +495,15 @@ Partial Public Class ShopSale
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolHelp.Click
         mycls.Help(Me.Text.Trim)
     End Sub
 
-    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub ToolClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ToolClose.Click
         Me.Close()
     End Sub
 
-    Private Sub 默认值设置ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 默认值设置ToolStripMenuItem1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 默认值设置ToolStripMenuItem1.Click
         Try
             Dim myset As New DefaultSet(MyLogin, mycls, objcnn)
             myset.ShowDialog()
@@ -512,7 +513,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub 打折率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 打折率设置ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 打折率设置ToolStripMenuItem.Click
         Try
             Dim myrebate As New Client.Rebate(MyLogin)
             myrebate.ShowDialog()
@@ -521,7 +522,7 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub 进行打打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub 进行打打折ToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles 进行打打折ToolStripMenuItem.Click
         Try
             ' The client's rebate multiplies the grid total, for example a rebate of 0.9 on a
             ' total of 1000 gives 900. The result replaces the bill's real total price.

@@ -337,7 +337,7 @@ Partial Public Class ManufactureOrderBill
                     dtgRow.Cells("数量").Value.ToString.Trim = String.Empty OrElse dtgRow.Cells("数量").Value = 0) Then
 
 
-                        dtgView.Rows.Remove(dtgRow)
+                        CType(dtgRow.DataBoundItem, DataRowView).Delete()
 
                     End If
 
@@ -509,6 +509,7 @@ Partial Public Class ManufactureOrderBill
             If MessageBox.Show("确定要删除生产定单［" & CurrentDisplayBillNo & "］吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes AndAlso Manufacture.Share.ManufactureOrder.DeleteBill(myLogin, CurrentDisplayBillNo, True, True, mycls, objcnn) = True Then
 
                 If objds.Tables("Items") IsNot Nothing Then
+                    dtgView.CurrentCell = Nothing
                     objds.Tables("Items").Clear()
                     mskNO.Text = String.Empty
                     CurrentDisplayBillNo = String.Empty

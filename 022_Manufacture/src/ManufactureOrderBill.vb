@@ -114,7 +114,9 @@ Partial Public Class ManufactureOrderBill
             objadp.SelectCommand = New SqlClient.SqlCommand(CmdTxt, objcnn)
             objadp.SelectCommand.Parameters.AddWithValue("@BillNo", BillNo.Trim)
 
-            ' The table stays bound to the grid: it is emptied and refilled, keeping its columns.
+            ' The table stays bound to the grid: it is emptied and refilled, keeping its columns. The
+            ' cell being edited is left first, so clearing does not validate a row that is gone.
+            dtgView.CurrentCell = Nothing
             If objds.Tables("Items") IsNot Nothing Then objds.Tables("Items").Clear()
             objadp.Fill(objds, "Items")
             Dim tb As DataTable = objds.Tables("Items")
@@ -338,18 +340,19 @@ Partial Public Class ManufactureOrderBill
 
         Try
             ' Selected rows take priority over the current cell. "No" is the default button so
-            ' Enter does not delete.
+            ' Enter does not delete. A line is deleted from the Items table, which takes its row off
+            ' the grid (Mono's grid would drop only its own row and leave the line in the table).
             If dtgView.SelectedRows.Count > 0 Then
                 If MessageBox.Show("确定要删除选择的［" & dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
                     Dim r As DataGridViewRow
                     For Each r In dtgView.SelectedRows
-                        dtgView.Rows.Remove(r)
+                        CType(r.DataBoundItem, DataRowView).Delete()
                     Next
                 End If
             Else
                 If Not dtgView.CurrentCell Is Nothing Then
                     If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                        dtgView.Rows.Remove(dtgView.Rows(dtgView.CurrentCell.RowIndex))
+                        CType(dtgView.Rows(dtgView.CurrentCell.RowIndex).DataBoundItem, DataRowView).Delete()
 
                     End If
                 Else
@@ -495,6 +498,12 @@ Partial Public Class ManufactureOrderBill
 
     Private Sub dtgView_DataError(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewDataErrorEventArgs) Handles dtgView.DataError
 
+        ' A number cell left empty has no value. (Mono's grid, unlike .NET's, can't read "" as
+        ' one and reports it here: the edit is dropped instead.)
+        If dtgView.IsCurrentCellInEditMode AndAlso dtgView.EditingControl.Text.Trim = String.Empty Then
+            dtgView.CancelEdit()
+            Exit Sub
+        End If
         ' Handling DataError replaces the grid's default exception dialog with this message.
         MsgBox("输入了无效数据。在输入数字的地方输入了非数字字符，如：空格、字母等。" & vbCr & vbCr & "按Esc取消。", MsgBoxStyle.Exclamation, "提示窗口")
 

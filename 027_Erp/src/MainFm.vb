@@ -18,6 +18,7 @@ Public Class MainFm
         WindowState = FormWindowState.Maximized
         AddEntry("入库单", Function() New InItem.InBill(myLogin, mycls, objcnn))
         AddEntry("出库单", Function() New OutItem.OutBill(myLogin, mycls, objcnn))
+        AddEntry("门店销售", Function() New ShopSale.ShopSale(myLogin, mycls, objcnn))
         AddEntry("报价单", Function() New Quote.QuoteBill(myLogin, mycls, objcnn))
         AddEntry("生产定单", Function() New Manufacture.ManufactureOrderBill(myLogin, mycls, objcnn))
         AddEntry("产品", Function() New Product.ProductManager(myLogin, New Product.ProductSet(mycls, objcnn), mycls, objcnn))

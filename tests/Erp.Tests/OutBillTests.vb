@@ -47,6 +47,9 @@ Public Class OutBillTests
     Friend Shared Function Fill(ByVal f As OutItem.OutBill, ByVal ParamArray lines() As String) As String
         f.mskClientNo.Text = Client1
         Raise(f.mskClientNo, "OnLostFocus")
+        f.cmbOutSortNo.SelectedValue = "OB"
+        f.cmbReceivableNo.SelectedValue = "OB"
+        f.cmbEmployeeNo.SelectedValue = "admin"
         Raise(f.mskNO, "OnDoubleClick")
         For i As Integer = 0 To lines.Length - 1 Step 3
             f.ToolAddRow.PerformClick()
