@@ -1,54 +1,19 @@
 Imports System.Data.SqlClient
 Namespace DataBaseOp
 ''' <summary>
-''' One month's 扣除 of an employee. Save replaces the record of that month.
+''' One month's 扣除 of an employee (f_DeductionList).
 ''' </summary>
 Public Class DeductionList
+    Inherits MonthList
 
-#Region "成员变量定义"
-    Dim myCls As Meclass.MeClass
-    Dim cnn As SqlConnection
-    Dim myLogin As Meclass.Share.Login
-    Dim objAdp As New SqlDataAdapter
-#End Region
-
-    Public DatePay As Date
     Public DeductionNo As String
-    Public EmployeeNo As String
-    Public Pay As Double
 
     Sub New(ByVal LoginInformation As Meclass.Share.Login, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
-        myLogin = LoginInformation
-        myCls = meClassObj
-        cnn = c
+        MyBase.New(LoginInformation, meClassObj, c, "f_DeductionList", "DeductionNo", "扣除")
     End Sub
 
-    ' 保存员工当月的扣除记录
     Public Function Save() As Boolean
-        Dim bolRet As Boolean
-        Try
-            If cnn.State = ConnectionState.Closed Then
-                cnn.ConnectionString = myCls.SqlCnnTxt
-                cnn.Open()
-            End If
-            objAdp.DeleteCommand = New SqlCommand("delete from f_DeductionList where EmployeeNo=@EmployeeNo and DeductionNo=@DeductionNo and dbo.DateToStringYYYYMM(Date)=dbo.DateToStringYYYYMM(@Date)", cnn)
-            objAdp.DeleteCommand.Parameters.AddWithValue("@EmployeeNo", EmployeeNo.Trim)
-            objAdp.DeleteCommand.Parameters.AddWithValue("@DeductionNo", DeductionNo.Trim)
-            objAdp.DeleteCommand.Parameters.AddWithValue("@Date", DatePay)
-            objAdp.DeleteCommand.ExecuteNonQuery()
-            objAdp.InsertCommand = New SqlCommand("insert into f_DeductionList (Date,EmployeeNo,DeductionNo,Pay,RowGuid) values (@Date,@EmployeeNo,@DeductionNo,@Pay,newid())", cnn)
-            objAdp.InsertCommand.Parameters.AddWithValue("@Date", DatePay)
-            objAdp.InsertCommand.Parameters.AddWithValue("@EmployeeNo", EmployeeNo.Trim)
-            objAdp.InsertCommand.Parameters.AddWithValue("@DeductionNo", DeductionNo.Trim)
-            objAdp.InsertCommand.Parameters.AddWithValue("@Pay", Pay)
-            bolRet = objAdp.InsertCommand.ExecuteNonQuery >= 1
-            If bolRet Then myCls.WriteSqlLog(myLogin.UserName, Now, "保存员工[" & EmployeeNo.Trim & "]" & DatePay.ToString("yyyy-MM") & "的扣除[" & DeductionNo.Trim & "]。")
-        Catch ex As Exception
-            MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
-            myCls.ErrWriteToFile(ex.Message, ex.StackTrace)
-            bolRet = False
-        End Try
-        Return bolRet
+        Return SaveItem(DeductionNo)
     End Function
 End Class
 End Namespace
