@@ -346,7 +346,7 @@ Partial Public Class QuoteBill
                         End If
                     End If
 DoDelRows:
-                    Me.dtgView.Rows.Remove(Row)
+                    CType(Row.DataBoundItem, DataRowView).Delete()   '从绑定的Items表中删除，表格随之移去此行
                 End If
 NextLoop:
             Next
@@ -494,6 +494,7 @@ NextLoop:
             objadp.SelectCommand = New SqlCommand(MsSql, objcnn)
             objadp.SelectCommand.Parameters.AddWithValue("@BillNo", BillNo.Trim)
             If objds.Tables("Items") Is Nothing = False Then
+                Me.dtgView.EndEdit()      '正在编辑的单元格先结束编辑，否则清空表格时它还指向已删除的行
                 objds.Tables("Items").Clear()
             End If
             objadp.Fill(objds, "Items")
@@ -501,6 +502,9 @@ NextLoop:
             With objds.Tables("Items")
                 If Not .Columns.Contains("合计金额") Then
                     .Columns.Add("合计金额", GetType(Double), "[数量]*[单价]").SetOrdinal(.Columns("备注").Ordinal)
+                    '新行的数量、单价为0：表格不能把空白单元格存为数字
+                    .Columns("数量").DefaultValue = 0
+                    .Columns("单价").DefaultValue = 0
                 End If
                 AddColLeather()
                 For Each Row As DataRow In .Rows
@@ -540,6 +544,7 @@ NextLoop:
                     ' The form is cleared only after DeleteBill reports success, so a failed
                     ' delete leaves the bill on screen.
                     If Me.objds.Tables("Items") Is Nothing = False Then
+                        Me.dtgView.EndEdit()      '正在编辑的单元格先结束编辑，否则清空表格时它还指向已删除的行
                         Me.objds.Tables("Items").Clear()
                         Me.mskNO.Text = String.Empty
                         ' Emptying the number means a later save or refresh does not target the

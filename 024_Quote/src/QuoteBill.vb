@@ -181,8 +181,9 @@ Partial Public Class QuoteBill
     Private Function SumTotal() As Double
         Dim temp As Double = 0.0
         Try
-            ' This commits the pending row states of Items before the grid is read.
-            Me.objds.Tables("Items").AcceptChanges()
+            ' This commits the pending row states of Items before the grid is read, except while a
+            ' cell edit is being committed: resetting the rows then pulls them from under the grid.
+            If Not Me.dtgView.IsCurrentCellInEditMode Then Me.objds.Tables("Items").AcceptChanges()
             For Each r As DataGridViewRow In Me.dtgView.Rows
                 ' Only DBNull totals are skipped. Other values are converted to Double, and one
                 ' that cannot be converted throws, so the whole total becomes 0.
@@ -221,17 +222,18 @@ Partial Public Class QuoteBill
     Private Sub DeleteRows()
         Try
             Dim ir As DataGridViewRow
+            Me.dtgView.EndEdit()      '先结束单元格的编辑，行删除后表格不再把编辑中的值写回
             If Me.dtgView.SelectedRows.Count > 0 Then
                 ' The second button, No, is the default, so pressing Enter does not delete.
                 If MessageBox.Show("确定要删除选择的［" & Me.dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
                     ' Selected rows take precedence over the current cell.
                     For Each ir In Me.dtgView.SelectedRows
-                        Me.dtgView.Rows.Remove(ir)
+                        CType(ir.DataBoundItem, DataRowView).Delete()   '从绑定的Items表中删除，表格随之移去此行
                     Next ir
                 End If
             ElseIf Me.dtgView.CurrentCell IsNot Nothing Then
                 If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
-                    Me.dtgView.Rows.Remove(Me.dtgView.Rows(Me.dtgView.CurrentCell.RowIndex))
+                    CType(Me.dtgView.Rows(Me.dtgView.CurrentCell.RowIndex).DataBoundItem, DataRowView).Delete()
                 End If
             Else
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")
@@ -293,7 +295,7 @@ Partial Public Class QuoteBill
         End Try
     End Sub
     '通过检索编号选择产品输出填充行
-    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByRef e As DataGridViewCell)
+    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByVal e As DataGridViewCell)
         Try
             If ProductInformation.ProductNo IsNot Nothing Then
                 ' A blank or whitespace-only number means nothing was chosen, so the row is left
@@ -350,11 +352,16 @@ Partial Public Class QuoteBill
     End Sub
     Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
         ' Every validated cell rechecks its whole row. The total is recalculated only after
-        ' quantity or price edits.
-        IsRowError(dtgView.Rows(e.RowIndex))
-        If Me.dtgView.Columns(e.ColumnIndex).Name = "数量" OrElse Me.dtgView.Columns(e.ColumnIndex).Name = "单价" Then
-            SumJe()
-        End If
+        ' quantity or price edits. Both wait until the grid has stored the edited value, which
+        ' Mono's grid does only after raising this event.
+        Dim RowIndex As Integer = e.RowIndex, ColumnIndex As Integer = e.ColumnIndex
+        Me.BeginInvoke(New MethodInvoker(Sub()
+                                             If RowIndex >= Me.dtgView.Rows.Count Then Exit Sub
+                                             IsRowError(dtgView.Rows(RowIndex))
+                                             If Me.dtgView.Columns(ColumnIndex).Name = "数量" OrElse Me.dtgView.Columns(ColumnIndex).Name = "单价" Then
+                                                 SumJe()
+                                             End If
+                                         End Sub))
     End Sub
     Private Function IsRowError(ByVal r As DataGridViewRow) As Boolean
         Dim result As Boolean = False '检测到错误就为True
