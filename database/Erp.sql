@@ -203,6 +203,14 @@ INSERT INTO b_users (UserNo, UserName, Password, BmNo) VALUES ('admin', 'admin',
 GO
 INSERT INTO b_MoneySort (No, MoneySortName, Sign, ExchangeRate, IsCurrent) VALUES ('01', N'人民币', N'￥', 1, 1)
 GO
+INSERT INTO b_Employee (No, Name, BmNo) VALUES ('admin', N'admin', '01')
+GO
+INSERT INTO b_PayableSet (No, PayableName) VALUES ('01', N'现金')
+GO
+INSERT INTO b_ReceivableSet (No, ReceivableName) VALUES ('01', N'现金')
+GO
+INSERT INTO b_OutSort (OutSortNo, OutSortName) VALUES ('01', N'销售出库')
+GO
 INSERT INTO b_dw (dwNO, dwName) VALUES ('01', N'个'), ('02', N'件'), ('03', N'箱'), ('04', N'千克'), ('05', N'米')
 GO
 INSERT INTO b_longset (name, long) VALUES ('InNo', 10), ('OutNo', 10), ('BjNo', 10), ('ManufactureOrderNo', 10), ('ClassNo1', 2), ('ClassNo2', 2), ('ClassNo3', 2)

@@ -525,6 +525,7 @@ Partial Public Class InBill
             ' stays on screen.
             If Share.DeleteInBill(myLogin, CurrentDisplayBillNo, True, True, objcnn) Then
                 If objds.Tables("Items") IsNot Nothing Then
+                    dtgView.CurrentCell = Nothing      '先结束表格中的编辑，再清空条目。
                     objds.Tables("Items").Clear()
                     mskNO.Text = String.Empty
                     ' An empty number makes this handler exit early on the next click.

@@ -238,6 +238,7 @@ Partial Public Class InBill
             objadp.SelectCommand = New SqlClient.SqlCommand(str, objcnn)
             objadp.SelectCommand.Parameters.AddWithValue("@InNo", InNo.Trim)
             If objds.Tables("Items") IsNot Nothing Then
+                dtgView.CurrentCell = Nothing      '先结束表格中的编辑，再清空条目。
                 objds.Tables("Items").Clear()
             End If
             objadp.Fill(objds, "Items")

@@ -182,8 +182,9 @@ Partial Public Class InBill
         Try
             ' AcceptChanges marks every row of Items as Unchanged and drops rows already marked
             ' Deleted. Saving here goes through explicit commands per grid row, not through row
-            ' states.
-            objds.Tables("Items").AcceptChanges()
+            ' states. Not while a cell edit is open: resetting the rows then pulls them from under
+            ' the grid.
+            If Not dtgView.IsCurrentCellInEditMode Then objds.Tables("Items").AcceptChanges()
             Dim sum As Double = 0
             Dim r As DataGridViewRow
             For Each r In dtgView.Rows
@@ -299,7 +300,7 @@ Partial Public Class InBill
 
     ''' <summary>把产品信息填充到单元格。</summary>
     ''' <remarks></remarks>
-    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByRef e As DataGridViewCell)
+    Private Sub FillCells(ByVal ProductInformation As Product.ProductSet, ByVal e As DataGridViewCell)
 
         Try
             If ProductInformation.ProductNo IsNot Nothing Then
@@ -375,6 +376,10 @@ Partial Public Class InBill
     End Sub
 
     Private Sub dtgView_CellValidated(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles dtgView.CellValidated
+        ' Run once the grid has stored the edited value, which Mono's grid does only after raising
+        ' this event.
+        Me.BeginInvoke(New MethodInvoker(Sub()
+        If e.RowIndex >= dtgView.Rows.Count Then Exit Sub
 
         ' The Boolean result is not used here. The call only refreshes the error text on each cell
         ' of the row.
@@ -386,6 +391,7 @@ Partial Public Class InBill
         End If
 
         RedSet()
+                                         End Sub))
 
     End Sub
 
