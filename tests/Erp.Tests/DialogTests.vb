@@ -17,7 +17,7 @@ Public Class DialogTests
 
     <Fact>
     Public Sub GotoCancelledKeepsTheBillAsEdited()
-        Dim no As String = "01" & Unique("")
+        Dim no As String = "01" & Unique("").Substring(2)
         Sql("insert into c_InBill (No,BmNo,EmployeeNo,UserNo,Date,Note,InSortNo,PayableNo,MoneySortNo,ExchangeRate) values (@p0,'01','admin','admin',@p1,N'原备注','01','01','01',1)", no, Date.Today)
         Dim fm As InItem.InBill = OpenInBill(no)
         Assert.Equal("原备注", fm.txtNote.Text.Trim)

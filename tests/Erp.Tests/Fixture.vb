@@ -58,6 +58,17 @@ Public Module Env
         Return dt
     End Function
 
+    ''' <summary>A new user of department bm (made if missing) holding only the given rights.</summary>
+    Public Function User(ByVal bm As String, ByVal ParamArray rights() As String) As Meclass.Share.Login
+        If Sql("select BmNo from b_bm where BmNo=@p0", bm).Rows.Count = 0 Then Sql("insert into b_bm (BmNo,BmName) values (@p0,@p0)", bm)
+        Dim no As String = Unique("u")
+        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x',@p1)", no, bm)
+        For Each r As String In rights
+            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
+        Next
+        Return New Meclass.Share.Login(no, Mc, Cnn)
+    End Function
+
     ''' <summary>
     ''' A new number for a row the test makes: ten digits led by "00", so it sorts below every
     ''' bill number a form gives department 01 and leaves the forms' numbering as it is. The prefix
@@ -132,6 +143,19 @@ Public MustInherit Class ErpTest
         Next
         Return f.Text
     End Function
+
+    ''' <summary>Raises a control's event as the control itself does (OnLostFocus, OnDoubleClick …).</summary>
+    Public Shared Sub Raise(ByVal c As Object, ByVal method As String, Optional ByVal e As EventArgs = Nothing)
+        c.GetType.GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {If(e Is Nothing, GetType(EventArgs), e.GetType)}, Nothing).Invoke(c, New Object() {If(e, EventArgs.Empty)})
+    End Sub
+
+    ''' <summary>Types text into a cell and leaves it, so the cell is validated.</summary>
+    Public Shared Sub TypeCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As String, ByVal text As String)
+        g.CurrentCell = g.Rows(row).Cells(col)
+        g.BeginEdit(True)
+        g.EditingControl.Text = text
+        g.CurrentCell = g.Rows(row).Cells(If(col = "备注", "产品编号", "备注"))
+    End Sub
 
     ''' <summary>Lets the forms handle their queued events.</summary>
     Public Shared Sub Pump()

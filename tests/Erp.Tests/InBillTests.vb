@@ -24,10 +24,6 @@ Public Class InBillTests
         Return fm
     End Function
 
-    ''' <summary>Raises a control's event as the control itself does (OnLostFocus, OnDoubleClick …).</summary>
-    Private Shared Sub Raise(ByVal c As Control, ByVal method As String)
-        GetType(Control).GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {EventArgs.Empty})
-    End Sub
 
     ''' <summary>Types text into a cell and clicks the row's 备注 cell.</summary>
     Private Shared Sub TypeCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As String, ByVal text As String)

@@ -6,15 +6,6 @@
 Public Class LibraryTests
     Inherits ErpTest
 
-    ''' <summary>A user of department bm holding only the given rights.</summary>
-    Private Shared Function User(ByVal bm As String, ByVal ParamArray rights() As String) As Meclass.Share.Login
-        Dim no As String = Unique("u")
-        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x',@p1)", no, bm)
-        For Each r As String In rights
-            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
-        Next
-        Return New Meclass.Share.Login(no, Mc, Cnn)
-    End Function
 
     Private Shared Function Department() As String
         Dim bm As String = Unique("D")

@@ -13,15 +13,6 @@ Public Class ManufactureShareTests
         Sql("insert into b_bm (BmNo,BmName) values (@p0,@p0)", Bm)
     End Sub
 
-    ''' <summary>A user of department bm holding only the rights given.</summary>
-    Private Function User(ByVal bm As String, ByVal ParamArray rights() As String) As Meclass.Share.Login
-        Dim no As String = Unique("u")
-        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x',@p1)", no, bm)
-        For Each r As String In rights
-            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
-        Next
-        Return New Meclass.Share.Login(no, Mc, Cnn)
-    End Function
 
     Private Function Order(ByVal userNo As String, ByVal bm As String, Optional ByVal d As String = "2030-01-10") As String
         Dim no As String = Unique("MO")

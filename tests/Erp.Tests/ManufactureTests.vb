@@ -20,10 +20,6 @@ Public Class ManufactureTests
         Sql("insert into b_ReceivableSet (No,ReceivableName) values (@p0,N'现金')", Recv)
     End Sub
 
-    ''' <summary>Calls a control's protected On… method, as the user's action would.</summary>
-    Private Shared Sub Raise(ByVal c As Object, ByVal method As String, Optional ByVal e As EventArgs = Nothing)
-        c.GetType.GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {If(e Is Nothing, GetType(EventArgs), e.GetType)}, Nothing).Invoke(c, New Object() {If(e, EventArgs.Empty)})
-    End Sub
 
     Private Function Open(Optional ByVal billNo As String = Nothing) As ManufactureOrderBill
         Dim fm As ManufactureOrderBill = If(billNo Is Nothing, New ManufactureOrderBill(Admin, Mc, Cnn), New ManufactureOrderBill(Admin, billNo, Mc, Cnn))

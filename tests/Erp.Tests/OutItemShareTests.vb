@@ -4,13 +4,7 @@ Public Class OutItemShareTests
 
     ''' <summary>A user of department 02 holding only the given rights.</summary>
     Private Function User(ByVal ParamArray rights() As String) As Meclass.Share.Login
-        If Sql("select BmNo from b_bm where BmNo='02'").Rows.Count = 0 Then Sql("insert into b_bm (BmNo,BmName) values ('02','分部')")
-        Dim no As String = Unique("U")
-        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x','02')", no)
-        For Each r As String In rights
-            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
-        Next
-        Return New Meclass.Share.Login(no, Mc, Cnn)
+        Return Env.User("02", rights)
     End Function
 
     ''' <summary>An unaudited bill of today with one unit of P1.</summary>

@@ -91,15 +91,6 @@ Public Class QuoteBillTests
         Return Sql("select ProductNo,Number,UnitPrice,Note from c_QuoteItems where QuoteBillNo=@p0 order by ProductNo", no)
     End Function
 
-    ''' <summary>A user of department bm holding only the rights given.</summary>
-    Private Shared Function User(ByVal bm As String, ByVal ParamArray rights() As String) As Meclass.Share.Login
-        Dim no As String = Unique("qu")
-        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x',@p1)", no, bm)
-        For Each r As String In rights
-            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
-        Next
-        Return New Meclass.Share.Login(no, Mc, Cnn)
-    End Function
 
     <Fact>
     Public Sub NewQuoteWithRowsAndClientIsSavedThenEditedAndSavedAgain()

@@ -7,12 +7,7 @@ Public Class ShareLibraryTests
 
     ''' <summary>A user of department 01 holding only the given rights.</summary>
     Public Shared Function UserWith(ByVal ParamArray rights() As String) As Meclass.Share.Login
-        Dim no As String = Unique("u")
-        Sql("insert into b_users (UserNo,UserName,Password,BmNo) values (@p0,@p0,'x','01')", no)
-        For Each r As String In rights
-            Sql("insert into b_UserImpower (UserNo,ImpowerName) values (@p0,@p1)", no, r)
-        Next
-        Return New Meclass.Share.Login(no, Mc, Cnn)
+        Return Env.User("01", rights)
     End Function
 
     Private Function NewBill(ByVal table As String, ByVal bmColumn As String, ByVal bm As String, ByVal user As String, ByVal day As Date) As String

@@ -20,18 +20,7 @@ Public Class ShopSaleTests
         Sql("insert into c_InItems (InBillNo,ProductNo,Number,UnitPrice) values (@p0,@p1,100,1),(@p0,@p2,100,1)", inNo, P1, P2)
     End Sub
 
-    ''' <summary>Raises a control's event as the control itself does (OnLostFocus, OnDoubleClick …).</summary>
-    Private Shared Sub Raise(ByVal c As Object, ByVal method As String, Optional ByVal e As EventArgs = Nothing)
-        c.GetType.GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(c, New Object() {If(e, EventArgs.Empty)})
-    End Sub
 
-    ''' <summary>Types text into a cell and leaves it, so the cell is validated.</summary>
-    Private Shared Sub TypeCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As String, ByVal text As String)
-        g.CurrentCell = g.Rows(row).Cells(col)
-        g.BeginEdit(True)
-        g.EditingControl.Text = text
-        g.CurrentCell = g.Rows(row).Cells(If(col = "备注", "产品编号", "备注"))
-    End Sub
 
     Private Shared Function Open() As ShopSale.ShopSale
         Data()
