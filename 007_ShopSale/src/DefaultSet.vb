@@ -58,8 +58,8 @@ Public Class DefaultSet
     Private Sub DefaultSet_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Try
             If objcnn.State = ConnectionState.Closed Then objcnn.ConnectionString = mycls.SqlCnnTxt : objcnn.Open()
-            SetCmb(cmbOutSortNo, "select OutSortNo,OutSortName from b_OutSort order by OutSortNo", "OutSortNo", "OutSortName")
-            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
+            Meclass.Share.Data.SetCmb(cmbOutSortNo, "select OutSortNo,OutSortName from b_OutSort order by OutSortNo", "OutSortNo", "OutSortName", mycls)
+            Meclass.Share.Data.SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName", mycls)
             Dim SetValue As String = ReadSet(MyLogin)
             mskClientNo.Text = ConifgManager.GetStringValue("ClientNo", SetValue).Trim
             mskClientNo_LostFocus(mskClientNo, EventArgs.Empty)
@@ -69,20 +69,6 @@ Public Class DefaultSet
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
-    End Sub
-
-    ''' <summary>Fills cmb with a blank first entry, for no default.</summary>
-    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal CmdTxt As String, ByVal ValueMember As String, ByVal DisplayMember As String)
-        Dim tb As New DataTable
-        Dim adp As New SqlDataAdapter(CmdTxt, objcnn)
-        adp.Fill(tb)
-        Dim r As DataRow = tb.NewRow
-        r(ValueMember) = String.Empty
-        r(DisplayMember) = String.Empty
-        tb.Rows.InsertAt(r, 0)
-        cmb.DisplayMember = DisplayMember
-        cmb.ValueMember = ValueMember
-        cmb.DataSource = tb
     End Sub
 
     ''' <summary>True when the client number is blank or names a client; shows its name.</summary>

@@ -27,14 +27,14 @@ Partial Public Class ShopSale
             If isLeather Then LeatherClass = New PropertyLeather(MyLogin, mycls, objcnn)
 
             ' The department comes first: the number check and the employee lists read it.
-            SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            Meclass.Share.Data.SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName", mycls)
             cmbBmNo.SelectedValue = MyLogin.BmNo
             ' Joined here, not with Handles: Mono raises TextChanged when InitializeComponent sets
             ' the mask, before there is a department to check the number against.
             AddHandler mskNO.TextChanged, AddressOf mskNO_TextChanged
-            SetCmb(cmbOutSortNo, "select OutSortNo,OutSortName from b_OutSort order by OutSortNo", "OutSortNo", "OutSortName")
-            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
-            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            Meclass.Share.Data.SetCmb(cmbOutSortNo, "select OutSortNo,OutSortName from b_OutSort order by OutSortNo", "OutSortNo", "OutSortName", mycls)
+            Meclass.Share.Data.SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName", mycls)
+            Meclass.Share.Data.SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName", mycls)
             ' The base currency is read before the currency combo fires its change handler.
             CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
             SetcmbMoneySortNo()
@@ -66,22 +66,9 @@ Partial Public Class ShopSale
         End Try
     End Sub
 
-    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal CmdTxt As String, ByVal ValueMember As String, ByVal DisplayMember As String)
-        Dim tb As New DataTable
-        objadp.SelectCommand = New SqlCommand(CmdTxt, objcnn)
-        objadp.Fill(tb)
-        ' The members are set before the source, so SelectedValue is the code in every change event.
-        cmb.DisplayMember = DisplayMember
-        cmb.ValueMember = ValueMember
-        cmb.DataSource = tb
-    End Sub
-
     Private Sub SetcmbMoneySortNo()
         Try
-            Dim OldNo As Object = cmbMoneySortNo.SelectedValue
-            SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
-            If OldNo IsNot Nothing Then cmbMoneySortNo.SelectedValue = OldNo
-            If OldNo Is Nothing OrElse cmbMoneySortNo.SelectedValue Is Nothing Then cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
+            Meclass.Share.MoneySort.SetCmbMoneySortNo(cmbMoneySortNo, CurrentMoneySortNo, mycls)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)

@@ -268,32 +268,14 @@ Partial Public Class InBill
         End Try
     End Sub
 
-    ''' <summary>填充下拉框，保留原来选择的值。</summary>
-    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal sql As String, ByVal ValueMember As String, ByVal DisplayMember As String)
-        Dim OldValue As Object = cmb.SelectedValue
-        Dim dt As New DataTable
-        objadp.SelectCommand = New SqlClient.SqlCommand(sql, objcnn)
-        objadp.Fill(dt)
-        cmb.DisplayMember = DisplayMember
-        cmb.ValueMember = ValueMember
-        cmb.DataSource = dt
-        If OldValue IsNot Nothing Then
-            cmb.SelectedValue = OldValue
-        End If
-    End Sub
-
     ''' <summary>填充入库类别。</summary>
     Private Sub SetcmbInSortNo()
-        SetCmb(cmbInSortNo, "select InSortNo,InSortName from b_InSort order by InSortNo", "InSortNo", "InSortName")
+        Meclass.Share.Data.SetCmb(cmbInSortNo, "select InSortNo,InSortName from b_InSort order by InSortNo", "InSortNo", "InSortName", mycls)
     End Sub
 
     ''' <summary>填充币别，没有选择时为基本币别。</summary>
     Private Sub SetcmbMoneySortNo()
-        Dim OldValue As Object = cmbMoneySortNo.SelectedValue
-        SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
-        If OldValue Is Nothing OrElse cmbMoneySortNo.SelectedIndex < 0 Then
-            cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
-        End If
+        Meclass.Share.MoneySort.SetCmbMoneySortNo(cmbMoneySortNo, CurrentMoneySortNo, mycls)
     End Sub
 
 End Class

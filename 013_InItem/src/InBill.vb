@@ -65,11 +65,11 @@ Partial Public Class InBill
             If isLeather Then LeatherClass = New PropertyLeather(myLogin, mycls, objcnn)
 
             '部门先于单号、收货人和操作员，缺省为当前用户的部门。
-            SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            Meclass.Share.Data.SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName", mycls)
             cmbBmNo.SelectedValue = myLogin.BmNo.Trim
             SetcmbInSortNo()
-            SetCmb(cmbPayableNo, "select No,PayableName from b_PayableSet order by No", "No", "PayableName")
-            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            Meclass.Share.Data.SetCmb(cmbPayableNo, "select No,PayableName from b_PayableSet order by No", "No", "PayableName", mycls)
+            Meclass.Share.Data.SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName", mycls)
             '基本币别要先于币别列表，cmbMoneySortNo_SelectedIndexChanged要用到它。
             CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
             SetcmbMoneySortNo()

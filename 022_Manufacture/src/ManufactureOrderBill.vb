@@ -49,12 +49,12 @@ Partial Public Class ManufactureOrderBill
             If isLeather Then LeatherClass = New leather.PropertyLeather(myLogin, mycls, objcnn)
 
             ' The department comes first: the number check and the employee and user lists read it.
-            SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            Meclass.Share.Data.SetCmb(cmbBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName", mycls)
             cmbBmNo.SelectedValue = myLogin.BmNo.Trim
             cmbUserNo.SelectedValue = myLogin.UserNo.Trim
-            SetCmb(cmbManufactureSortNo, "select ManufactureSortNo,SortName from b_ManufactureOrderSort order by ManufactureSortNo", "ManufactureSortNo", "SortName")
-            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
-            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            Meclass.Share.Data.SetCmb(cmbManufactureSortNo, "select ManufactureSortNo,SortName from b_ManufactureOrderSort order by ManufactureSortNo", "ManufactureSortNo", "SortName", mycls)
+            Meclass.Share.Data.SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName", mycls)
+            Meclass.Share.Data.SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName", mycls)
             ' The base currency is read before the currency combo fires its change handler.
             CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
             SetcmbMoneySortNo()
@@ -76,22 +76,9 @@ Partial Public Class ManufactureOrderBill
         End Try
     End Sub
 
-    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal CmdTxt As String, ByVal ValueMember As String, ByVal DisplayMember As String)
-        Dim tb As New DataTable
-        objadp.SelectCommand = New SqlClient.SqlCommand(CmdTxt, objcnn)
-        objadp.Fill(tb)
-        ' The members are set before the source, so SelectedValue is the code in every change event.
-        cmb.DisplayMember = DisplayMember
-        cmb.ValueMember = ValueMember
-        cmb.DataSource = tb
-    End Sub
-
     Private Sub SetcmbMoneySortNo()
         Try
-            Dim OldNo As Object = cmbMoneySortNo.SelectedValue
-            SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
-            If OldNo IsNot Nothing Then cmbMoneySortNo.SelectedValue = OldNo
-            If OldNo Is Nothing OrElse cmbMoneySortNo.SelectedValue Is Nothing Then cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
+            Meclass.Share.MoneySort.SetCmbMoneySortNo(cmbMoneySortNo, CurrentMoneySortNo, mycls)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)

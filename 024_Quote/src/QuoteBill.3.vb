@@ -272,26 +272,9 @@ Partial Public Class QuoteBill
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
-    ''' <summary>填充下拉框，保留原来选择的值。</summary>
-    Private Sub SetCmb(ByVal cmb As ComboBox, ByVal sql As String, ByVal ValueMember As String, ByVal DisplayMember As String)
-        Dim OldValue As Object = cmb.SelectedValue
-        Dim dt As New DataTable
-        objadp.SelectCommand = New SqlCommand(sql, objcnn)
-        objadp.Fill(dt)
-        cmb.DisplayMember = DisplayMember
-        cmb.ValueMember = ValueMember
-        cmb.DataSource = dt
-        If OldValue IsNot Nothing Then
-            cmb.SelectedValue = OldValue
-        End If
-    End Sub
     ''' <summary>填充币别，没有选择时为基本币别。</summary>
     Private Sub SetcmbMoneySortNo()
-        Dim OldValue As Object = cmbMoneySortNo.SelectedValue
-        SetCmb(cmbMoneySortNo, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName")
-        If OldValue Is Nothing OrElse cmbMoneySortNo.SelectedIndex < 0 Then
-            cmbMoneySortNo.SelectedValue = CurrentMoneySortNo
-        End If
+        Meclass.Share.MoneySort.SetCmbMoneySortNo(cmbMoneySortNo, CurrentMoneySortNo, mycls)
     End Sub
 #End Region
 #Region "报价类型设置"
@@ -307,7 +290,7 @@ Partial Public Class QuoteBill
     End Sub
     ''' <summary>填充报价类型。</summary>
     Private Sub SetcmbBjSortNo()
-        SetCmb(cmbBjSortNo, "select SortNo,SortName from b_Bjsort order by SortNo", "SortNo", "SortName")
+        Meclass.Share.Data.SetCmb(cmbBjSortNo, "select SortNo,SortName from b_Bjsort order by SortNo", "SortNo", "SortName", mycls)
     End Sub
 #End Region
 #Region "预计成交时间 提醒"

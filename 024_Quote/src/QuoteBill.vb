@@ -50,11 +50,11 @@ Partial Public Class QuoteBill
             If isLeather Then LeatherClass = New leather.PropertyLeather(myLogin, mycls, objcnn)
 
             '报价部门先于单号、报价人和操作员，缺省为当前用户的部门。
-            SetCmb(cmbQuoteBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName")
+            Meclass.Share.Data.SetCmb(cmbQuoteBmNo, "select BmNo,BmName from b_bm order by BmNo", "BmNo", "BmName", mycls)
             cmbQuoteBmNo.SelectedValue = myLogin.BmNo.Trim
             SetcmbBjSortNo()
-            SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName")
-            SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName")
+            Meclass.Share.Data.SetCmb(cmbReceivableNo, "select No,ReceivableName from b_ReceivableSet order by No", "No", "ReceivableName", mycls)
+            Meclass.Share.Data.SetCmb(cmbAuditingUserNo, "select UserNo,UserName from b_users order by UserNo", "UserNo", "UserName", mycls)
             '基本币别要先于币别列表，cmbMoneySortNo_SelectedIndexChanged要用到它。
             CurrentMoneySortNo = Meclass.Share.MoneySort.CurrentMoneySortNo(mycls, objcnn)
             SetcmbMoneySortNo()

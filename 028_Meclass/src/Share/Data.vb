@@ -1,25 +1,31 @@
 Namespace Share
     ''' <summary>Fills the employee and user combos of a department.</summary>
     Public Class Data
-        Private Shared Sub SetCmb(ByVal sql As String, ByVal cmb As ComboBox, ByVal table As DataTable, ByVal bmNo As String, ByRef mc As MeClass)
+        ''' <summary>
+        ''' Fills the combo from sql (values @BmNo = bmNo), value and display members set before the
+        ''' source; a value chosen before stays chosen while it is still listed.
+        ''' </summary>
+        Public Shared Sub SetCmb(ByVal cmb As ComboBox, ByVal sql As String, ByVal ValueMember As String, ByVal DisplayMember As String, ByRef mc As MeClass, Optional ByVal bmNo As String = Nothing, Optional ByVal table As DataTable = Nothing)
+            Dim OldValue As Object = cmb.SelectedValue
+            If table Is Nothing Then table = New DataTable
             Using cn As New SqlConnection(mc.SqlCnnTxt)
                 Dim adp As New SqlDataAdapter(sql, cn)
-                adp.SelectCommand.Parameters.AddWithValue("@BmNo", If(bmNo, "").Trim)
+                If bmNo IsNot Nothing Then adp.SelectCommand.Parameters.AddWithValue("@BmNo", bmNo.Trim)
                 table.Clear()
                 adp.Fill(table)
             End Using
-            cmb.DataSource = Nothing
-            cmb.DisplayMember = "Name"
-            cmb.ValueMember = "No"
+            cmb.DisplayMember = DisplayMember
+            cmb.ValueMember = ValueMember
             cmb.DataSource = table
+            If OldValue IsNot Nothing Then cmb.SelectedValue = OldValue
         End Sub
 
         Public Shared Sub SetCmbEmployeeNo(ByVal cmb As ComboBox, ByVal table As DataTable, ByVal bmNo As String, ByRef mc As MeClass, ByRef c As SqlConnection)
-            SetCmb("select No,Name from b_Employee where BmNo=@BmNo order by No", cmb, table, bmNo, mc)
+            SetCmb(cmb, "select No,Name from b_Employee where BmNo=@BmNo order by No", "No", "Name", mc, If(bmNo, ""), table)
         End Sub
 
         Public Shared Sub SetCmbUserNo(ByVal cmb As ComboBox, ByVal table As DataTable, ByVal bmNo As String, ByRef mc As MeClass, ByRef c As SqlConnection)
-            SetCmb("select UserNo as No,UserName as Name from b_users where BmNo=@BmNo order by UserNo", cmb, table, bmNo, mc)
+            SetCmb(cmb, "select UserNo as No,UserName as Name from b_users where BmNo=@BmNo order by UserNo", "No", "Name", mc, If(bmNo, ""), table)
         End Sub
     End Class
 

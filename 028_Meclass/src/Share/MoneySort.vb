@@ -17,6 +17,13 @@ Namespace Share
             Return GetValue("select No from b_MoneySort where IsCurrent=1", Nothing, mc)
         End Function
 
+        ''' <summary>Lists the currencies in the combo; the one chosen before stays, else the base currency.</summary>
+        Public Shared Sub SetCmbMoneySortNo(ByVal cmb As ComboBox, ByVal currentNo As String, ByRef mc As MeClass)
+            Dim OldNo As Object = cmb.SelectedValue
+            Data.SetCmb(cmb, "select No,MoneySortName from b_MoneySort order by No", "No", "MoneySortName", mc)
+            If OldNo Is Nothing OrElse cmb.SelectedIndex < 0 Then cmb.SelectedValue = currentNo
+        End Sub
+
         Public Shared Function GetMoneySortNameFromMoneySortNo(ByVal moneySortNo As String, ByRef mc As MeClass, ByRef c As SqlConnection) As String
             Return GetValue("select MoneySortName from b_MoneySort where No=@No", moneySortNo, mc)
         End Function
