@@ -34,21 +34,23 @@ Partial Public Class ShopSale
         '删除行
         Try
             If dtgView.SelectedRows.Count > 0 Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines(dtgView.SelectedRows)
                 ' Button2 (No) is the default, so pressing Enter does not delete rows.
                 If MessageBox.Show("确定要删除选择的［" & dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    For Each r As DataGridViewRow In dtgView.SelectedRows
-                        dtgView.Rows.Remove(r)
-                    Next
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             ElseIf dtgView.CurrentCell IsNot Nothing Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines({dtgView.CurrentRow})
                 ' With no rows selected, the row of the current cell is removed instead.
                 If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    dtgView.Rows.Remove(dtgView.Rows(dtgView.CurrentCell.RowIndex))
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             Else
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")
                 Exit Sub
             End If
+            SumJe()
+            txtRealSumPrice.Text = SumTotal().ToString("N2")
         Catch ex As Exception
             MsgBox("没有要删除的行。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
@@ -63,6 +65,8 @@ Partial Public Class ShopSale
                     ' showing the deleted bill.
                     If objds.Tables("Items") IsNot Nothing Then
                         objds.Tables("Items").Clear()
+                        SumJe()
+                        txtRealSumPrice.Text = SumTotal().ToString("N2")
                         mskNO.Text = String.Empty
                         ' Set to an empty string, not Nothing. Handlers that test only IsNot
                         ' Nothing still run after a delete and receive an empty number.
@@ -289,10 +293,10 @@ Partial Public Class ShopSale
                 If r.Cells("产品编号").Value.ToString.Trim = String.Empty AndAlso r.Cells("产品名称").Value.ToString.Trim = String.Empty Then
                     If r.Cells("数量").Value IsNot Nothing Then
                         If r.Cells("数量").Value.ToString.Trim = String.Empty OrElse r.Cells("数量").Value = 0 Then
-                            dtgView.Rows.Remove(r)
+                            Meclass.Share.Data.DeleteLines(dtgView, Meclass.Share.Data.BoundLines({r}))
                         End If
                     Else
-                        dtgView.Rows.Remove(r)
+                        Meclass.Share.Data.DeleteLines(dtgView, Meclass.Share.Data.BoundLines({r}))
                     End If
                 End If
                 i -= 1

@@ -373,7 +373,7 @@ Partial Public Class InBill
                 ' or zero. A row that has a quantity but no product stays.
                 If r.Cells("产品编号").Value.ToString.Trim = String.Empty AndAlso r.Cells("产品名称").Value.ToString.Trim = String.Empty Then      '真空行
                     If r.Cells("数量").Value Is Nothing OrElse r.Cells("数量").Value.ToString.Trim = String.Empty OrElse r.Cells("数量").Value = 0 Then     '如果数量有误，也删除。
-                        dtgView.Rows.Remove(r)
+                        Meclass.Share.Data.DeleteLines(dtgView, Meclass.Share.Data.BoundLines({r}))
                     End If
                 End If
             Next
@@ -527,6 +527,7 @@ Partial Public Class InBill
                 If objds.Tables("Items") IsNot Nothing Then
                     dtgView.CurrentCell = Nothing      '先结束表格中的编辑，再清空条目。
                     objds.Tables("Items").Clear()
+                    SumJe()
                     mskNO.Text = String.Empty
                     ' An empty number makes this handler exit early on the next click.
                     CurrentDisplayBillNo = String.Empty

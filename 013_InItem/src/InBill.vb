@@ -230,24 +230,23 @@ Partial Public Class InBill
 
     Private Sub DeleteRows()
         Try
-            Dim r As DataGridViewRow
             If dtgView.SelectedRows.Count > 0 Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines(dtgView.SelectedRows)
                 If MessageBox.Show("确定要删除选择的［" & dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
                     ' The confirmation applies to every selected row. Without a selection, only
                     ' the row holding the current cell is removed.
-                    For Each r In dtgView.SelectedRows
-                        dtgView.Rows.Remove(r)
-                    Next
-                    Exit Sub
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             ElseIf dtgView.CurrentCell IsNot Nothing Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines({dtgView.CurrentRow})
                 If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    dtgView.Rows.Remove(dtgView.Rows(dtgView.CurrentCell.RowIndex))
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             Else
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示窗口")
                 Exit Sub
             End If
+            SumJe()
         Catch ex As Exception
             MsgBox("没有要删除的行。原因请参考：" & ControlChars.Cr & ControlChars.Cr + ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)

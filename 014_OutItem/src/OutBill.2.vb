@@ -160,6 +160,8 @@ Partial Public Class OutBill
                 '成功
                 If objds.Tables("Items") IsNot Nothing Then
                     objds.Tables("Items").Clear()
+                    SumJe()
+                    txtRealSumPrice.Text = SumTotal().ToString("N2")
 
                     mskNO.Text = String.Empty
                     ' Set to an empty string, not Nothing. Checks that only test Is Nothing still

@@ -208,14 +208,14 @@ Partial Public Class OutBill
     Private Sub DeleteRows()
         Try
             If dtgView.SelectedRows.Count > 0 Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines(dtgView.SelectedRows)
                 If MessageBox.Show("确定要删除选择的［" & dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    For Each r As DataGridViewRow In dtgView.SelectedRows
-                        dtgView.Rows.Remove(r)
-                    Next
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             ElseIf dtgView.CurrentCell IsNot Nothing Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines({dtgView.CurrentRow})
                 If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    dtgView.Rows.Remove(dtgView.Rows(dtgView.CurrentCell.RowIndex))
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             Else
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")

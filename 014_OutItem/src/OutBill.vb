@@ -492,7 +492,7 @@ Partial Public Class OutBill
                     If dtgRow.Cells("数量").Value Is Nothing OrElse _
                      dtgRow.Cells("数量").Value.ToString.Trim = String.Empty OrElse _
                      dtgRow.Cells("数量").Value = 0 Then  '当为不完整行时，如果同时"未填写数量"，则删除此行；否则不能删此行。
-                        Me.dtgView.Rows.Remove(dtgRow)
+                        Meclass.Share.Data.DeleteLines(Me.dtgView, Meclass.Share.Data.BoundLines({dtgRow}))
                     End If
                 End If
             Next

@@ -337,7 +337,7 @@ Partial Public Class ManufactureOrderBill
                     dtgRow.Cells("数量").Value.ToString.Trim = String.Empty OrElse dtgRow.Cells("数量").Value = 0) Then
 
 
-                        CType(dtgRow.DataBoundItem, DataRowView).Delete()
+                        Meclass.Share.Data.DeleteLines(dtgView, Meclass.Share.Data.BoundLines({dtgRow}))
 
                     End If
 

@@ -330,16 +330,15 @@ Partial Public Class ManufactureOrderBill
             ' Enter does not delete. A line is deleted from the Items table, which takes its row off
             ' the grid (Mono's grid would drop only its own row and leave the line in the table).
             If dtgView.SelectedRows.Count > 0 Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines(dtgView.SelectedRows)
                 If MessageBox.Show("确定要删除选择的［" & dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                    Dim r As DataGridViewRow
-                    For Each r In dtgView.SelectedRows
-                        CType(r.DataBoundItem, DataRowView).Delete()
-                    Next
+                    Meclass.Share.Data.DeleteLines(dtgView, lines)
                 End If
             Else
                 If Not dtgView.CurrentCell Is Nothing Then
+                    Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines({dtgView.CurrentRow})
                     If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
-                        CType(dtgView.Rows(dtgView.CurrentCell.RowIndex).DataBoundItem, DataRowView).Delete()
+                        Meclass.Share.Data.DeleteLines(dtgView, lines)
 
                     End If
                 Else

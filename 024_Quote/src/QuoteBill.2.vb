@@ -346,7 +346,7 @@ Partial Public Class QuoteBill
                         End If
                     End If
 DoDelRows:
-                    CType(Row.DataBoundItem, DataRowView).Delete()   '从绑定的Items表中删除，表格随之移去此行
+                    Meclass.Share.Data.DeleteLines(Me.dtgView, Meclass.Share.Data.BoundLines({Row}))   '从绑定的Items表中删除，表格随之移去此行
                 End If
 NextLoop:
             Next
@@ -546,6 +546,7 @@ NextLoop:
                     If Me.objds.Tables("Items") Is Nothing = False Then
                         Me.dtgView.EndEdit()      '正在编辑的单元格先结束编辑，否则清空表格时它还指向已删除的行
                         Me.objds.Tables("Items").Clear()
+                        Me.SumJe()
                         Me.mskNO.Text = String.Empty
                         ' Emptying the number means a later save or refresh does not target the
                         ' deleted bill.

@@ -221,23 +221,22 @@ Partial Public Class QuoteBill
     End Sub
     Private Sub DeleteRows()
         Try
-            Dim ir As DataGridViewRow
-            Me.dtgView.EndEdit()      '先结束单元格的编辑，行删除后表格不再把编辑中的值写回
             If Me.dtgView.SelectedRows.Count > 0 Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines(Me.dtgView.SelectedRows)
                 ' The second button, No, is the default, so pressing Enter does not delete.
                 If MessageBox.Show("确定要删除选择的［" & Me.dtgView.SelectedRows.Count.ToString.Trim & "］行记录吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = Windows.Forms.DialogResult.Yes Then
                     ' Selected rows take precedence over the current cell.
-                    For Each ir In Me.dtgView.SelectedRows
-                        CType(ir.DataBoundItem, DataRowView).Delete()   '从绑定的Items表中删除，表格随之移去此行
-                    Next ir
+                    Meclass.Share.Data.DeleteLines(Me.dtgView, lines)   '从绑定的Items表中删除，表格随之移去此行
                 End If
             ElseIf Me.dtgView.CurrentCell IsNot Nothing Then
+                Dim lines As List(Of DataRow) = Meclass.Share.Data.BoundLines({Me.dtgView.CurrentRow})
                 If MessageBox.Show("确定要删除当前行吗？", "提示窗口", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) = System.Windows.Forms.DialogResult.Yes Then
-                    CType(Me.dtgView.Rows(Me.dtgView.CurrentCell.RowIndex).DataBoundItem, DataRowView).Delete()
+                    Meclass.Share.Data.DeleteLines(Me.dtgView, lines)
                 End If
             Else
                 MsgBox("没有要删除的行。", MsgBoxStyle.Exclamation, "提示窗口")
             End If
+            Me.SumJe()
         Catch ex As Exception
             MsgBox("没有要删除的行。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)

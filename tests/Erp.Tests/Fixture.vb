@@ -58,6 +58,11 @@ Public Module Env
         Return dt
     End Function
 
+    ''' <summary>The rows of a select, each as its values joined by "|".</summary>
+    Public Function Joined(ByVal text As String, ByVal ParamArray values() As Object) As String()
+        Return Sql(text, values).Rows.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)).ToArray
+    End Function
+
     ''' <summary>A new user of department bm (made if missing) holding only the given rights.</summary>
     Public Function User(ByVal bm As String, ByVal ParamArray rights() As String) As Meclass.Share.Login
         If Sql("select BmNo from b_bm where BmNo=@p0", bm).Rows.Count = 0 Then Sql("insert into b_bm (BmNo,BmName) values (@p0,@p0)", bm)
@@ -155,6 +160,23 @@ Public MustInherit Class ErpTest
         g.BeginEdit(True)
         g.EditingControl.Text = text
         g.CurrentCell = g.Rows(row).Cells(If(col = "备注", "产品编号", "备注"))
+    End Sub
+
+    ''' <summary>
+    ''' Clicks a grid cell with the mouse, as on the real window, and types text into it if given,
+    ''' staying in the cell; column -1 is the row's header.
+    ''' </summary>
+    Public Shared Sub ClickCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As Integer, Optional ByVal typed As String = Nothing)
+        Dim r As Rectangle = g.GetCellDisplayRectangle(col, row, False)
+        Dim e As New MouseEventArgs(MouseButtons.Left, 1, r.X + r.Width \ 2, r.Y + r.Height \ 2, 0)
+        g.Focus()
+        Raise(g, "OnMouseDown", e)
+        Raise(g, "OnMouseUp", e)
+        If typed IsNot Nothing Then
+            g.BeginEdit(True)
+            g.EditingControl.Text = typed
+        End If
+        Pump()
     End Sub
 
     ''' <summary>Lets the forms handle their queued events.</summary>

@@ -206,33 +206,44 @@ Public Class ManufactureTests
 
     <Fact>
     Public Sub DeleteRowsAsksAndUpdatesTheTotal()
+        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
+        ' (its quantity changed first).
         Dim fm As ManufactureOrderBill = Open()
-        fm.ToolAddRow.PerformClick()
-        fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 0, "产品编号", P1)
-        TypeCell(fm, 0, "数量", "2")
-        TypeCell(fm, 0, "单价", "3")
-        Assert.Equal("金额合计：6.00", fm.lbSum.Text)
-        fm.dtgView.CurrentCell = fm.dtgView.Rows(0).Cells("备注")
+        FillHeader(fm)
+        Dim no As String = fm.mskNO.Text.Trim
+        For i As Integer = 0 To 2
+            fm.ToolAddRow.PerformClick()
+            TypeCell(fm, i, "产品编号", {P1, P2, P1}(i))
+            TypeCell(fm, i, "数量", {"6", "1", "2"}(i))
+            TypeCell(fm, i, "单价", {"12", "8", "3"}(i))
+        Next
+        ClickCell(fm.dtgView, 1, -1)
         Answer(DialogResult.No)
         fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal(2, fm.dtgView.Rows.Count)
+        Assert.Equal(3, fm.dtgView.Rows.Count)
         Answer(DialogResult.Yes)
         fm.删除行ToolStripMenuItem1.PerformClick()
-        Assert.Equal(1, fm.dtgView.Rows.Count)
-        Assert.Equal("金额合计：0.00", fm.lbSum.Text)
-        ' Selected rows go before the current one; the line left is the one not selected.
-        fm.ToolAddRow.PerformClick()
-        fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 1, "产品编号", P2)
-        fm.dtgView.CurrentCell = fm.dtgView.Rows(1).Cells("备注")
-        fm.dtgView.Rows(0).Selected = True
-        fm.dtgView.Rows(2).Selected = True
+        Assert.Equal("确定要删除选择的［1］行记录吗？", Messages.Last)
+        Assert.Equal("金额合计：78.00", fm.lbSum.Text)
+        fm.ToolSave.PerformClick()
+        Assert.Equal("保存完成。", Messages.Last)
+        Dim lines As String = "select ProductNo,Number from d_ManufactureOrderItems where ManufactureOrderNO=@p0 order by Number"
+        Assert.Equal(New String() {P1 & "|2", P1 & "|6"}, Joined(lines, no))
+        ClickCell(fm.dtgView, 1, fm.dtgView.Columns("数量").Index, "9")
         Answer(DialogResult.Yes)
         fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("确定要删除选择的［2］行记录吗？", Messages.Last)
-        Assert.Equal(P2, fm.dtgView.Rows.Cast(Of DataGridViewRow).Single.Cells("产品编号").Value)
-        Assert.Equal(1, CType(fm.dtgView.DataSource, DataTable).Select().Length)
+        Assert.Equal("金额合计：72.00", fm.lbSum.Text)
+        fm.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New String() {P1 & "|6"}, Joined(lines, no))
+        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
+        fm.ToolAddRow.PerformClick()
+        fm.ToolAddRow.PerformClick()
+        TypeCell(fm, 2, "产品编号", P2)
+        TypeCell(fm, 2, "数量", "1")
+        fm.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New String() {P2 & "|1", P1 & "|6"}, Joined(lines, no))
     End Sub
 
     <Fact>

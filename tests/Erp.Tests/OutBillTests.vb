@@ -94,6 +94,37 @@ Public Class OutBillTests
     End Sub
 
     <Fact>
+    Public Sub DeletedLinesLeaveTheGridTheTotalAndTheSavedBill()
+        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
+        ' (its quantity changed first).
+        Dim f As OutItem.OutBill = Open()
+        Dim no As String = Fill(f, P1, "6", "12", P2, "1", "8", P1, "2", "3")
+        ClickCell(f.dtgView, 1, -1)
+        Answer(DialogResult.Yes)
+        f.删除行ToolStripMenuItem.PerformClick()
+        Assert.Equal(New String() {"本出库金额合计：78.00", "78.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
+        f.ToolSave.PerformClick()
+        Assert.Equal("保存完成。", Messages.Last)
+        Dim lines As String = "select ProductNo,Number from c_OutItems where OutBillNo=@p0 order by Number"
+        Assert.Equal(New String() {P1 & "|2", P1 & "|6"}, Joined(lines, no))
+        ClickCell(f.dtgView, 1, f.dtgView.Columns("数量").Index, "9")
+        Answer(DialogResult.Yes)
+        f.删除行ToolStripMenuItem.PerformClick()
+        Assert.Equal(New String() {"本出库金额合计：72.00", "72.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
+        f.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New String() {P1 & "|6"}, Joined(lines, no))
+        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
+        f.ToolAddRow.PerformClick()
+        f.ToolAddRow.PerformClick()
+        TypeCell(f.dtgView, 2, "产品编号", P2)
+        TypeCell(f.dtgView, 2, "数量", "1")
+        f.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New String() {P2 & "|1", P1 & "|6"}, Joined(lines, no))
+    End Sub
+
+    <Fact>
     Public Sub PickersAndTypedNumbersFillTheBill()
         Dim f As OutItem.OutBill = Open()
         f.txtClientName.Text = "旧"
@@ -308,6 +339,7 @@ Public Class OutBillTests
         f.废除当前单据ToolStripMenuItem.PerformClick()
         Assert.Null(Bill(no))
         Assert.Equal(0, Sql("select * from c_OutItems where OutBillNo=@p0", no).Rows.Count + Sql("select * from c_RedOutBillCostList where OutBillNo=@p0", no).Rows.Count)
+        Assert.Equal(New String() {"本出库金额合计：0.00", "0.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
         Assert.Equal(0, f.dtgView.Rows.Count)
         ' The next bill typed in the same form is a new one.
         Dim no2 As String = Saved(f)

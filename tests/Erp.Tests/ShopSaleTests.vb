@@ -257,6 +257,37 @@ Public Class ShopSaleTests
     End Sub
 
     <Fact>
+    Public Sub DeletedLinesLeaveTheGridTheTotalAndTheSavedSale()
+        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
+        ' (its quantity changed first).
+        Dim f As ShopSale.ShopSale = Open()
+        Dim no As String = Fill(f, P1, "6", "12", P2, "1", "8", P1, "2", "3")
+        ClickCell(f.dtgView, 1, -1)
+        Answer(DialogResult.Yes)
+        f.删除行ToolStripMenuItem.PerformClick()
+        Assert.Equal(New String() {"本销售金额合计：78.00", "78.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
+        f.ToolSave.PerformClick()
+        Assert.Equal("保存完成。", Messages.Last)
+        Dim lines As String = "select ProductNo,Number from c_OutItems where OutBillNo=@p0 order by Number"
+        Assert.Equal(New String() {P1 & "|2", P1 & "|6"}, Joined(lines, no))
+        ClickCell(f.dtgView, 1, f.dtgView.Columns("数量").Index, "9")
+        Answer(DialogResult.Yes)
+        f.删除行ToolStripMenuItem.PerformClick()
+        Assert.Equal(New String() {"本销售金额合计：72.00", "72.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
+        f.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New Object() {P1 & "|6", 72.0}, New Object() {Joined(lines, no).Single, Bill(no)("RealSumPrice")})
+        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
+        f.ToolAddRow.PerformClick()
+        f.ToolAddRow.PerformClick()
+        TypeCell(f.dtgView, 2, "产品编号", P2)
+        TypeCell(f.dtgView, 2, "数量", "1")
+        f.ToolSave.PerformClick()
+        Assert.Equal("修改完成。", Messages.Last)
+        Assert.Equal(New String() {P2 & "|1", P1 & "|6"}, Joined(lines, no))
+    End Sub
+
+    <Fact>
     Public Sub DeleteRemovesTheSaleAndTheFormStartsAnew()
         Dim f As ShopSale.ShopSale = Open()
         Dim no As String = Saved(f)
@@ -267,7 +298,7 @@ Public Class ShopSaleTests
         f.废除当前单据ToolStripMenuItem.PerformClick()
         Assert.Null(Bill(no))
         Assert.Equal(0, Sql("select * from c_OutItems where OutBillNo=@p0", no).Rows.Count)
-        Assert.Equal(New Object() {0, ""}, New Object() {f.dtgView.Rows.Count, f.mskNO.Text})
+        Assert.Equal(New Object() {0, "", "本销售金额合计：0.00", "0.00"}, New Object() {f.dtgView.Rows.Count, f.mskNO.Text, f.lbSum.Text, f.txtRealSumPrice.Text})
         ' The next sale typed in the same form is a new one.
         Messages.Clear()
         Assert.NotNull(Bill(Saved(f)))

@@ -1,5 +1,5 @@
 Namespace Share
-    ''' <summary>Fills the employee and user combos of a department.</summary>
+    ''' <summary>Fills the combos of a department; deletes the lines of a bill form's grid.</summary>
     Public Class Data
         ''' <summary>
         ''' Fills the combo from sql (values @BmNo = bmNo), value and display members set before the
@@ -26,6 +26,33 @@ Namespace Share
 
         Public Shared Sub SetCmbUserNo(ByVal cmb As ComboBox, ByVal table As DataTable, ByVal bmNo As String, ByRef mc As MeClass, ByRef c As SqlConnection)
             SetCmb(cmb, "select UserNo as No,UserName as Name from b_users where BmNo=@BmNo order by UserNo", "No", "Name", mc, If(bmNo, ""), table)
+        End Sub
+
+        ''' <summary>
+        ''' The lines of the bound table under the grid rows. A bill form takes them before it asks
+        ''' whether to delete, as the question's focus change can reset the grid and its selection.
+        ''' </summary>
+        Public Shared Function BoundLines(ByVal rows As IEnumerable) As List(Of DataRow)
+            Dim lines As New List(Of DataRow)
+            For Each r As DataGridViewRow In rows
+                lines.Add(CType(r.DataBoundItem, DataRowView).Row)
+            Next
+            Return lines
+        End Function
+
+        ''' <summary>
+        ''' Deletes the lines from the grid's bound table once the edit is ended and the current cell
+        ''' left, so the grid neither writes back into nor keeps a row that is gone. Mono's grid then
+        ''' opens an empty editor on a row after the removed one: that edit is dropped, not saved.
+        ''' </summary>
+        Public Shared Sub DeleteLines(ByVal g As DataGridView, ByVal lines As List(Of DataRow))
+            g.EndEdit()
+            For Each line As DataRow In lines
+                g.CurrentCell = Nothing
+                line.Delete()
+                g.CancelEdit()
+            Next
+            g.CurrentCell = Nothing
         End Sub
     End Class
 
