@@ -159,6 +159,7 @@ Partial Public Class OutBill
             If DeleteOutBill(myLogin, CurrentDisplayBillNo, True, True, mycls, objcnn) Then
                 '成功
                 If objds.Tables("Items") IsNot Nothing Then
+                    dtgView.CurrentCell = Nothing      '先结束表格中的编辑，再清空条目。
                     objds.Tables("Items").Clear()
                     SumJe()
                     txtRealSumPrice.Text = SumTotal().ToString("N2")

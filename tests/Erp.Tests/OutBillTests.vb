@@ -335,6 +335,7 @@ Public Class OutBillTests
         Answer(DialogResult.No)
         f.废除当前单据ToolStripMenuItem.PerformClick()
         Assert.NotNull(Bill(no))
+        ClickCell(f.dtgView, 0, 0)
         Answer(DialogResult.Yes)
         f.废除当前单据ToolStripMenuItem.PerformClick()
         Assert.Null(Bill(no))

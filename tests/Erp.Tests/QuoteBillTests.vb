@@ -307,6 +307,7 @@ Public Class QuoteBillTests
     Public Sub DeleteClearsTheFormAndTheNextSaveIsANewQuote()
         Dim no As String = MakeBill()
         Dim fm As Quote.QuoteBill = Open(no)
+        ClickCell(fm.dtgView, 0, 0)
         Answer(DialogResult.Yes)
         fm.废除当前单据ToolStripMenuItem.PerformClick()
         Assert.Null(Bill(no))
