@@ -205,7 +205,7 @@ INSERT INTO b_MoneySort (No, MoneySortName, Sign, ExchangeRate, IsCurrent) VALUE
 GO
 INSERT INTO b_Employee (No, Name, BmNo) VALUES ('admin', N'admin', '01')
 GO
-INSERT INTO b_PayableSet (No, PayableName) VALUES ('01', N'现金')
+INSERT INTO b_PayableSet (No, PayableName, SortName) VALUES ('01', N'现金', N'现金')
 GO
 INSERT INTO b_ReceivableSet (No, ReceivableName) VALUES ('01', N'现金')
 GO

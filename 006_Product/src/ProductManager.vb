@@ -239,7 +239,7 @@ Public Class ProductManager
                 Exit Sub
             End If
         Next
-        MsgBox("没有找到编号或名称含有“" & Me.txtFind.Text.Trim & "”的产品或类别。", MsgBoxStyle.Information, "提示窗口")
+        MsgBox("没有找到编号或名称含有［" & Me.txtFind.Text.Trim & "］的产品或类别。", MsgBoxStyle.Information, "提示窗口")
     End Sub
 
     Private Shared Sub AddNodes(ByVal nodes As TreeNodeCollection, ByVal all As List(Of TreeNode))

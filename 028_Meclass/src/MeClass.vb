@@ -123,14 +123,31 @@ Public Class MeClass
         Return GetLtd("Fax")
     End Function
 
-    ''' <summary>Opens the help file beside the exe at the topic.</summary>
+    ''' <summary>
+    ''' Shows the help file beside the exe in a message box titled with the topic (a form's title):
+    ''' the section whose [heading] the topic holds, or the whole file when no heading fits.
+    ''' </summary>
     Public Sub Help(ByVal topic As String)
-        Dim file As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Help.chm")
-        If IO.File.Exists(file) Then
-            System.Windows.Forms.Help.ShowHelp(Nothing, file, HelpNavigator.KeywordIndex, topic)
-        Else
+        Dim file As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Help.txt")
+        If Not IO.File.Exists(file) Then
             MessageBox.Show("没有找到帮助文件：" & file, topic, MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Exit Sub
         End If
+        Dim lines() As String = IO.File.ReadAllLines(file)
+        Dim shown As String = String.Join(vbCrLf, lines)
+        For i As Integer = 0 To lines.Length - 1
+            Dim head As String = lines(i).Trim
+            If head.Length > 2 AndAlso head.StartsWith("[") AndAlso head.EndsWith("]") AndAlso topic.Contains(head.Substring(1, head.Length - 2)) Then
+                Dim body As New List(Of String)
+                For j As Integer = i + 1 To lines.Length - 1
+                    If lines(j).Trim.StartsWith("[") Then Exit For
+                    body.Add(lines(j))
+                Next
+                shown = String.Join(vbCrLf, body).Trim
+                Exit For
+            End If
+        Next
+        MessageBox.Show(shown, topic, MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
     ''' <summary>Sends the report to the printer that Erp.config's Printer setting names.</summary>

@@ -342,6 +342,18 @@ Public Class InBillTests
     End Sub
 
     <Fact>
+    Public Sub HelpShowsTheFormsSection()
+        Open().ToolHelp.PerformClick()
+        Assert.StartsWith("入库单记录产品入库", Messages.Single)
+        Assert.Contains("指定到入库单：按单号打开一张入库单。", Messages.Single)
+        Assert.DoesNotContain("出库单", Messages.Single)
+        ' A title that no section fits shows the whole file.
+        Mc.Help("其它窗口")
+        Assert.Contains("[出库单]", Messages.Last)
+        Assert.Contains("[生产定单]", Messages.Last)
+    End Sub
+
+    <Fact>
     Public Sub NumberIsGeneratedForTheChosenDepartment()
         If Sql("select BmNo from b_bm where BmNo='03'").Rows.Count = 0 Then Sql("insert into b_bm (BmNo,BmName) values ('03',N'仓库')")
         Dim fm As InItem.InBill = Open()

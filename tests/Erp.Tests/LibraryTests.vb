@@ -181,14 +181,15 @@ Public Class LibraryTests
     <Fact>
     Public Sub CashCountOfOneUsersDayIsSavedOnce()
         Dim u As String = User("01").UserNo, day As Date = Date.Today.AddDays(-3)
-        Dim credit As String = Unique("R"), cash As String = Unique("R"), paid As String = Unique("Y"), owed As String = Unique("Y")
+        Dim credit As String = Unique("R"), cash As String = Unique("R"), owed As String = Unique("Y")
         Sql("insert into b_ReceivableSet (No,ReceivableName,SortName) values (@p0,@p0,'纳入未收款管理方式'),(@p1,@p1,'现金')", credit, cash)
-        Sql("insert into b_PayableSet (No,PayableName,SortName) values (@p0,@p0,'现金'),(@p1,@p1,'纳入应付款管理方式')", paid, owed)
+        ' The first start's 现金 way (01) is paid on the spot; the one made here is left owing.
+        Sql("insert into b_PayableSet (No,PayableName,SortName) values (@p0,@p0,'纳入应付款管理方式')", owed)
         For Each s As Object() In New Object()() {New Object() {cash, 800, 1, True}, New Object() {credit, 100, 2, True}, New Object() {cash, 999, 1, False}}
             Dim no As String = Bill("out", "01", day, "P", 1, audited:=s(3))
             Sql("update c_OutBill set UserNo=@p1,ReceivableNo=@p2,RealSumPrice=@p3,ExchangeRate=@p4 where No=@p0", no, u, s(0), s(1), s(2))
         Next
-        For Each s As String In {paid, owed}
+        For Each s As String In {"01", owed}
             Sql("update c_InBill set UserNo=@p1,PayableNo=@p2 where No=@p0", Bill("in", "01", day, "P", 3, 100), u, s)
         Next
         Sql("insert into e_PayableReturnItems (InBillNo,Date,UserNo,Money,ExchangeRate) values ('I',@p0,@p1,50,1)", day, u)

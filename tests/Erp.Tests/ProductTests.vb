@@ -49,6 +49,8 @@ Public Class ProductTests
         Dim pm As New Product.ProductManager(Admin, ps, Mc, Cnn)
         Dim path As String = Nothing
         OnForm(Of Product.ProductManager)(Sub(f)
+                                              f.txtFind.Text = "无此产品"
+                                              f.btnFind.PerformClick()
                                               Dim nd As TreeNode = f.tvProduct.Nodes.Find(no, True)(0)
                                               path = nd.FullPath
                                               f.tvProduct.SelectedNode = nd
@@ -56,6 +58,7 @@ Public Class ProductTests
                                               f.btnOK.PerformClick()
                                           End Sub)
         pm.ShowDialog()
+        Assert.Equal("没有找到编号或名称含有［无此产品］的产品或类别。", Messages.Single)
         Assert.Equal("产品类别\类" & subNo.Substring(0, 2) & "\子类" & subNo & "\皮鞋", path)
         Assert.Equal(no, ps.ProductNo)
         Assert.Equal("皮鞋", ps.ProductName)
