@@ -179,6 +179,32 @@ Public MustInherit Class ErpTest
         Pump()
     End Sub
 
+    ''' <summary>
+    ''' Deletes lines of a bill form that holds three, as on the real window, saving after each step:
+    ''' the middle line chosen by its row header; the last one clicked in its 数量 cell and typed over
+    ''' first; then, on 保存, an empty line left between the line kept and a new one of product. Each
+    ''' step gives the form's last message with what the form shows (shown) or what is saved (saved).
+    ''' </summary>
+    Public Function DeleteLinesAndSave(ByVal g As DataGridView, ByVal deleteRows As ToolStripItem, ByVal addRow As ToolStripItem, ByVal save As ToolStripItem, ByVal product As String, ByVal shown As Func(Of String), ByVal saved As Func(Of String)) As String()
+        Dim steps As New List(Of String)
+        For Each col As Integer In {-1, g.Columns("数量").Index}
+            ClickCell(g, 1, col, If(col < 0, Nothing, "9"))
+            Answer(DialogResult.Yes)
+            deleteRows.PerformClick()
+            steps.Add(Messages.Last & " " & shown())
+            save.PerformClick()
+            steps.Add(Messages.Last & " " & saved())
+        Next
+        addRow.PerformClick()
+        addRow.PerformClick()
+        TypeCell(g, 2, "产品编号", product)
+        TypeCell(g, 2, "数量", "1")
+        Pump()
+        save.PerformClick()
+        steps.Add(Messages.Last & " " & saved())
+        Return steps.ToArray
+    End Function
+
     ''' <summary>Lets the forms handle their queued events.</summary>
     Public Shared Sub Pump()
         For i As Integer = 1 To 5

@@ -56,10 +56,6 @@ Public Class InBillTests
         Return Sql("select ProductNo,Number,UnitPrice from c_InItems where InBillNo=@p0 order by ProductNo", no)
     End Function
 
-    Private Function Lines(ByVal no As String) As String()
-        Return Joined("select ProductNo,Number,UnitPrice from c_InItems where InBillNo=@p0 order by ProductNo,Number", no)
-    End Function
-
     ''' <summary>A saved bill of 5 × 2.5 of P1 and 3 × 4 of P2 (24.50); its number.</summary>
     Private Function Saved(ByVal fm As InItem.InBill) As String
         NewBill(fm, P1, "5", "2.5", P2, "3", "4")
@@ -209,35 +205,12 @@ Public Class InBillTests
 
     <Fact>
     Public Sub DeletedLinesLeaveTheGridTheTotalAndTheSavedBill()
-        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
-        ' (its quantity changed first).
         Dim fm As InItem.InBill = NewBill(Open(), P1, "2", "50", P2, "1", "9", P1, "3", "4")
         Dim no As String = fm.mskNO.Text.Trim
-        ClickCell(fm.dtgView, 1, -1)
-        Answer(DialogResult.Yes)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("确定要删除选择的［1］行记录吗？", Messages.Last)
-        Assert.Equal("金额合计：112.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("保存完成。", Messages.Last)
-        Assert.Equal(New String() {P1 & "|2|50", P1 & "|3|4"}, Lines(no))
-        ClickCell(fm.dtgView, 1, fm.dtgView.Columns("数量").Index, "9")
-        Answer(DialogResult.Yes)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("确定要删除当前行吗？", Messages.Last)
-        Assert.Equal("金额合计：100.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P1 & "|2|50"}, Lines(no))
-        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
-        fm.ToolAddRow.PerformClick()
-        fm.ToolAddRow.PerformClick()
-        TypeCell(fm.dtgView, 2, "产品编号", P2)
-        TypeCell(fm.dtgView, 2, "数量", "1")
-        TypeCell(fm.dtgView, 2, "单价", "9")
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P1 & "|2|50", P2 & "|1|9"}, Lines(no))
+        Dim saved = Function() String.Join(",", Joined("select ProductNo,Number,UnitPrice from c_InItems where InBillNo=@p0 order by ProductNo,Number", no))
+        Assert.Equal({"确定要删除选择的［1］行记录吗？ 金额合计：112.00", "保存完成。 " & P1 & "|2|50," & P1 & "|3|4",
+                      "确定要删除当前行吗？ 金额合计：100.00", "修改完成。 " & P1 & "|2|50", "修改完成。 " & P1 & "|2|50," & P2 & "|1|0"},
+                     DeleteLinesAndSave(fm.dtgView, fm.删除行ToolStripMenuItem, fm.ToolAddRow, fm.ToolSave, P2, Function() fm.lbSum.Text, saved))
     End Sub
 
     <Fact>

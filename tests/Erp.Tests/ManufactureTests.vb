@@ -206,8 +206,6 @@ Public Class ManufactureTests
 
     <Fact>
     Public Sub DeleteRowsAsksAndUpdatesTheTotal()
-        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
-        ' (its quantity changed first).
         Dim fm As ManufactureOrderBill = Open()
         FillHeader(fm)
         Dim no As String = fm.mskNO.Text.Trim
@@ -217,33 +215,15 @@ Public Class ManufactureTests
             TypeCell(fm, i, "数量", {"6", "1", "2"}(i))
             TypeCell(fm, i, "单价", {"12", "8", "3"}(i))
         Next
-        ClickCell(fm.dtgView, 1, -1)
+        Dim saved = Function() String.Join(",", Joined("select ProductNo,Number from d_ManufactureOrderItems where ManufactureOrderNO=@p0 order by Number", no))
+        Assert.Equal({"确定要删除选择的［1］行记录吗？ 金额合计：78.00", "保存完成。 " & P1 & "|2," & P1 & "|6",
+                      "确定要删除当前行吗？ 金额合计：72.00", "修改完成。 " & P1 & "|6", "修改完成。 " & P2 & "|1," & P1 & "|6"},
+                     DeleteLinesAndSave(fm.dtgView, fm.删除行ToolStripMenuItem, fm.ToolAddRow, fm.ToolSave, P2, Function() fm.lbSum.Text, saved))
+        ' Answered No, nothing is deleted.
+        ClickCell(fm.dtgView, 0, -1)
         Answer(DialogResult.No)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal(3, fm.dtgView.Rows.Count)
-        Answer(DialogResult.Yes)
         fm.删除行ToolStripMenuItem1.PerformClick()
-        Assert.Equal("确定要删除选择的［1］行记录吗？", Messages.Last)
-        Assert.Equal("金额合计：78.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("保存完成。", Messages.Last)
-        Dim lines As String = "select ProductNo,Number from d_ManufactureOrderItems where ManufactureOrderNO=@p0 order by Number"
-        Assert.Equal(New String() {P1 & "|2", P1 & "|6"}, Joined(lines, no))
-        ClickCell(fm.dtgView, 1, fm.dtgView.Columns("数量").Index, "9")
-        Answer(DialogResult.Yes)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("金额合计：72.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P1 & "|6"}, Joined(lines, no))
-        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
-        fm.ToolAddRow.PerformClick()
-        fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 2, "产品编号", P2)
-        TypeCell(fm, 2, "数量", "1")
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P2 & "|1", P1 & "|6"}, Joined(lines, no))
+        Assert.Equal(2, fm.dtgView.Rows.Count)
     End Sub
 
     <Fact>

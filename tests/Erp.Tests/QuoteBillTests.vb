@@ -271,36 +271,16 @@ Public Class QuoteBillTests
 
     <Fact>
     Public Sub DeletedLinesLeaveTheGridTheTotalAndTheSavedQuote()
-        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
-        ' (its quantity changed first).
         Dim fm As Quote.QuoteBill = Open()
         Dim no As String = FillQuote(fm)
         fm.ToolAddRow.PerformClick()
         fm.ToolAddRow.PerformClick()
         Type(fm, 1, "产品编号", P2) : Type(fm, 1, "数量", "1") : Type(fm, 1, "单价", "8")
         Type(fm, 2, "产品编号", P1) : Type(fm, 2, "数量", "4") : Type(fm, 2, "单价", "5")
-        ClickCell(fm.dtgView, 1, -1)
-        Answer(DialogResult.Yes)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("金额合计：26.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("保存完成。", Messages.Last)
-        Dim lines As String = "select ProductNo,Number from c_QuoteItems where QuoteBillNo=@p0 order by Number"
-        Assert.Equal(New String() {P1 & "|2", P1 & "|4"}, Joined(lines, no))
-        ClickCell(fm.dtgView, 1, fm.dtgView.Columns("数量").Index, "9")
-        Answer(DialogResult.Yes)
-        fm.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal("金额合计：6.00", fm.lbSum.Text)
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P1 & "|2"}, Joined(lines, no))
-        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
-        fm.ToolAddRow.PerformClick()
-        fm.ToolAddRow.PerformClick()
-        Type(fm, 2, "产品编号", P2) : Type(fm, 2, "数量", "1")
-        fm.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P2 & "|1", P1 & "|2"}, Joined(lines, no))
+        Dim saved = Function() String.Join(",", Joined("select ProductNo,Number from c_QuoteItems where QuoteBillNo=@p0 order by Number", no))
+        Assert.Equal({"确定要删除选择的［1］行记录吗？ 金额合计：26.00", "保存完成。 " & P1 & "|2," & P1 & "|4",
+                      "确定要删除当前行吗？ 金额合计：6.00", "修改完成。 " & P1 & "|2", "修改完成。 " & P2 & "|1," & P1 & "|2"},
+                     DeleteLinesAndSave(fm.dtgView, fm.删除行ToolStripMenuItem, fm.ToolAddRow, fm.ToolSave, P2, Function() fm.lbSum.Text, saved))
     End Sub
 
     <Fact>

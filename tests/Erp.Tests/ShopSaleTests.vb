@@ -258,33 +258,12 @@ Public Class ShopSaleTests
 
     <Fact>
     Public Sub DeletedLinesLeaveTheGridTheTotalAndTheSavedSale()
-        ' Lines are chosen as on the real window: the middle one by its row header, then the last by a click in it
-        ' (its quantity changed first).
         Dim f As ShopSale.ShopSale = Open()
         Dim no As String = Fill(f, P1, "6", "12", P2, "1", "8", P1, "2", "3")
-        ClickCell(f.dtgView, 1, -1)
-        Answer(DialogResult.Yes)
-        f.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal(New String() {"本销售金额合计：78.00", "78.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
-        f.ToolSave.PerformClick()
-        Assert.Equal("保存完成。", Messages.Last)
-        Dim lines As String = "select ProductNo,Number from c_OutItems where OutBillNo=@p0 order by Number"
-        Assert.Equal(New String() {P1 & "|2", P1 & "|6"}, Joined(lines, no))
-        ClickCell(f.dtgView, 1, f.dtgView.Columns("数量").Index, "9")
-        Answer(DialogResult.Yes)
-        f.删除行ToolStripMenuItem.PerformClick()
-        Assert.Equal(New String() {"本销售金额合计：72.00", "72.00"}, New String() {f.lbSum.Text, f.txtRealSumPrice.Text})
-        f.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New Object() {P1 & "|6", 72.0}, New Object() {Joined(lines, no).Single, Bill(no)("RealSumPrice")})
-        ' On 保存 an empty line between two lines is dropped, and the line after it kept.
-        f.ToolAddRow.PerformClick()
-        f.ToolAddRow.PerformClick()
-        TypeCell(f.dtgView, 2, "产品编号", P2)
-        TypeCell(f.dtgView, 2, "数量", "1")
-        f.ToolSave.PerformClick()
-        Assert.Equal("修改完成。", Messages.Last)
-        Assert.Equal(New String() {P2 & "|1", P1 & "|6"}, Joined(lines, no))
+        Dim saved = Function() String.Join(",", Joined("select ProductNo,Number from c_OutItems where OutBillNo=@p0 order by Number", no)) & " " & Bill(no)("RealSumPrice")
+        Assert.Equal({"确定要删除选择的［1］行记录吗？ 本销售金额合计：78.00 78.00", "保存完成。 " & P1 & "|2," & P1 & "|6 78",
+                      "确定要删除当前行吗？ 本销售金额合计：72.00 72.00", "修改完成。 " & P1 & "|6 72", "修改完成。 " & P2 & "|1," & P1 & "|6 72"},
+                     DeleteLinesAndSave(f.dtgView, f.删除行ToolStripMenuItem, f.ToolAddRow, f.ToolSave, P2, Function() f.lbSum.Text & " " & f.txtRealSumPrice.Text, saved))
     End Sub
 
     <Fact>
