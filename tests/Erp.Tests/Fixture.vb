@@ -154,12 +154,13 @@ Public MustInherit Class ErpTest
         c.GetType.GetMethod(method, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, New Type() {If(e Is Nothing, GetType(EventArgs), e.GetType)}, Nothing).Invoke(c, New Object() {If(e, EventArgs.Empty)})
     End Sub
 
-    ''' <summary>Types text into a cell and leaves it, so the cell is validated.</summary>
+    ''' <summary>Types text into a cell and leaves it, so the cell is validated; the form then handles what that queued.</summary>
     Public Shared Sub TypeCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As String, ByVal text As String)
         g.CurrentCell = g.Rows(row).Cells(col)
         g.BeginEdit(True)
         g.EditingControl.Text = text
         g.CurrentCell = g.Rows(row).Cells(If(col = "备注", "产品编号", "备注"))
+        Pump()
     End Sub
 
     ''' <summary>
@@ -199,7 +200,6 @@ Public MustInherit Class ErpTest
         addRow.PerformClick()
         TypeCell(g, 2, "产品编号", product)
         TypeCell(g, 2, "数量", "1")
-        Pump()
         save.PerformClick()
         steps.Add(Messages.Last & " " & saved())
         Return steps.ToArray

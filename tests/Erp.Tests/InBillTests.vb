@@ -25,15 +25,6 @@ Public Class InBillTests
     End Function
 
 
-    ''' <summary>Types text into a cell and clicks the row's 备注 cell.</summary>
-    Private Shared Sub TypeCell(ByVal g As DataGridView, ByVal row As Integer, ByVal col As String, ByVal text As String)
-        g.CurrentCell = g.Rows(row).Cells(col)
-        g.BeginEdit(True)
-        g.EditingControl.Text = text
-        g.CurrentCell = g.Rows(row).Cells("备注")
-        Pump()
-    End Sub
-
     ''' <summary>Fills a new bill: a generated number, the supplier typed, rows of (product, number, price) typed.</summary>
     Private Function NewBill(ByVal fm As InItem.InBill, ByVal ParamArray rows() As Object) As InItem.InBill
         Raise(fm.mskNO, "OnDoubleClick")

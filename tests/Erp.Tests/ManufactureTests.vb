@@ -28,15 +28,6 @@ Public Class ManufactureTests
         Return fm
     End Function
 
-    ''' <summary>Types text into a grid cell and leaves it, so the cell is validated.</summary>
-    Private Shared Sub TypeCell(ByVal fm As ManufactureOrderBill, ByVal row As Integer, ByVal col As String, ByVal text As String)
-        fm.dtgView.CurrentCell = fm.dtgView.Rows(row).Cells(col)
-        fm.dtgView.BeginEdit(True)
-        fm.dtgView.EditingControl.Text = text
-        fm.dtgView.CurrentCell = fm.dtgView.Rows(row).Cells("备注")
-        Pump()
-    End Sub
-
     ''' <summary>Fills the header as a user does: a typed client number, the combos, a generated number.</summary>
     Private Sub FillHeader(ByVal fm As ManufactureOrderBill)
         fm.mskClientNo.Text = Client
@@ -53,11 +44,11 @@ Public Class ManufactureTests
         FillHeader(fm)
         fm.ToolAddRow.PerformClick()
         fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 0, "产品编号", P1)
-        TypeCell(fm, 0, "数量", "10")
-        TypeCell(fm, 0, "单价", "12.5")
-        TypeCell(fm, 1, "产品编号", P2)
-        TypeCell(fm, 1, "数量", "5")
+        TypeCell(fm.dtgView, 0, "产品编号", P1)
+        TypeCell(fm.dtgView, 0, "数量", "10")
+        TypeCell(fm.dtgView, 0, "单价", "12.5")
+        TypeCell(fm.dtgView, 1, "产品编号", P2)
+        TypeCell(fm.dtgView, 1, "数量", "5")
         fm.ToolSave.PerformClick()
         Pump()
         Return fm.mskNO.Text.Trim
@@ -84,7 +75,7 @@ Public Class ManufactureTests
         Assert.Equal("成品", fm.dtgView.Rows(0).Cells("类别名称").Value)
 
         fm.txtNote.Text = "改期"
-        TypeCell(fm, 1, "单价", "20")
+        TypeCell(fm.dtgView, 1, "单价", "20")
         fm.ToolSave.PerformClick()
         Pump()
         Assert.Equal("修改完成。", Messages.Last)
@@ -150,14 +141,14 @@ Public Class ManufactureTests
         fm.mskNO.Text = "9900000001"
         Assert.Equal("单号的前两位必需为：01", fm.ErrPro.GetError(fm.mskNO))
         fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 0, "产品编号", "X" & P1)
-        TypeCell(fm, 0, "数量", "2")
+        TypeCell(fm.dtgView, 0, "产品编号", "X" & P1)
+        TypeCell(fm.dtgView, 0, "数量", "2")
         fm.ToolSave.PerformClick()
         Assert.Equal("此行的产品编号无效，在产品库中不存在。", fm.dtgView.Rows(0).Cells("产品名称").ErrorText)
         Assert.Equal(0, Sql("select No from d_ManufactureOrderBill where ClientNo=@p0 or No='9900000001'", Client).Rows.Count)
         Assert.Empty(Messages)
         ' A number cell takes only a number; an empty one is no value.
-        TypeCell(fm, 0, "单价", "x")
+        TypeCell(fm.dtgView, 0, "单价", "x")
         Assert.StartsWith("输入了无效数据。", Messages.Single)
         fm.dtgView.CancelEdit()
     End Sub
@@ -211,9 +202,9 @@ Public Class ManufactureTests
         Dim no As String = fm.mskNO.Text.Trim
         For i As Integer = 0 To 2
             fm.ToolAddRow.PerformClick()
-            TypeCell(fm, i, "产品编号", {P1, P2, P1}(i))
-            TypeCell(fm, i, "数量", {"6", "1", "2"}(i))
-            TypeCell(fm, i, "单价", {"12", "8", "3"}(i))
+            TypeCell(fm.dtgView, i, "产品编号", {P1, P2, P1}(i))
+            TypeCell(fm.dtgView, i, "数量", {"6", "1", "2"}(i))
+            TypeCell(fm.dtgView, i, "单价", {"12", "8", "3"}(i))
         Next
         Dim saved = Function() String.Join(",", Joined("select ProductNo,Number from d_ManufactureOrderItems where ManufactureOrderNO=@p0 order by Number", no))
         Assert.Equal({"确定要删除选择的［1］行记录吗？ 金额合计：78.00", "保存完成。 " & P1 & "|2," & P1 & "|6",
@@ -295,8 +286,8 @@ Public Class ManufactureTests
         ' A rate that is not a number is refused.
         FillHeader(fm)
         fm.ToolAddRow.PerformClick()
-        TypeCell(fm, 0, "产品编号", P1)
-        TypeCell(fm, 0, "数量", "1")
+        TypeCell(fm.dtgView, 0, "产品编号", P1)
+        TypeCell(fm.dtgView, 0, "数量", "1")
         fm.txtRate.Text = "abc"
         fm.ToolSave.PerformClick()
         Assert.Equal(New String() {"汇率无效。"}, Messages.ToArray)
