@@ -97,6 +97,7 @@ Public MustInherit Class ErpTest
     Private Answers As New Queue(Of DialogResult)
     Private Handlers As New List(Of KeyValuePair(Of Type, Action(Of Form)))
     Private Seen As New HashSet(Of Form)
+    Private Opened As New HashSet(Of Form)
     Private WithEvents Watch As New System.Windows.Forms.Timer With {.Interval = 50}
 
     Public Sub New()
@@ -117,6 +118,7 @@ Public MustInherit Class ErpTest
 
     Private Sub Watch_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Watch.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+            Opened.Add(f)
             If Seen.Contains(f) OrElse Not f.Visible Then Continue For
             If f.GetType.Name = "MessageBoxForm" Then
                 Seen.Add(f)
@@ -212,10 +214,19 @@ Public MustInherit Class ErpTest
         Next
     End Sub
 
+    ''' <summary>
+    ''' Closes the forms still open and disposes every form the test saw, dialogs and message boxes
+    ''' included: left to their finalizers, Mono disposes them while it unloads the tests' domain,
+    ''' after the drawing library has shut down, and the run ends in a crash instead of its summary.
+    ''' </summary>
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         Watch.Stop()
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
             f.Close()
+            Opened.Add(f)
+        Next
+        For Each f As Form In Opened
+            f.Dispose()
         Next
     End Sub
 End Class
