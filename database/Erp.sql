@@ -211,6 +211,8 @@ INSERT INTO b_ReceivableSet (No, ReceivableName) VALUES ('01', N'现金')
 GO
 INSERT INTO b_OutSort (OutSortNo, OutSortName) VALUES ('01', N'销售出库')
 GO
+INSERT INTO b_ManufactureOrderSort (ManufactureSortNo, SortName) VALUES ('01', N'常规')
+GO
 INSERT INTO b_dw (dwNO, dwName) VALUES ('01', N'个'), ('02', N'件'), ('03', N'箱'), ('04', N'千克'), ('05', N'米')
 GO
 INSERT INTO b_longset (name, long) VALUES ('InNo', 10), ('OutNo', 10), ('BjNo', 10), ('ManufactureOrderNo', 10), ('ClassNo1', 2), ('ClassNo2', 2), ('ClassNo3', 2)

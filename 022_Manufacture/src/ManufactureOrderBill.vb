@@ -447,8 +447,10 @@ Partial Public Class ManufactureOrderBill
 
                 If Not ProductInformation.ProductNo Is Nothing Then
                     If ProductInformation.ProductNo.ToString.Trim <> String.Empty Then
-                        ' Focus moves to the quantity so the user can type it next.
-                        dtgView.CurrentCell = dtgView.Rows(e.RowIndex).Cells("数量")
+                        ' Focus moves to the quantity so the user can type it next, once the grid is
+                        ' done: inside CellValidating an immediate move breaks the grid's own edit.
+                        Dim RowIndex As Integer = e.RowIndex
+                        Me.BeginInvoke(New MethodInvoker(Sub() dtgView.CurrentCell = dtgView.Rows(RowIndex).Cells("数量")))
                     End If
                 End If
             End If
@@ -472,8 +474,7 @@ Partial Public Class ManufactureOrderBill
                 If e.FormattedValue.ToString.Trim <> dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex).Value.ToString.Trim AndAlso e.FormattedValue.ToString.Trim <> String.Empty Then
                     Dim ProductInformation As Product.ProductSet = New Product.ProductSet(e.FormattedValue.ToString.Trim, mycls, objcnn)
                     Dim ee As DataGridViewCell = dtgView.Rows(e.RowIndex).Cells(e.ColumnIndex)
-                    ' Filled once the cell is left: the grid refuses a move to 数量 while it validates.
-                    Me.BeginInvoke(New MethodInvoker(Sub() FillCells(ProductInformation, ee)))
+                    FillCells(ProductInformation, ee)
                 End If
             End If
         Catch ex As Exception

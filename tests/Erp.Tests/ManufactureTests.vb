@@ -8,7 +8,8 @@ Public Class ManufactureTests
     Private ReadOnly P1 As String = Unique("P")
     Private ReadOnly P2 As String = Unique("P")
     Private ReadOnly Emp As String = Unique("E")
-    Private ReadOnly Sort As String = Unique("S")
+    ''' <summary>The 定单类别 a first start seeds.</summary>
+    Private ReadOnly Sort As String = "01"
     Private ReadOnly Recv As String = Unique("R")
 
     Public Sub New()
@@ -16,7 +17,6 @@ Public Class ManufactureTests
         Sql("insert into b_Client (ClientNo,ClientName,LinkMan,Address) values (@p0,N'客户甲',N'张三',N'上海路1号')", Client)
         Sql("insert into b_Product (No,ProductName,DwNo,ClassNo) values (@p0,N'桌子','01','MF'),(@p1,N'椅子','02','MF')", P1, P2)
         Sql("insert into b_Employee (No,Name,BmNo) values (@p0,N'李四','01')", Emp)
-        Sql("insert into b_ManufactureOrderSort (ManufactureSortNo,SortName) values (@p0,N'常规')", Sort)
         Sql("insert into b_ReceivableSet (No,ReceivableName) values (@p0,N'现金')", Recv)
     End Sub
 
@@ -44,15 +44,25 @@ Public Class ManufactureTests
         FillHeader(fm)
         fm.ToolAddRow.PerformClick()
         fm.ToolAddRow.PerformClick()
-        TypeCell(fm.dtgView, 0, "产品编号", P1)
+        TypeProductAndTab(fm.dtgView, 0, P1)
         TypeCell(fm.dtgView, 0, "数量", "10")
         TypeCell(fm.dtgView, 0, "单价", "12.5")
-        TypeCell(fm.dtgView, 1, "产品编号", P2)
+        TypeProductAndTab(fm.dtgView, 1, P2)
         TypeCell(fm.dtgView, 1, "数量", "5")
         fm.ToolSave.PerformClick()
         Pump()
         Return fm.mskNO.Text.Trim
     End Function
+
+    ''' <summary>Types a product number into a line and presses Tab, which opens the editor of 产品名称.</summary>
+    Private Sub TypeProductAndTab(ByVal g As DataGridView, ByVal row As Integer, ByVal product As String)
+        g.Focus()
+        g.CurrentCell = g.Rows(row).Cells("产品编号")
+        g.BeginEdit(True)
+        g.EditingControl.Text = product
+        GetType(DataGridView).GetMethod("ProcessDialogKey", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(g, New Object() {Keys.Tab})
+        Pump()
+    End Sub
 
     <Fact>
     Public Sub NewOrderIsSavedThenEditedAndSavedAgain()
