@@ -13,6 +13,7 @@ Public Class Share
         ' any refusal or error; the two flags only control whether a message box appears.
         DeleteBuyApplicationBill = True
         Dim sql As String
+        Dim tr As SqlTransaction = Nothing
         Dim SqlConnString As String
         Dim cn As SqlConnection = c
         Dim da As New SqlDataAdapter
@@ -42,26 +43,30 @@ Public Class Share
                 cn.Open()
             End If
             'sql语句
+            tr = cn.BeginTransaction()
             sql = "delete from c_buyapplicationItems where BuyApplicationNo=@No"
-            da.DeleteCommand = New SqlClient.SqlCommand(sql, cn)
+            da.DeleteCommand = New SqlClient.SqlCommand(sql, cn, tr)
             da.DeleteCommand.Parameters.AddWithValue("@No", BuyApplicationNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
-            ' The log entry for the items is written before the bill delete runs, so a failure
-            ' there leaves this entry behind.
-            meclassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除采购申请单［" & BuyApplicationNo & "］的条目。")
 
             '写删除采购申请单主体中的记录
             'Sql语句
             sql = "delete from c_buyapplicationbill where no=@No"
-            da.DeleteCommand = New SqlClient.SqlCommand(sql, cn)
+            da.DeleteCommand = New SqlClient.SqlCommand(sql, cn, tr)
             da.DeleteCommand.Parameters.AddWithValue("@No", BuyApplicationNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
+            tr.Commit()
+            ' Both log entries are written only after the two deletes have been committed together.
+            meclassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除采购申请单［" & BuyApplicationNo & "］的条目。")
             meclassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除采购申请单［" & BuyApplicationNo & "］。")
 
             DeleteBuyApplicationBill = True
 
         Catch ex As Exception
             DeleteBuyApplicationBill = False
+            If tr IsNot Nothing AndAlso tr.Connection IsNot Nothing Then
+                tr.Rollback()
+            End If
             meclassObj.MsgboxShow("删除数据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             meclassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
 
@@ -696,6 +701,8 @@ Public Class Share
                     rptd.SetParameterValue("TotalJe", "大写：" & meclass.MoneyConver.Conver(TotalJe) & "     小写：" & TotalJe.ToString("#,##0.00"))
                     ' One copy, collated, page range 0 to 100.
                     rptd.PrintToPrinter(1, True, 0, 100)
+                    rptd.Close()
+                    rptd.Dispose()
                 End If
             Else
                 MsgBox("没有找到相关单据[" & BillNo.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")

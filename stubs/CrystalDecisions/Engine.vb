@@ -105,6 +105,14 @@ Namespace CrystalDecisions.CrystalReports.Engine
             File.WriteAllText(fileName, sb.ToString(), New UTF8Encoding(False))
         End Sub
 
+        ''' <summary>Lets go of the loaded report, its data and its parameter values.</summary>
+        Public Sub Close()
+            mFileName = ""
+            mData = New DataSet
+            mParameterNames.Clear()
+            mParameterValues.Clear()
+        End Sub
+
         ''' <summary>PrintOutput of Erp.config beside the program, or the folder Print there.</summary>
         Private Shared Function PrintFolder() As String
             Dim baseDir As String = AppDomain.CurrentDomain.BaseDirectory

@@ -8,6 +8,7 @@ Public Class Session
     Private Db As NpgsqlConnection
     Private PacketSize As Integer = 4096
     Private PacketId As Byte = 1
+    Private TransactionId As Long
     Private ReadOnly Out As New MemoryStream
     Private Shared ReadOnly Collation As Byte() = {&H9, &H4, &HD0, &H0, &H34}   ' SQL_Latin1_General_CP1_CI_AS
     Private Shared ReadOnly Unnamed As New HashSet(Of String)({"?column?", "sum", "max", "min", "count", "avg", "coalesce", "getdate"})
@@ -29,6 +30,7 @@ Public Class Session
                     Case &H10 : Login(msg)
                     Case &H1 : Execute(Text(msg, SkipHeaders(msg), msg.Length), Nothing, False)
                     Case &H3 : Rpc(msg)
+                    Case &HE : Transaction(msg)
                     Case &H6 : Done(&HFD, &H20, 0, 0)
                     Case Else : Done(&HFD, 0, 0, 0)
                 End Select
@@ -154,6 +156,31 @@ Public Class Session
     Private Shared Function Text(msg As Byte(), a As Integer, b As Integer) As String
         Return Encoding.Unicode.GetString(msg, a, b - a)
     End Function
+
+    ''' Transaction manager request of SqlConnection.BeginTransaction, Commit and Rollback: the
+    ''' PostgreSQL session begins, commits or rolls back, and the client gets its transaction
+    ''' descriptor in an ENVCHANGE (8 begin, 9 commit, 10 rollback).
+    Private Sub Transaction(msg As Byte())
+        Dim request = BitConverter.ToUInt16(msg, SkipHeaders(msg))
+        Dim change = Array.IndexOf({5, 7, 8}, CInt(request))
+        Try
+            If change < 0 Then Throw New TsqlException("Transaction request " & request & " is not supported by this stand-in.")
+            Using cmd As New NpgsqlCommand({"begin", "commit", "rollback"}(change), Db)
+                cmd.ExecuteNonQuery()
+            End Using
+        Catch ex As Exception
+            ErrorToken(50000, ex.Message)
+            Done(&HFD, 2, 0, 0)
+            Return
+        End Try
+        If change = 0 Then TransactionId += 1
+        Dim descriptor = BitConverter.GetBytes(TransactionId)
+        Token(&HE3, Sub()
+                        W1(8 + change)
+                        If change = 0 Then W1(8) : W(descriptor) : W1(0) Else W1(0) : W1(8) : W(descriptor)
+                    End Sub)
+        Done(&HFD, 0, 0, 0)
+    End Sub
 
     ''' RPC: sp_executesql (statement, declarations, parameters…).
     Private Sub Rpc(msg As Byte())
