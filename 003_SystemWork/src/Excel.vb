@@ -10,9 +10,10 @@ Public Class Excel
         ' True only when every step through saving finishes without an exception; any failure
         ' leaves it False.
         Dim Result As Boolean = False
+        Dim MyApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
             Dim MyDataTable As DataTable = DataTable
-            Dim MyApp As Microsoft.Office.Interop.Excel.Application = CreateObject("Excel.Application")
+            MyApp = CreateObject("Excel.Application")
             Dim MyBook As Microsoft.Office.Interop.Excel.Workbook = MyApp.Workbooks.Add
             Dim MySheet As Microsoft.Office.Interop.Excel.Worksheet = MyBook.Worksheets(1)
             ' The report variant later looks up this sheet by this same name to feed and place the
@@ -51,6 +52,7 @@ Public Class Excel
             End If
         Catch ex As Exception
             ' Errors are shown to the user and reported to the caller as False.
+            QuitExcel(MyApp)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             Result = False
         End Try
@@ -63,9 +65,10 @@ Public Class Excel
     ''' 是否打开文件
     Public Shared Function DataTableToExcelNoAddSpace(ByVal DataTable As DataTable, ByVal SheetName As String, ByVal FileName As String, ByVal IsOpen As Boolean) As Boolean
         Dim Result As Boolean = False
+        Dim MyApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
             Dim MyDataTable As DataTable = DataTable
-            Dim MyApp As Microsoft.Office.Interop.Excel.Application = CreateObject("Excel.Application")
+            MyApp = CreateObject("Excel.Application")
             Dim MyBook As Microsoft.Office.Interop.Excel.Workbook = MyApp.Workbooks.Add
             Dim MySheet As Microsoft.Office.Interop.Excel.Worksheet = MyBook.Worksheets(1)
             MySheet.Name = SheetName
@@ -94,6 +97,7 @@ Public Class Excel
                 System.Diagnostics.Process.Start(FileName)
             End If
         Catch ex As Exception
+            QuitExcel(MyApp)
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             Result = False
         End Try
@@ -109,9 +113,10 @@ Public Class Excel
     ''' 是否打开文件
     Public Shared Function DataTableToExcelReport(ByVal DataTable As DataTable, ByVal SheetName As String, ByVal ReportName As String, ByVal Style As Microsoft.Office.Interop.Excel.XlChartType, ByVal RowOrCol As Microsoft.Office.Interop.Excel.XlRowCol, ByVal FileName As String, ByVal IsOpen As Boolean) As Boolean
         Dim Result As Boolean = False
+        Dim MyApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
             Dim MyDataTable As DataTable = DataTable
-            Dim MyApp As Microsoft.Office.Interop.Excel.Application = CreateObject("Excel.Application")
+            MyApp = CreateObject("Excel.Application")
             Dim MyBook As Microsoft.Office.Interop.Excel.Workbook = MyApp.Workbooks.Add
             Dim MySheet As Microsoft.Office.Interop.Excel.Worksheet = MyBook.Worksheets(1)
             MySheet.Name = SheetName
@@ -130,7 +135,7 @@ Public Class Excel
                 Next
             Next
             ' Last column letter comes from the column count: 3 columns give "C".
-            Dim MyColumnTotal As String = Chr(Asc("A") + (MyDataTable.Columns.Count - 1))
+            Dim MyColumnTotal As String = ColumnLetter(MyDataTable.Columns.Count)
             Dim MyRowTotal As String = (MyDataTable.Rows.Count + 1).ToString
             ' With 3 columns and 4 rows this is "A1:C5", covering the headers plus all data rows.
             Dim MyDrawGrap As String = "A1:" + MyColumnTotal.Trim + MyRowTotal.Trim
@@ -156,9 +161,26 @@ Public Class Excel
         Catch ex As Exception
             ' Unlike the other two methods, a failure here shows no message; the caller only gets
             ' False.
+            QuitExcel(MyApp)
             Result = False
         End Try
         Return Result
+    End Function
+    Private Shared Sub QuitExcel(ByVal MyApp As Microsoft.Office.Interop.Excel.Application)
+        If MyApp Is Nothing Then Return
+        Try
+            MyApp.DisplayAlerts = False
+            MyApp.Quit()
+        Catch
+        End Try
+    End Sub
+    Private Shared Function ColumnLetter(ByVal ColumnNumber As Integer) As String
+        Dim Letters As String = ""
+        Do While ColumnNumber > 0
+            Letters = Chr(Asc("A") + (ColumnNumber - 1) Mod 26) + Letters
+            ColumnNumber = (ColumnNumber - 1) \ 26
+        Loop
+        Return Letters
     End Function
     ''' <summary>
     ''' 关于程序

@@ -27,6 +27,8 @@ Namespace Microsoft.Office.Interop.Excel
         Private ReadOnly mWorkbooks As Workbooks
         Friend Selection As Range
         Private mActiveChart As Chart
+        ''' <summary>Nothing here asks the user, so this only keeps what it is set to.</summary>
+        Public DisplayAlerts As Boolean = True
 
         Public Sub New()
             mWorkbooks = New Workbooks(Me)
