@@ -54,7 +54,7 @@ Public Class CashAccountCount
         Try
             ' Deleting first keeps a single row per day and employee in c_cashlist, so saving the
             ' same day again replaces the earlier figures.
-            DeleteData(dtValue, UserNoCount, mycls, objcnn)
+            If Not CBool(DeleteData(dtValue, UserNoCount, mycls, objcnn)) Then Return False
             ' The figures are the ones left by the last Start; before Start runs they are all 0.
             Dim strSql As String = " insert into c_cashlist(" & _
                 "Countdate," & _
