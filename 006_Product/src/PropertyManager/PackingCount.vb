@@ -143,8 +143,9 @@ Namespace PropertyManager
         Sub Show(ByVal ProductName As String)
             Try
                 ' Passing Me lets the dialog read the totals from this object.
-                Dim frmPack As New ShowPackInformation(myLogin, ProductName, Me, mycls, objcnn)
-                frmPack.ShowDialog()
+                Using frmPack As New ShowPackInformation(myLogin, ProductName, Me, mycls, objcnn)
+                    frmPack.ShowDialog()
+                End Using
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
