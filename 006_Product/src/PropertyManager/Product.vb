@@ -35,7 +35,7 @@ Namespace PropertyManager
         End Sub
 
         Public Shared Function Delete(ByVal ProductNoStr As String, ByRef LoginInformation As Meclass.Share.Login, _
-                                     ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection) As Boolean
+                                     ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection, Optional ByVal tran As SqlTransaction = Nothing) As Boolean
 
             Dim s As SqlDataAdapter
             Dim sqlDelete As String
@@ -55,7 +55,7 @@ Namespace PropertyManager
                 sqlDelete = "delete from dbo.b_ProductProperty where ProductNo=@ProductNo"
 
                 s = New SqlDataAdapter
-                s.DeleteCommand = New SqlCommand(sqlDelete, c)
+                s.DeleteCommand = New SqlCommand(sqlDelete, c, tran)
                 s.DeleteCommand.Parameters.AddWithValue("@ProductNo", ProductNoStr.Trim)
                 ' A product number with no row affects zero rows and still returns True; only an
                 ' exception gives False.
@@ -76,6 +76,7 @@ Namespace PropertyManager
 
             Dim s As SqlDataAdapter
             Dim sqlInsert As String
+            Dim tran As SqlTransaction = Nothing
 
 
             Try
@@ -89,7 +90,8 @@ Namespace PropertyManager
                 ' one is inserted, so a successful Save leaves exactly one row for the product. If
                 ' Delete fails, it has already shown its own message, and Save returns False
                 ' without inserting.
-                If Delete(ProductNo.Trim, myLogin, mycls, Objcnn) Then
+                tran = Objcnn.BeginTransaction()
+                If Delete(ProductNo.Trim, myLogin, mycls, Objcnn, tran) Then
 
                     ' newId() makes a fresh RowGuid on every insert, so the product's RowGuid
                     ' changes each time it is saved.
@@ -98,7 +100,7 @@ Namespace PropertyManager
                     "values(@ProductNo,@Color,@ProducingArea,@Spec,@StorageUpper,@StorageLow,@Shape,@PeriodOfValidity,@Note,newId())"
 
                     s = New SqlDataAdapter
-                    s.InsertCommand = New SqlCommand(sqlInsert, Objcnn)
+                    s.InsertCommand = New SqlCommand(sqlInsert, Objcnn, tran)
                     ' Every string field is trimmed before binding. A field left as Nothing makes
                     ' Trim throw, so the Catch shows the message and Save returns False.
                     s.InsertCommand.Parameters.AddWithValue("@ProductNo", ProductNo.Trim)
@@ -111,14 +113,17 @@ Namespace PropertyManager
                     s.InsertCommand.Parameters.AddWithValue("@PeriodOfValidity", PeriodOfValidity.Trim)
                     s.InsertCommand.Parameters.AddWithValue("@Note", Note.Trim)
                     s.InsertCommand.ExecuteNonQuery()
+                    tran.Commit()
 
                     Return True
                 Else
+                    tran.Rollback()
                     Return False
                 End If
 
             Catch ex As Exception
                 Save = False
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 mycls.MsgboxShow("产品属性保存出错，可能要保存的数据不完整。", ex.Message, "提示窗口", MessageBoxIcon.Hand, True)
             End Try
 
@@ -262,7 +267,7 @@ Namespace PropertyManager
 
 
         Public Shared Function Delete(ByVal ProductNoStr As String, ByRef LoginInformation As Meclass.Share.Login, _
-                            ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection) As Boolean
+                            ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection, Optional ByVal tran As SqlTransaction = Nothing) As Boolean
             Dim s As SqlDataAdapter
             Dim sqlDelete As String
 
@@ -277,7 +282,7 @@ Namespace PropertyManager
 
                 sqlDelete = "delete from b_ProductPackingProperty where ProductNo=@ProductNo"
                 s = New SqlDataAdapter
-                s.DeleteCommand = New SqlCommand(sqlDelete, c)
+                s.DeleteCommand = New SqlCommand(sqlDelete, c, tran)
                 s.DeleteCommand.Parameters.AddWithValue("@ProductNo", ProductNoStr.Trim)
                 ' As in ProductProperty.Delete, zero affected rows still counts as success.
                 s.DeleteCommand.ExecuteNonQuery()
@@ -296,6 +301,7 @@ Namespace PropertyManager
 
             Dim s As SqlDataAdapter
             Dim sqlInsert As String
+            Dim tran As SqlTransaction = Nothing
 
 
             Try
@@ -307,7 +313,8 @@ Namespace PropertyManager
 
                 ' This follows the same replace pattern as ProductProperty.Save: the product's
                 ' packing row is deleted, then a fresh one is inserted.
-                If Delete(Me.ProductNo.Trim, myLogin, mycls, objcnn) Then
+                tran = objcnn.BeginTransaction()
+                If Delete(Me.ProductNo.Trim, myLogin, mycls, objcnn, tran) Then
 
                     sqlInsert = "insert into b_ProductPackingProperty " & _
                     "(ProductNo,Suttle,SuttleDwNo,GrossWeight,GrossWeightDwNo," & _
@@ -318,7 +325,7 @@ Namespace PropertyManager
                     "@PackUnitDwNo,newId())"
 
                     s = New SqlDataAdapter
-                    s.InsertCommand = New SqlCommand(sqlInsert, objcnn)
+                    s.InsertCommand = New SqlCommand(sqlInsert, objcnn, tran)
                     s.InsertCommand.Parameters.AddWithValue("@ProductNo", Me.ProductNo.Trim)
                     s.InsertCommand.Parameters.AddWithValue("@Suttle", Me.Suttle.Number)
                     s.InsertCommand.Parameters.AddWithValue("@SuttleDwNo", Me.Suttle.UnitNo.Trim)
@@ -336,14 +343,17 @@ Namespace PropertyManager
                     s.InsertCommand.Parameters.AddWithValue("@CountOfPack", Me.CountOfPack.Number)
                     s.InsertCommand.Parameters.AddWithValue("@PackUnitDwNo", Me.PackUnitNo.Trim)
                     s.InsertCommand.ExecuteNonQuery()
+                    tran.Commit()
 
                     Return True
                 Else
+                    tran.Rollback()
                     Return False
                 End If
 
             Catch ex As Exception
                 Save = False
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 mycls.MsgboxShow("产品包装属性保存出错，可能要保存的数据不完整。", ex.Message, "提示窗口", MessageBoxIcon.Hand, True)
             End Try
 
