@@ -95,6 +95,7 @@ Partial Public Class ShopSale
     End Sub
     Private Sub SaveUpdate()
         '保存单据及内容。
+        Dim tran As SqlTransaction = Nothing
         Try
             ' In a single-line If every statement after Then belongs to it, so the connection
             ' string is set and the connection opened only when it is closed. An open connection
@@ -112,6 +113,7 @@ Partial Public Class ShopSale
                 MsgBox("此单据已审核，不能修改已审核的单据。", MsgBoxStyle.Exclamation, "提示窗口")
                 Exit Sub
             End If
+            tran = objcnn.BeginTransaction()
             ' The WHERE uses the number the bill was loaded under, and SET writes the number now
             ' in mskNO. This lets the bill number itself be changed on save.
             Dim mys = "UPDATE c_OutBill set No =@No, " & _
@@ -141,15 +143,17 @@ Partial Public Class ShopSale
             objadp.UpdateCommand.Parameters.AddWithValue("@RealSumPrice", CDbl(txtRealSumPrice.Text))
             objadp.UpdateCommand.Parameters.AddWithValue("@ExchangeRate", CDbl(txtRate.Text.ToString.Trim))
             objadp.UpdateCommand.Parameters.AddWithValue("@OldNo", CurrentDisplayBillNo.Trim)
+            objadp.UpdateCommand.Transaction = tran
             objadp.UpdateCommand.ExecuteNonQuery()
             mycls.WriteSqlLog(MyLogin.UserName, Date.Now, "修改出库单［" & Me.mskNO.Text.ToString.Trim & "］。")
-            ' The header UPDATE has already run when this block starts, so a failure here leaves
-            ' the new header in place. It is reported by this inner catch, not the outer one.
+            ' The header UPDATE has already run in the transaction when this block starts, so a
+            ' failure here rolls it back. It is reported by this inner catch, not the outer one.
             Try
                 ' Items are deleted under the old number and reinserted under the new one. The
                 ' header is already renamed by this point, and the items follow it.
                 mys = "delete from c_OutItems where OutBillNo=@OutBillNo"
                 objadp.DeleteCommand = New SqlClient.SqlCommand(mys, objcnn)
+                objadp.DeleteCommand.Transaction = tran
                 objadp.DeleteCommand.Parameters.AddWithValue("@OutBillNo", CurrentDisplayBillNo.Trim)
                 objadp.DeleteCommand.ExecuteNonQuery()
 
@@ -180,8 +184,10 @@ Partial Public Class ShopSale
                     objadp.InsertCommand.Parameters.AddWithValue("@Number", CDbl(s))
                     objadp.InsertCommand.Parameters.AddWithValue("@UnitPrice", CDbl(p))
                     objadp.InsertCommand.Parameters.AddWithValue("@Note", r.Cells("备注").Value.ToString.Trim)
+                    objadp.InsertCommand.Transaction = tran
                     objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("修改完成。", MsgBoxStyle.Information, "提示窗口")
                 ' After a successful save the form is in edit mode. The next save then updates
                 ' this bill under its current number instead of inserting it a second time.
@@ -191,17 +197,21 @@ Partial Public Class ShopSale
                 CurrentDisplayBillNo = mskNO.Text.ToString.Trim
                 mycls.WriteSqlLog(MyLogin.UserName, Date.Now, "修改出库单［" & Me.mskNO.Text.ToString.Trim & "］的条目。")
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("出库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
     End Sub
     Private Sub SaveInsert()
+        Dim tran As SqlTransaction = Nothing
         Try
             If objcnn.State = ConnectionState.Closed Then objcnn.ConnectionString = mycls.SqlCnnTxt : objcnn.Open()
+            tran = objcnn.BeginTransaction()
             Dim mys = "INSERT INTO c_OutBill (No, BmNo, EmployeeNo,UserNo ,Date, Note, OutSortNo, ClientNO, ReceivableNo,MoneySortNo,RealSumPrice,ExchangeRate, RowGuid) VALUES (@No, " & _
                                                                                            "@BmNo, " & _
                                                                                            "@EmployeeNo," & _
@@ -230,6 +240,7 @@ Partial Public Class ShopSale
             objadp.InsertCommand.Parameters.AddWithValue("@ExchangeRate", CDbl(txtRate.Text.ToString.Trim))
             ' The header is inserted before the items. If the header fails, as with a duplicate
             ' number, no items are written.
+            objadp.InsertCommand.Transaction = tran
             objadp.InsertCommand.ExecuteNonQuery()
             ' This log line is written once the header is saved, before any item line is inserted.
             mycls.WriteSqlLog(MyLogin.UserName, Date.Now, "新增出库单［" & Me.mskNO.Text.ToString.Trim & "］。")
@@ -256,8 +267,10 @@ Partial Public Class ShopSale
                     objadp.InsertCommand.Parameters.AddWithValue("@Number", CDbl(s))
                     objadp.InsertCommand.Parameters.AddWithValue("@UnitPrice", CDbl(p))
                     objadp.InsertCommand.Parameters.AddWithValue("@Note", r.Cells("备注").Value.ToString.Trim)
+                    objadp.InsertCommand.Transaction = tran
                     objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
                 ' Switches to edit mode, so saving again goes through SaveUpdate and does not
                 ' insert the same number twice.
@@ -267,10 +280,12 @@ Partial Public Class ShopSale
                 ' Refreshes the audit buttons for the bill that now exists in the database.
                 SetAuditingBtn()
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("出库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

@@ -92,6 +92,18 @@ Public Class ShopSaleTests
     End Sub
 
     <Fact>
+    Public Sub ALineThatCannotBeSavedLeavesTheSavedSaleAsItWas()
+        Dim f As ShopSale.ShopSale = Open()
+        Dim no As String = Saved(f)
+        TypeCell(f.dtgView, 0, "数量", "6")
+        ' A note longer than the column holds makes the second line's insert fail.
+        TypeCell(f.dtgView, 1, "备注", New String("长"c, 501))
+        f.ToolSave.PerformClick()
+        Assert.DoesNotContain("修改完成。", Messages)
+        Assert.Equal(New Double() {5.0, 2.0}, New Double() {Number(no, P1), Number(no, P2)})
+    End Sub
+
+    <Fact>
     Public Sub RebateNoDiscountManualDiscountAndRebateRates()
         Dim f As ShopSale.ShopSale = Open()
         Fill(f, P1, "10", "10")
