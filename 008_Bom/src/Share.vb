@@ -14,6 +14,7 @@ Public Class Share
         Dim Result As Boolean = False
         Dim da As New SqlClient.SqlDataAdapter
         Dim sql As String
+        Dim tran As SqlTransaction = Nothing
 
         Try
             ' The permission check runs before the connection is touched, so a refused user causes
@@ -31,20 +32,29 @@ Public Class Share
             End If
 
             'Bom结构没有Domain，只直接删除
+            tran = c.BeginTransaction()
             sql = "delete from d_bomManufacture where NO=@BomNo"
-            da.DeleteCommand = New SqlCommand(sql, c)
+            da.DeleteCommand = New SqlCommand(sql, c, tran)
             da.DeleteCommand.Parameters.AddWithValue("@BomNo", BomNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
 
             sql = "delete from d_bomlist where BomNO=@BomNo"
-            da.DeleteCommand = New SqlCommand(sql, c)
+            da.DeleteCommand = New SqlCommand(sql, c, tran)
             da.DeleteCommand.Parameters.AddWithValue("@BomNo", BomNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
+            tran.Commit()
+            tran = Nothing
 
             Result = True
             ' The log entry is written only after both deletes have run without an exception.
             meClassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除产品BOM结构［" & BomNo.Trim & "］。")
         Catch ex As Exception
+            If tran IsNot Nothing Then
+                Try
+                    tran.Rollback()
+                Catch
+                End Try
+            End If
             meClassObj.MsgboxShow("删除产品BOM结构时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             meClassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
             ' Any failure is shown to the user, written to the error file and reported to the
@@ -110,7 +120,7 @@ Public Class Share
 
     Public Shared Sub PrintBill(ByRef LoginInformation As Login, ByVal ProductNo As String, ByVal PrintToView As Boolean, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection)
         Dim vSqlCnnTxt As String = meClassObj.SqlCnnTxt
-        Dim Sql As String, ds As DataTable, da As New SqlClient.SqlDataAdapter, rpt As CrystalDecisions.CrystalReports.Engine.ReportDocument
+        Dim Sql As String, ds As DataTable, da As New SqlClient.SqlDataAdapter, rpt As CrystalDecisions.CrystalReports.Engine.ReportDocument = Nothing
 
         Try
             If c.State = ConnectionState.Closed Then
@@ -155,12 +165,19 @@ Public Class Share
                 Else
                     rpt.SetParameterValue("CompanyName", meClassObj.GetLtdName())
                     rpt.PrintToPrinter(1, True, 0, 100)
+                    rpt.Close()
+                    rpt.Dispose()
+                    rpt = Nothing
                 End If
             Else
                 ' Zero rows means the BOM was not saved or has been deleted. Nothing is printed.
                 MsgBox("没有找到相关BOM信息[" & ProductNo.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
             End If
         Catch ex As Exception
+            If rpt IsNot Nothing Then
+                rpt.Close()
+                rpt.Dispose()
+            End If
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meClassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
