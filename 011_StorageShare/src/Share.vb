@@ -193,10 +193,10 @@ Public Class Share
                 ' Compares stock with the upper limit and fills the excess only when stock is
                 ' above it. For example, stock 120 and limit 100 give 20. The column stays
                 ' DBNull when stock is within the limit.
-                If myrow("总仓库存数量") > myrow("库存上限") Then
+                If Not IsDBNull(myrow("库存上限")) AndAlso myrow("总仓库存数量") > myrow("库存上限") Then
                     myrow("超出库存上限数量") = myrow("总仓库存数量") - myrow("库存上限")
                 End If
-                If myrow("总仓库存数量") < myrow("库存下限") Then
+                If Not IsDBNull(myrow("库存下限")) AndAlso myrow("总仓库存数量") < myrow("库存下限") Then
                     ' The shortfall is stored as a negative number. For example, stock 30 and
                     ' lower limit 50 give -20.
                     myrow("底于库存下限数量") = myrow("总仓库存数量") - myrow("库存下限")
