@@ -313,8 +313,8 @@ Public Class StorageCount
             End If
             ' Rows already saved for this department on EndDate are removed first, so saving again
             ' replaces the point instead of adding a second row per product. LastNumber reads only
-            ' the first matching row. Errors in the delete are shown and logged inside it, and the
-            ' inserts still run.
+            ' the first matching row. Errors in the delete are shown and logged inside it and then
+            ' raised, so no insert runs.
             DeleteStorageOnEndDate()
             Dim pn As String
             Dim sqlstr As String
@@ -368,6 +368,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -406,8 +407,8 @@ Public Class StorageCount
 #Region "获取某个产品的本期入库"
 
     ''' <summary>
-    ''' Failures are shown and logged here rather than raised, so Start goes on with whatever the
-    ''' table then holds.
+    ''' Failures are shown and logged here and then raised, so Start stops instead of counting
+    ''' with whatever the table then holds.
     ''' </summary>
     Private Sub GetInBilltb()
         Try
@@ -435,6 +436,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -486,6 +488,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -534,6 +537,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -582,6 +586,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
@@ -628,6 +633,7 @@ Public Class StorageCount
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Sub
 
