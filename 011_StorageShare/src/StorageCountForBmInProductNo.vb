@@ -126,8 +126,8 @@ Public Class StorageCountForBmInProductNo
             objadp.Fill(dt)
 
             ' No matching items gives zero rows and so 0. If every matching Number is NULL, SUM
-            ' returns DBNull, CDbl throws, and the catch below returns 0.
-            If dt.Rows.Count > 0 Then
+            ' returns DBNull, which also gives 0.
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0).Item("SumNumber")) Then
                 dblValue = CDbl(dt.Rows(0).Item("SumNumber"))
             Else
                 dblValue = 0.0
@@ -135,9 +135,9 @@ Public Class StorageCountForBmInProductNo
 
 
         Catch ex As Exception
-            ' A failing part returns 0 instead of throwing. StorageNumber then still adds up the
-            ' other parts, and the failure is visible only through the message box and the log.
-            dblValue = 0.0
+            ' A failing part returns NaN instead of throwing. StorageNumber then adds it to the
+            ' other parts, so its total is NaN too, and the failure is shown in the message box and the log.
+            dblValue = Double.NaN
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -190,14 +190,14 @@ Public Class StorageCountForBmInProductNo
             Dim dt As New DataTable
             objadp.Fill(dt)
 
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0).Item("SumNumber")) Then
                 dblValue = CDbl(dt.Rows(0).Item("SumNumber"))
             Else
                 dblValue = 0.0
             End If
 
         Catch ex As Exception
-            dblValue = 0.0
+            dblValue = Double.NaN
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -252,7 +252,7 @@ Public Class StorageCountForBmInProductNo
             Dim dt As New DataTable
             objadp.Fill(dt)
 
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0).Item("SumNumber")) Then
                 dblValue = CDbl(dt.Rows(0).Item("SumNumber"))
             Else
                 dblValue = 0.0
@@ -260,7 +260,7 @@ Public Class StorageCountForBmInProductNo
 
 
         Catch ex As Exception
-            dblValue = 0.0
+            dblValue = Double.NaN
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -307,13 +307,13 @@ Public Class StorageCountForBmInProductNo
             Dim dt As New DataTable
             objadp.Fill(dt)
 
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0).Item("SumNumber")) Then
                 dblValue = CDbl(dt.Rows(0).Item("SumNumber"))
             Else
                 dblValue = 0.0
             End If
         Catch ex As Exception
-            dblValue = 0.0
+            dblValue = Double.NaN
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -361,13 +361,13 @@ Public Class StorageCountForBmInProductNo
             Dim dt As New DataTable
             objadp.Fill(dt)
 
-            If dt.Rows.Count > 0 Then
+            If dt.Rows.Count > 0 AndAlso Not IsDBNull(dt.Rows(0).Item("SumNumber")) Then
                 dblValue = CDbl(dt.Rows(0).Item("SumNumber"))
             Else
                 dblValue = 0.0
             End If
         Catch ex As Exception
-            dblValue = 0.0
+            dblValue = Double.NaN
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

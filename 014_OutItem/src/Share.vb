@@ -192,7 +192,8 @@ Public Class Share
                         StorageNumbers = .StorageNumber
                     End With
 
-                    If StorageNumbers - OutNumber < 0 Then
+                    ' A stock that could not be read (NaN) is refused as well.
+                    If Not (StorageNumbers - OutNumber >= 0) Then
                         MsgBox("在启用库存出库安全策略时，不充许要出库的产品数量大于出库部门中该产品的库存数量。" & vbCr & _
                                "部门[" & BillSendBmNo.Trim & "]中产品[" & tempProductNo.Trim & "]的库存数为[" & StorageNumbers.ToString("#,##0.00") & "]" & _
                                 "，库存截止日期为当前单据日期[" & myBillDate.ToString("yyyy-MM-dd") & "]，不够出库数量[" & _

@@ -544,7 +544,7 @@ Public Class Share
                     outNumber = row.Item("Number")
                     count.CountSet(sendBmNo.Trim, productNo, billDate)
                     storageNumber = count.StorageNumber
-                    If storageNumber - outNumber < 0 Then
+                    If Not (storageNumber - outNumber >= 0) Then
                         MsgBox("在启用库存出库安全策略时，不充许要出库的产品数量大于出库部门中该产品的库存数量。" & vbCr & _
                                "部门[" & sendBmNo.Trim & "]中产品[" & productNo.Trim & "]的库存数为[" & _
                                storageNumber.ToString("#,##0.00") & "]，库存截止日期为当前单据日期[" & billDate.ToString("yyyy-MM-dd") & _

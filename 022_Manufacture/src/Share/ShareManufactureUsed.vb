@@ -713,8 +713,8 @@ Public Class ShareManufactureUsed
                     myClassStorage.CountSet(SendBmNo.Trim, ProductNo, billdate)
                     StorageNumber = myClassStorage.StorageNumber
                     ' Equal stock passes: stock 10 with a line of 10 gives 0 and is allowed, while
-                    ' a line of 12 gives -2 and is refused.
-                    If (StorageNumber - Number) < 0 Then
+                    ' a line of 12 gives -2 and is refused. So is a stock that could not be read (NaN).
+                    If Not (StorageNumber - Number >= 0) Then
                         MsgBox("在启用库存出库安全策略时，不充许要出库的产品数量大于出库部门中该产品的库存数量。" & vbCr & _
                                                       "部门[" & SendBmNo.Trim & "]中产品[" & ProductNo.Trim & _
                                                       "]的库存数为[" & StorageNumber.ToString("#,##0.00") & _
