@@ -23,14 +23,17 @@ Public Class Cost
         ' CostDt must be set before GetLastCostDate runs, because the average-mode query leaves
         ' out balances in CostDt's month. CostModeValue must be set first for the same reason.
         CostDt = mycls.GetCurrentServerDateTime
-        ' If GetLastCostDate fails, it ends without a Return and yields Date's default value, so
-        ' the tables below start from that date.
+        ' If GetLastCostDate fails, it ends without a Return and yields Date's default value; the
+        ' tables below are then left unloaded and Start does nothing.
         LastCostDt = GetLastCostDate()
+        If LastCostDt = Date.MinValue Then
+            Exit Sub
+        End If
 
         '初始化各种表
         Try
             ' The four tables are loaded once here and reused for every product. If loading fails
-            ' they stay Nothing, so each later lookup throws, is caught and reports zero.
+            ' they stay Nothing and Start does nothing.
             StorageTb = Share.Cost.GetCurrentStorageTable(CostDt, mycls, objcnn)
             ' Goods received and returned deliveries are read from the day after LastCostDt, since
             ' the balance dated LastCostDt already covers that day.
@@ -55,6 +58,10 @@ Public Class Cost
             '2.查询该产品的最后一次成本到当前时间的所有红色出库，计算数量和总金额
             '3.汇总1.和2.的数量和总金额，相加计算成本单价，再乘以现有库存，得到成本总价，该结果写入服务器，待查。
             '6.从最后一个成本分成，到当前，的所有出库单中的所有该产品的项处其出库成本。
+
+            If StorageTb Is Nothing OrElse InCostTb Is Nothing OrElse CostListTb Is Nothing OrElse RedOutTb Is Nothing Then
+                Exit Sub
+            End If
 
             If objcnn.State = ConnectionState.Closed Then
                 objcnn.ConnectionString = cnntxt
@@ -129,9 +136,9 @@ Public Class Cost
 
                 '核算成本：CurrentProductNo的成本更新到各出库表......
                 lbmsg.Text = "核算成本：" & CurrentProductNo & "的成本更新到各出库表......"
-                ' Every helper catches its own errors, shows them and logs them. A failure for one
-                ' product therefore does not stop the loop, and Start's own handler only sees
-                ' errors raised outside the helpers.
+                ' Every helper catches its own errors, shows them and logs them. A failure to write
+                ' a balance row is passed on and stops the loop; other helper failures do not, and
+                ' Start's own handler sees those only when raised outside the helpers.
                 WriteOutItems(LastCostDt.AddDays(1), CostDt, CurrentProductNo, UnitPrice)
                 bar.Value += 1
 
@@ -152,7 +159,7 @@ Public Class Cost
             Dim sqlstr As String = String.Empty
             ' Both sides of each comparison go through dbo.GetDateYYYYMMDD, so the comparison is
             ' by day and the whole end day is included whatever the time of day.
-            sqlstr = " UPDATE c_OutItems SET CurrentTotalCost = " & UnitCostPrice.ToString.Trim & " * c_OutItems.Number" & _
+            sqlstr = " UPDATE c_OutItems SET CurrentTotalCost = " & UnitCostPrice.ToString(System.Globalization.CultureInfo.InvariantCulture).Trim & " * c_OutItems.Number" & _
                      " FROM c_OutItems LEFT OUTER JOIN" & _
                       " c_OutBill ON c_OutItems.OutBillNo = c_OutBill.No" & _
                      " WHERE (dbo.GetDateYYYYMMDD(c_OutBill.Date) >= dbo.GetDateYYYYMMDD(convert(datetime,'" & StartDt.ToString("yyyy-MM-dd") & "'))) And" & _
@@ -163,7 +170,7 @@ Public Class Cost
             objadp.UpdateCommand.ExecuteNonQuery()
 
             '在最后一次成本计算之后，当前时间之前的所有报价单中的所有报价自品，将其成本更新。
-            sqlstr = "UPDATE c_QuoteItems SET CurrentTotalCost = " & UnitCostPrice.ToString.Trim & _
+            sqlstr = "UPDATE c_QuoteItems SET CurrentTotalCost = " & UnitCostPrice.ToString(System.Globalization.CultureInfo.InvariantCulture).Trim & _
                      " * c_QuoteItems.Number FROM c_QuoteItems LEFT OUTER JOIN" & _
                      " c_QuoteBill ON c_QuoteItems.QuoteBillNo = c_QuoteBill.No" & _
                      " WHERE (dbo.GetDateYYYYMMDD(c_QuoteBill.Date) >= dbo.GetDateYYYYMMDD(CONVERT(datetime, '" & StartDt.ToString("yyyy-MM-dd") & "'))) AND " & _
@@ -174,7 +181,7 @@ Public Class Cost
             objadp.UpdateCommand.ExecuteNonQuery()
 
             '在最后一次成本计算之后，当前时间之前的所有生产领用单中的所有领自品，将其成本更新。
-            sqlstr = "UPDATE d_ManufactureUsedItems SET CurrentTotalCost = " & UnitCostPrice.ToString.Trim & _
+            sqlstr = "UPDATE d_ManufactureUsedItems SET CurrentTotalCost = " & UnitCostPrice.ToString(System.Globalization.CultureInfo.InvariantCulture).Trim & _
                      " * d_ManufactureUsedItems.Number FROM d_ManufactureUsedItems LEFT OUTER JOIN" & _
                      " d_ManufactureUsedProduct ON d_ManufactureUsedItems.UsedNo = d_ManufactureUsedProduct.No" & _
                      " WHERE (dbo.GetDateYYYYMMDD(d_ManufactureUsedProduct.Date) >= dbo.GetDateYYYYMMDD(CONVERT(datetime, '" & StartDt.ToString("yyyy-MM-dd") & "'))) AND " & _
@@ -199,13 +206,14 @@ Public Class Cost
                 objcnn.ConnectionString = cnntxt
                 objcnn.Open()
             End If
-            sqlstr = "Insert into b_CostList(Date,ProductNo,SumNumber,SumPrice) values ('" & CostDate.ToString & " ',@ProductNo," & SumNumber.ToString.Trim & "," & SumPrice.ToString.Trim & ")"
+            sqlstr = "Insert into b_CostList(Date,ProductNo,SumNumber,SumPrice) values ('" & CostDate.ToString("s", System.Globalization.CultureInfo.InvariantCulture) & " ',@ProductNo," & SumNumber.ToString(System.Globalization.CultureInfo.InvariantCulture).Trim & "," & SumPrice.ToString(System.Globalization.CultureInfo.InvariantCulture).Trim & ")"
             objadp.InsertCommand = New SqlCommand(sqlstr, objcnn)
             objadp.InsertCommand.Parameters.AddWithValue("@ProductNo", ProductNo.Trim)
             objadp.InsertCommand.ExecuteNonQuery()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
 
     End Sub
