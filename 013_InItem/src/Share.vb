@@ -99,9 +99,9 @@ Public Class Share
                 IsAuditingInBill = False
             End If
         Catch ex As Exception
-            ' On a query error the result is False, the same answer as not approved, given after
+            ' On a query error the result is True, the same answer as approved, given after
             ' the message box.
-            IsAuditingInBill = False
+            IsAuditingInBill = True
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meCls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -258,9 +258,8 @@ Public Class Share
     End Function
 
     ''' <summary>
-    ''' Returns the bill's date. If no row matches, or the query fails, the function value is never
-    ''' assigned and the caller gets Date's default value. The costing check then runs with that
-    ''' value.
+    ''' Returns the bill's date. If no row matches, or the query fails, the error is shown, logged
+    ''' and thrown to the caller, so the costing check does not run with a default value.
     ''' </summary>
     Private Shared Function GetBillDate(ByVal BillNoString As String, _
                                         ByRef meClassObj As Meclass.MeClass, _
@@ -279,10 +278,13 @@ Public Class Share
             da.Fill(dt)
             If dt.Rows.Count > 0 Then
                 GetBillDate = CDate(dt.Rows(0)("date"))
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meCls.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
     End Function
 
@@ -794,10 +796,15 @@ Public Class Share
                     rptd.SetParameterValue("CompanyName", meCls.GetLtdName)
                     f.Show()
                 Else
-                    rptd.SetParameterValue("TotalJe", TotalPrice.ToString("#,##0.00"))
-                    rptd.SetParameterValue("UpperJe", MoneyName.Trim & "大写" & Meclass.MoneyConver.Conver(UpperTotalPrice) & "   " & UpperTotalPrice.ToString(Sign.Trim & "#,##0.00"))
-                    rptd.SetParameterValue("CompanyName", meCls.GetLtdName)
-                    rptd.PrintToPrinter(1, True, 0, 100)
+                    Try
+                        rptd.SetParameterValue("TotalJe", TotalPrice.ToString("#,##0.00"))
+                        rptd.SetParameterValue("UpperJe", MoneyName.Trim & "大写" & Meclass.MoneyConver.Conver(UpperTotalPrice) & "   " & UpperTotalPrice.ToString(Sign.Trim & "#,##0.00"))
+                        rptd.SetParameterValue("CompanyName", meCls.GetLtdName)
+                        rptd.PrintToPrinter(1, True, 0, 100)
+                    Finally
+                        rptd.Close()
+                        rptd.Dispose()
+                    End Try
                 End If
             Else
                 MsgBox("没有找到相关单据[" & InNo.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
