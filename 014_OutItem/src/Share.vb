@@ -179,12 +179,16 @@ Public Class Share
                 ' Built once with empty keys. CountSet re-targets it for each row before
                 ' StorageNumber is read.
                 Dim StorageCount As New Storage.Share.StorageCountForBmInProductNo("", "", myBillDate, LoginInformation, myMeClass, SqlCnn)
+                ' Running total per product, so rows of the same product are checked together.
+                Dim OutNumberByProduct As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
 
                 For Each BillItem As DataRow In SdtForCount.Rows
                     Dim tempProductNo As String = BillItem("ProductNo").ToString.Trim
                     ' A null Number cannot convert to Double. The audit then stops in the catch
                     ' with False.
                     Dim OutNumber As Double = BillItem("Number")
+                    If OutNumberByProduct.ContainsKey(tempProductNo) Then OutNumber += OutNumberByProduct(tempProductNo)
+                    OutNumberByProduct(tempProductNo) = OutNumber
                     Dim StorageNumbers As Double
 
                     With StorageCount
@@ -968,6 +972,8 @@ Public Class Share
                     ' Prints one collated copy straight to the printer that PrinterSet assigned
                     ' for "ReportOutBill".
                     cReportBill.PrintToPrinter(1, True, 0, 100)
+                    cReportBill.Close()
+                    cReportBill.Dispose()
                 End If
             Else
                 ' An empty result means the bill has no item rows, because the query filters on

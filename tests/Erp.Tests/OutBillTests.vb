@@ -243,6 +243,22 @@ Public Class OutBillTests
     End Sub
 
     <Fact>
+    Public Sub AuditChecksTheStockAgainstAllLinesOfAProduct()
+        Dim f As OutItem.OutBill = Open()
+        ' A product with 10 in stock, on two lines of 6.
+        Dim p As String = Unique("P"), inNo As String = Unique("IN")
+        Sql("insert into b_Product (No,ProductName,DwNo) values (@p0,'产品三','01')", p)
+        Sql("insert into c_InBill (No,BmNo,Date,Auditing,AuditingDate,AuditingUserNo) values (@p0,'01',@p1,'已审核',@p1,'admin')", inNo, Date.Today.AddDays(-1))
+        Sql("insert into c_InItems (InBillNo,ProductNo,Number,UnitPrice) values (@p0,@p1,10,1)", inNo, p)
+        Dim no As String = Fill(f, p, "6", "1", p, "6", "1")
+        f.ToolSave.PerformClick()
+        Messages.Clear()
+        f.审核ToolStripMenuItem.PerformClick()
+        Assert.Contains("不够出库数量[12.00]", Messages.Single)
+        Assert.True(IsDBNull(Bill(no)("AuditingDate")))
+    End Sub
+
+    <Fact>
     Public Sub MarkProcessedAndUndo()
         Dim f As OutItem.OutBill = Open()
         Dim no As String = Saved(f)
