@@ -588,6 +588,7 @@ Public Class SaleOrder
         Dim CnnString As String = mc.SqlCnnTxt '取连接字符串
         Dim cmdstring As String
 
+        Dim tr As SqlClient.SqlTransaction = Nothing
         DeleteBill = True
         Try
             If IsAuditingBill(BillNo, mc, c) Then
@@ -608,24 +609,32 @@ Public Class SaleOrder
                     Cn.Open() '打开连接
                 End If
 
-                ' Each delete commits on its own. If the header delete fails, its items are
-                ' already removed and both log lines for the items are written.
+                ' Both deletes run in one transaction. If the header delete fails, the item
+                ' delete is rolled back, though the log line for the items is already written.
+                tr = Cn.BeginTransaction()
                 cmdstring = " delete from c_SaleOrderItems where SaleOrderNo =@No"
-                DA.DeleteCommand = New SqlClient.SqlCommand(cmdstring, Cn)
+                DA.DeleteCommand = New SqlClient.SqlCommand(cmdstring, Cn, tr)
                 DA.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 DA.DeleteCommand.ExecuteNonQuery()
                 mc.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除销售定单［" + BillNo.Trim + "］的条目。")
 
                 cmdstring = " delete from c_SaleOrderBill where NO =@No"
-                DA.DeleteCommand = New SqlClient.SqlCommand(cmdstring, Cn)
+                DA.DeleteCommand = New SqlClient.SqlCommand(cmdstring, Cn, tr)
                 DA.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 DA.DeleteCommand.ExecuteNonQuery()
+                tr.Commit()
                 mc.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除销售定单［" + BillNo.Trim + "］。")
 
                 DeleteBill = True
             End If
         Catch ex As Exception
             DeleteBill = False
+            If tr IsNot Nothing AndAlso tr.Connection IsNot Nothing Then
+                Try
+                    tr.Rollback()
+                Catch
+                End Try
+            End If
             mc.MsgboxShow("删除单据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             mc.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -737,6 +746,8 @@ Public Class SaleOrder
                     rpt.SetParameterValue("UpperJe", DestinationMoneyName.Trim + "大写" + Meclass.MoneyConver.Conver(TotalMoney) + "   " + TotalMoney.ToString(DestinationMoneySign.Trim & "#,##0.00")) '传递参数
                     ' This prints one collated copy.
                     rpt.PrintToPrinter(1, True, 0, 100)
+                    rpt.Close()
+                    rpt.Dispose()
                 End If
             Else
                 MsgBox("没有找到相关单据[" + SaleOrderBill.Trim + "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
@@ -863,6 +874,8 @@ Public Class SaleOrder
                     rpt.SetParameterValue("Tel", mc.GetLtdTel().Trim)
                     rpt.SetParameterValue("Fax", mc.GetLtdFax.Trim)
                     rpt.PrintToPrinter(1, True, 0, 100)
+                    rpt.Close()
+                    rpt.Dispose()
                 End If
             Else
                 MsgBox("没有找到相关单据[" + SaleOrderBill.Trim + "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
