@@ -22,8 +22,8 @@ Public Class Share
             sda.SelectCommand.Parameters.AddWithValue("@BillNo", DanNo.Trim)
             Dim dt As New DataTable
             sda.Fill(dt)
-            ' No matching bill, or any error below, leaves the result False, so callers treat a
-            ' missing bill as not approved.
+            ' No matching bill leaves the result False, so callers treat a missing bill as not
+            ' approved; an error below returns True, so callers do not change the bill.
             If dt.Rows.Count > 0 Then
                 ' Only the exact status 已审核 after trimming counts as approved; a Null status, as
                 ' left by CancelAuditDan, reads as an empty string.
@@ -36,6 +36,7 @@ Public Class Share
 
         Catch ex As Exception
             m.MsgboxShow(ex.Message, ex.StackTrace, "提示窗口", MessageBoxIcon.Hand, True)
+            sReturn = True
         End Try
         Return sReturn
     End Function
