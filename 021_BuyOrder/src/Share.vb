@@ -27,8 +27,8 @@ Public Class Share
         sqlcnntxt = MeClassObj.SqlCnnTxt
         '判断是否已审核
         Try
-            ' IsAuditingBuyOrderBill answers False when its own query fails, after showing its
-            ' message. In that case deletion goes on to the permission check.
+            ' IsAuditingBuyOrderBill answers True when its own query fails, after showing its
+            ' message. In that case deletion stops as for an audited bill.
             If IsAuditingBuyOrderBill(BuyOrderNo, c) Then
                 k = False
                 If ShowIsAuditing Then
@@ -78,8 +78,8 @@ Public Class Share
     Public Shared Function IsAuditingBuyOrderBill(ByVal BuyOrderNo As String, _
     ByRef c As SqlConnection _
             ) As Boolean
-        ' Returns False when the bill does not exist. Also returns False after showing a message
-        ' when the query fails.
+        ' Returns False when the bill does not exist. Returns True after showing a message
+        ' when the query fails, so callers treat the bill as audited.
         Dim k As Boolean = True
         Dim sqlcnntxt As String
         Dim cn As SqlConnection = c
@@ -105,7 +105,7 @@ Public Class Share
                 k = False
             End If
         Catch ex
-            k = False
+            k = True
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             MeClassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -800,26 +800,35 @@ Public Class Share
                 Next
                 dt.AcceptChanges()
                 Dim rdoc As New CrystalDecisions.CrystalReports.Engine.ReportDocument
-                rdoc.Load(Application.StartupPath & "\Report\ReportBuyOrderBill.rpt")
-                objMeClass.PrinterSet(rdoc, "ReportBuyOrderBill")
-                ' The column aliases in the query are the field names the report binds to.
-                ' Renaming one breaks the matching report field.
-                rdoc.SetDataSource(dt)
-                If PrintToView Then
-                    Dim reportview As New Meclass.ReportView(rdoc, False)
-                    reportview.WindowState = FormWindowState.Maximized
-                    ' The same two parameters are set in both branches. The total shows in words
-                    ' and in figures. For example, a sum of 1234.5 shows as "1,234.50".
-                    rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
-                    rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
-                    reportview.Show()
-                    Exit Sub
-                Else
-                    rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
-                    rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
-                    ' Prints one collated copy of the report.
-                    rdoc.PrintToPrinter(1, True, 0, 100)
-                End If
+                Dim rdocShown As Boolean = False
+                Try
+                    rdoc.Load(Application.StartupPath & "\Report\ReportBuyOrderBill.rpt")
+                    objMeClass.PrinterSet(rdoc, "ReportBuyOrderBill")
+                    ' The column aliases in the query are the field names the report binds to.
+                    ' Renaming one breaks the matching report field.
+                    rdoc.SetDataSource(dt)
+                    If PrintToView Then
+                        Dim reportview As New Meclass.ReportView(rdoc, False)
+                        reportview.WindowState = FormWindowState.Maximized
+                        ' The same two parameters are set in both branches. The total shows in words
+                        ' and in figures. For example, a sum of 1234.5 shows as "1,234.50".
+                        rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
+                        rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
+                        reportview.Show()
+                        rdocShown = True
+                        Exit Sub
+                    Else
+                        rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
+                        rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
+                        ' Prints one collated copy of the report.
+                        rdoc.PrintToPrinter(1, True, 0, 100)
+                    End If
+                Finally
+                    If Not rdocShown Then
+                        rdoc.Close()
+                        rdoc.Dispose()
+                    End If
+                End Try
             Else
                 ' Also reached when the bill exists but has no item lines.
                 MsgBox("没有找到相关单据[" & BillNoString.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
@@ -907,21 +916,30 @@ Public Class Share
                 Next
                 dt.AcceptChanges()
                 Dim rdoc As New CrystalDecisions.CrystalReports.Engine.ReportDocument
-                rdoc.Load(Application.StartupPath & "\Report\ReportBuyOrderLeatherBill.rpt")
-                objMeClass.PrinterSet(rdoc, "ReportBuyOrderLeatherBill")
-                rdoc.SetDataSource(dt)
-                If PrintToView Then
-                    Dim reportview As New Meclass.ReportView(rdoc, False)
-                    reportview.WindowState = FormWindowState.Maximized
-                    rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
-                    rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
-                    reportview.Show()
-                    Exit Sub
-                Else
-                    rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
-                    rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
-                    rdoc.PrintToPrinter(1, True, 0, 100)
-                End If
+                Dim rdocShown As Boolean = False
+                Try
+                    rdoc.Load(Application.StartupPath & "\Report\ReportBuyOrderLeatherBill.rpt")
+                    objMeClass.PrinterSet(rdoc, "ReportBuyOrderLeatherBill")
+                    rdoc.SetDataSource(dt)
+                    If PrintToView Then
+                        Dim reportview As New Meclass.ReportView(rdoc, False)
+                        reportview.WindowState = FormWindowState.Maximized
+                        rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
+                        rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
+                        reportview.Show()
+                        rdocShown = True
+                        Exit Sub
+                    Else
+                        rdoc.SetParameterValue("TotalJe", "合计大写：" & Meclass.MoneyConver.Conver(sum) & "     小写：" & sum.ToString("#,##0.00"))
+                        rdoc.SetParameterValue("CompanyName", objMeClass.GetLtdName)
+                        rdoc.PrintToPrinter(1, True, 0, 100)
+                    End If
+                Finally
+                    If Not rdocShown Then
+                        rdoc.Close()
+                        rdoc.Dispose()
+                    End If
+                End Try
             Else
                 MsgBox("没有找到相关单据[" & BillNoString.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
             End If
