@@ -5,6 +5,7 @@ Partial Public Class ManufactureOrderBill
     ''' 更新单据
     ''' </summary>
     Private Sub SaveUpdate()
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
             ' The shared connection is opened only when it is closed, and it is left open
             ' afterwards for the other methods to use.
@@ -28,15 +29,16 @@ Partial Public Class ManufactureOrderBill
 
             UpdateSql = "UPDATE d_ManufactureOrderBill set No =@No,DeliveryAddress=@DeliveryAddress,DeliveryDate=@DeliveryDate,ClientOrderNo=@ClientOrderNo, BmNo =@BmNo, EmployeeNo = @EmployeeNo, Date =@Date, Note = @Note, ManufactureSortNo =@ManufactureSortNo, ClientNo = @ClientNo, ReceivableNo =@ReceivableNo,MoneySortNo=@MoneySortNo,UserNo=@UserNo,ExchangeRate=@ExchangeRate where No=@OldNo"
 
-            objadp.UpdateCommand = New SqlClient.SqlCommand(UpdateSql, objcnn)
+            tran = objcnn.BeginTransaction()
+            objadp.UpdateCommand = New SqlClient.SqlCommand(UpdateSql, objcnn, tran)
             With objadp.UpdateCommand.Parameters
                 .AddWithValue("@No", mskNO.Text.ToString.Trim)
                 .AddWithValue("@DeliveryAddress", txtDeliveryAddress.Text.ToString.Trim)
-                .AddWithValue("@DeliveryDate", dtpDeliveryDate.Value.Date.ToString)
+                .AddWithValue("@DeliveryDate", dtpDeliveryDate.Value.Date)
                 .AddWithValue("@ClientOrderNo", txtClientOrderNo.Text.ToString.Trim)
                 .AddWithValue("@BmNo", cmbBmNo.SelectedValue.ToString.Trim)
                 .AddWithValue("@EmployeeNo", cmbEmployeeNo.SelectedValue.ToString.Trim)
-                .AddWithValue("@Date", dtpDate.Value.ToString)
+                .AddWithValue("@Date", dtpDate.Value)
                 .AddWithValue("@Note", txtNote.Text.ToString.Trim)
                 .AddWithValue("@ManufactureSortNo", cmbManufactureSortNo.SelectedValue.ToString.Trim)
                 .AddWithValue("@ClientNo", mskClientNo.Text.ToString.Trim)
@@ -51,16 +53,15 @@ Partial Public Class ManufactureOrderBill
             objadp.UpdateCommand.ExecuteNonQuery()
             mycls.WriteSqlLog(myLogin.UserName, Date.Now, "修改生产定单［" & mskNO.Text.ToString.Trim & "］。")
 
-            ' The header UPDATE, the item DELETE and each INSERT are separate commands with no
-            ' transaction, so a failure in this block leaves the header saved and only the item
-            ' rows inserted so far.
+            ' The header UPDATE, the item DELETE and each INSERT run in one transaction, so a
+            ' failure in this block rolls back the header and the item rows together.
             Try
 
                 ' Items are deleted under the old number but reinserted under mskNO, because the
                 ' UPDATE above may have renamed the bill from @OldNo to @No.
                 Dim DelSql As String = "delete from d_ManufactureOrderItems where ManufactureOrderNO=@BillNo"
 
-                objadp.DeleteCommand = New SqlClient.SqlCommand(DelSql, objcnn)
+                objadp.DeleteCommand = New SqlClient.SqlCommand(DelSql, objcnn, tran)
                 objadp.DeleteCommand.Parameters.AddWithValue("@BillNo", CurrentDisplayBillNo.Trim)
 
                 objadp.DeleteCommand.ExecuteNonQuery()
@@ -86,7 +87,7 @@ Partial Public Class ManufactureOrderBill
                     " VALUES (@OrderNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
 
-                    objadp.InsertCommand = New SqlClient.SqlCommand(insSql, objcnn)
+                    objadp.InsertCommand = New SqlClient.SqlCommand(insSql, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@OrderNo", mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", dtgRow.Cells.Item("产品编号").Value.ToString.Trim)
@@ -99,6 +100,7 @@ Partial Public Class ManufactureOrderBill
                 Next
 
 
+                tran.Commit()
                 MsgBox("修改完成。", MsgBoxStyle.Information, "提示窗口")
                 isEditView = True
                 ' This is set only after all item inserts succeed, so later saves, refreshes,
@@ -107,6 +109,7 @@ Partial Public Class ManufactureOrderBill
                 CurrentDisplayBillNo = mskNO.Text.ToString.Trim()
                 mycls.WriteSqlLog(myLogin.UserName, Date.Now, "修改生产定单［" & mskNO.Text.ToString.Trim & "］的条目。")
             Catch ex As Exception
+                If tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
@@ -115,6 +118,7 @@ Partial Public Class ManufactureOrderBill
             ' Every exception from the header step lands here, including connection errors, so
             ' this duplicate-number text is shown whatever the cause. The inner Try keeps item
             ' failures out of this handler.
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("生产定单号有重复。原因请参考：" & vbCr + vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -135,12 +139,12 @@ Partial Public Class ManufactureOrderBill
             With objadp.InsertCommand.Parameters
                 .AddWithValue("@No", mskNO.Text.ToString.Trim)
                 .AddWithValue("@DeliveryAddress", txtDeliveryAddress.Text.ToString.Trim)
-                .AddWithValue("@DeliveryDate", dtpDeliveryDate.Value.Date.ToString.Trim)
+                .AddWithValue("@DeliveryDate", dtpDeliveryDate.Value.Date)
                 .AddWithValue("@ClientOrderNo", txtClientOrderNo.Text.ToString.Trim)
                 .AddWithValue("@BmNo", cmbBmNo.SelectedValue.ToString.Trim)
                 .AddWithValue("@EmployeeNo", cmbEmployeeNo.SelectedValue.ToString.Trim)
                 .AddWithValue("@UserNo", cmbUserNo.SelectedValue.ToString.Trim)
-                .AddWithValue("@Date", dtpDate.Value.ToString)
+                .AddWithValue("@Date", dtpDate.Value)
                 .AddWithValue("@Note", txtNote.Text.ToString.Trim)
                 .AddWithValue("@ManufactureSortNo", cmbManufactureSortNo.SelectedValue.ToString.Trim)
                 .AddWithValue("@ClientNo", mskClientNo.Text.ToString.Trim)
