@@ -585,6 +585,7 @@ Public Class ManufactureOrder
     Public Shared Function DeleteBill(ByVal LoginInformation As Login, ByVal BillNo As String, ByVal ShowIsAuditing As Boolean, ByVal ShowNoDeleteImpower As Boolean, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection) As Boolean
         DeleteBill = True
         Dim sqlText As String
+        Dim tran As SqlTransaction = Nothing
         Dim sdp As New SqlDataAdapter
         Dim cnn As SqlConnection = c
         With meClassObj
@@ -612,21 +613,24 @@ Public Class ManufactureOrder
                     cnn.ConnectionString = SqlCnnText
                     cnn.Open()
                 End If
-                ' Items are deleted before the header row. The two deletes are separate
-                ' statements, so a failure on the header delete leaves a header with no items.
+                ' Items are deleted before the header row. Both deletes run in one transaction,
+                ' so a failure on the header delete leaves the items in place.
+                tran = cnn.BeginTransaction()
                 sqlText = " delete from d_ManufactureOrderItems where ManufactureOrderNO =@No"
-                sdp.DeleteCommand = New SqlCommand(sqlText, cnn)
+                sdp.DeleteCommand = New SqlCommand(sqlText, cnn, tran)
                 sdp.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 sdp.DeleteCommand.ExecuteNonQuery()
                 .WriteSqlLog(LoginInformation.UserName, Date.Now, "删除生产定单［" & BillNo.Trim & "］的条目。")
                 sqlText = " delete from d_ManufactureOrderBill where NO =@No"
-                sdp.DeleteCommand = New SqlCommand(sqlText, cnn)
+                sdp.DeleteCommand = New SqlCommand(sqlText, cnn, tran)
                 sdp.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 sdp.DeleteCommand.ExecuteNonQuery()
+                tran.Commit()
                 .WriteSqlLog(LoginInformation.UserName, Date.Now, "删除生产定单［" & BillNo.Trim & "］。")
                 DeleteBill = True
             Catch ex As Exception
                 DeleteBill = False
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 ' Delete errors go through MsgboxShow rather than MsgBox. Either way DeleteBill
                 ' returns False and the error is written to the file.
                 .MsgboxShow("删除单据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
