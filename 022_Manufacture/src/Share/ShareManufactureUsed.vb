@@ -702,14 +702,17 @@ Public Class ShareManufactureUsed
                 Dim Number As Double
                 Dim ProductNo As String
                 Dim StorageNumber As Double
-                ' Each line is tested alone against the full stock, so two lines of the same
-                ' product are not added together. The loop stops at the first short line, and
+                Dim UsedByProduct As New System.Collections.Generic.Dictionary(Of String, Double)
+                ' Lines of the same product are added together before being tested against the
+                ' stock. The loop stops at the first short line, and
                 ' nothing has been written by then.
                 For Each CurrentRow As DataRow In BillItemDataTable.Rows
                     ProductNo = CurrentRow("ProductNo").ToString.Trim
                     ' A Null Number makes CDbl throw; the error lands in the Catch and the audit
                     ' returns False.
                     Number = CDbl(CurrentRow("Number"))
+                    If UsedByProduct.ContainsKey(ProductNo) Then Number += UsedByProduct(ProductNo)
+                    UsedByProduct(ProductNo) = Number
                     myClassStorage.CountSet(SendBmNo.Trim, ProductNo, billdate)
                     StorageNumber = myClassStorage.StorageNumber
                     ' Equal stock passes: stock 10 with a line of 10 gives 0 and is allowed, while
@@ -881,6 +884,7 @@ Public Class ShareManufactureUsed
         myda = New SqlDataAdapter
         sqlstring = mc.SqlCnnTxt
 
+        Dim trans As SqlTransaction = Nothing
         DeleteBill = True
         ' Audited slips are never deleted. This check runs before the rights check, so its message
         ' takes precedence; an error inside IsAuditingBill returns False and lets the deletion go
@@ -914,9 +918,11 @@ Public Class ShareManufactureUsed
 
                 '先删除各条条目
                 Dim sql As String = " delete from d_ManufactureUsedItems where UsedNo =@No"
-                ' Lines are removed before the header. The two deletes run as separate commands,
-                ' and each writes its own log entry.
+                ' Lines are removed before the header. The two deletes run as separate commands
+                ' in one transaction, and each writes its own log entry.
+                trans = cnn.BeginTransaction()
                 myda.DeleteCommand = New SqlClient.SqlCommand(sql, cnn)
+                myda.DeleteCommand.Transaction = trans
                 myda.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim())
                 myda.DeleteCommand.ExecuteNonQuery()
                 '写日志
@@ -925,8 +931,10 @@ Public Class ShareManufactureUsed
                 '再删除整个单据
                 sql = " delete from d_ManufactureUsedProduct where NO =@No"
                 myda.DeleteCommand = New SqlClient.SqlCommand(sql, cnn)
+                myda.DeleteCommand.Transaction = trans
                 myda.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim())
                 myda.DeleteCommand.ExecuteNonQuery()
+                trans.Commit()
                 '写日志
                 mc.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除领料单［" & BillNo.Trim() & "］。")
                 DeleteBill = True
@@ -934,6 +942,12 @@ Public Class ShareManufactureUsed
 
         Catch myerror As Exception
             DeleteBill = False
+            If trans IsNot Nothing AndAlso trans.Connection IsNot Nothing Then
+                Try
+                    trans.Rollback()
+                Catch
+                End Try
+            End If
             mc.MsgboxShow("删除单据时发生意外。", myerror.Message, "", MessageBoxIcon.Exclamation, False)
             mc.ErrWriteToFile(myerror.Message, myerror.StackTrace)
         End Try
@@ -960,6 +974,7 @@ Public Class ShareManufactureUsed
         Dim Login As Meclass.Share.Login = LoginInformation
         Dim cnn As SqlClient.SqlConnection = c
         Dim sqlstring As String = mc.SqlCnnTxt
+        Dim ThisReport As CrystalDecisions.CrystalReports.Engine.ReportDocument = Nothing
 
         Try
             If cnn.State = ConnectionState.Closed Then
@@ -1013,7 +1028,7 @@ Public Class ShareManufactureUsed
                 ' The table is left with no pending changes before it is handed to the report.
                 ThisDataTable.AcceptChanges()
 
-                Dim ThisReport As New CrystalDecisions.CrystalReports.Engine.ReportDocument
+                ThisReport = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                 ' The report file is read from the Report folder under the startup path; a missing
                 ' file throws into the Catch.
                 ThisReport.Load(Windows.Forms.Application.StartupPath & "\Report\ReportManufactureUsedBill.rpt")
@@ -1028,6 +1043,8 @@ Public Class ShareManufactureUsed
                     ' CompanyName is set in both branches, after SetDataSource.
                     ThisReport.SetParameterValue("CompanyName", mc.GetLtdName())
                     myReportViewForm.Show()
+                    ' The viewer form keeps the report from here on.
+                    ThisReport = Nothing
                 Else
                     ThisReport.SetParameterValue("CompanyName", mc.GetLtdName())
                     ' Prints one copy, collated, with the page range 0 to 100.
@@ -1039,6 +1056,11 @@ Public Class ShareManufactureUsed
         Catch myerror As Exception
             MsgBox(myerror.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mc.ErrWriteToFile(myerror.Message, myerror.StackTrace)
+        Finally
+            If ThisReport IsNot Nothing Then
+                ThisReport.Close()
+                ThisReport.Dispose()
+            End If
         End Try
     End Sub
 #End Region
