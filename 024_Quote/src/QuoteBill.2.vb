@@ -37,6 +37,7 @@ Partial Public Class QuoteBill
         Dim objRow As DataGridViewRow
         Dim Num2 As String
         Dim UnitPrice As String
+        Dim tran As SqlTransaction = Nothing
         Try
             If objcnn.State = ConnectionState.Closed Then
                 objcnn.ConnectionString = cnnTxt
@@ -66,7 +67,8 @@ Partial Public Class QuoteBill
                 "ReceivableNo =@ReceivableNo,MoneySortNo=@MoneySortNo,ExchangeRate=@ExchangeRate where No=@OldNo"
             End If
 
-            objadp.UpdateCommand = New SqlCommand(MsSql, objcnn)
+            tran = objcnn.BeginTransaction()
+            objadp.UpdateCommand = New SqlCommand(MsSql, objcnn, tran)
             With objadp.UpdateCommand.Parameters
                 .AddWithValue("@No", CStr(mskNO.Text.ToString.Trim))
                 .AddWithValue("@ClientNo", CStr(mskClientNo.Text.ToString.Trim))
@@ -85,13 +87,17 @@ Partial Public Class QuoteBill
                 ' WHERE still finds the row after the user has typed a new bill number into mskNO.
                 .AddWithValue("@OldNo", CurrentDisplayBillNo.Trim)
             End With
-            objadp.UpdateCommand.ExecuteNonQuery()
+            If objadp.UpdateCommand.ExecuteNonQuery() = 0 Then
+                tran.Rollback()
+                MsgBox("没有找到要修改的报价单［" & CurrentDisplayBillNo.Trim & "］。", MsgBoxStyle.Exclamation, "提示窗口")
+                Exit Sub
+            End If
             mycls.WriteSqlLog(myLogin.UserName, DateTime.Now, "修改报价单［" & CStr(mskNO.Text.ToString.Trim) & "］。")
-            ' Each statement commits on its own. If one insert fails, the header update and the
-            ' delete stay in place, and only the rows before it are saved.
+            ' The header update, the delete and the inserts commit together. If one insert fails,
+            ' none of them is kept.
             Try
                 MsSql = "delete from c_QuoteItems where QuoteBillNo=@QuoteBillNo"
-                objadp.DeleteCommand = New SqlCommand(MsSql, objcnn)
+                objadp.DeleteCommand = New SqlCommand(MsSql, objcnn, tran)
                 objadp.DeleteCommand.Parameters.AddWithValue("@QuoteBillNo", CurrentDisplayBillNo.Trim)
                 objadp.DeleteCommand.ExecuteNonQuery()
                 ' A null or DBNull quantity or price is sent as "0". Values are passed as strings
@@ -108,7 +114,7 @@ Partial Public Class QuoteBill
                     UnitPrice = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
                         "@QuoteBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
-                    objadp.InsertCommand = New SqlCommand(UnitPrice, objcnn)
+                    objadp.InsertCommand = New SqlCommand(UnitPrice, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         ' Items are deleted under the old number and inserted under the new one,
                         ' so a renumbered bill keeps its items.
@@ -120,6 +126,7 @@ Partial Public Class QuoteBill
                     End With
                     objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("修改完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
                 ' After a successful save, the stored number becomes the key for the next update
@@ -127,12 +134,14 @@ Partial Public Class QuoteBill
                 Me.CurrentDisplayBillNo = CStr(Me.mskNO.Text.ToString.Trim)
                 mycls.WriteSqlLog(myLogin.UserName, DateTime.Now, "修改报价单［" & CStr(mskNO.Text.ToString.Trim) & "］的条目。")
             Catch ex As Exception
+                If tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
 
 
         Catch myerr As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("报价单号有重复。原因请参考：" & vbCr & vbCr & myerr.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(myerr.Message, myerr.StackTrace)
         End Try
