@@ -575,6 +575,7 @@ Namespace Share
                                           ByRef meClassObj As Meclass.MeClass, _
                                           ByRef c As System.Data.SqlClient.SqlConnection) As Boolean
             DeleteBill = True
+            Dim Tx As SqlClient.SqlTransaction = Nothing
             Dim me1 As Meclass.MeClass = meClassObj
             Dim SqlCnnTxt As String = me1.SqlCnnTxt
             Dim Comm As New SqlClient.SqlDataAdapter
@@ -596,22 +597,24 @@ Namespace Share
                     GoTo 100
                 End If
                 If CnnObj.State = ConnectionState.Closed Then CnnObj.ConnectionString = SqlCnnTxt : CnnObj.Open()
-                ' Lines are deleted before the header. The two deletes are separate statements
-                ' with no transaction, so a failure on the second leaves the header in place with
-                ' its lines already gone. Each step is logged on its own.
+                ' Lines are deleted before the header. Both deletes run in one transaction, so a
+                ' failure on the second rolls back the first. Each step is logged on its own.
+                Tx = CnnObj.BeginTransaction()
                 SqlTxt = " delete from c_QuoteItems where QuoteBillNo =@No"
-                Comm.DeleteCommand = New SqlClient.SqlCommand(SqlTxt, CnnObj)
+                Comm.DeleteCommand = New SqlClient.SqlCommand(SqlTxt, CnnObj, Tx)
                 Comm.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 Comm.DeleteCommand.ExecuteNonQuery()
-                me1.WriteSqlLog(LoginInformation.UserName, Now, "删除报价单［" & BillNo.Trim & "］的条目。")
                 SqlTxt = " delete from c_QuoteBill where NO =@No"
-                Comm.DeleteCommand = New SqlClient.SqlCommand(SqlTxt, CnnObj)
+                Comm.DeleteCommand = New SqlClient.SqlCommand(SqlTxt, CnnObj, Tx)
                 Comm.DeleteCommand.Parameters.AddWithValue("@No", BillNo.Trim)
                 Comm.DeleteCommand.ExecuteNonQuery()
+                Tx.Commit()
+                me1.WriteSqlLog(LoginInformation.UserName, Now, "删除报价单［" & BillNo.Trim & "］的条目。")
                 me1.WriteSqlLog(LoginInformation.UserName, Now, "删除报价单［" & BillNo.Trim & "］。")
                 DeleteBill = True
             Catch Exception As System.Exception
                 DeleteBill = False
+                If Not Tx Is Nothing AndAlso Not Tx.Connection Is Nothing Then Tx.Rollback()
                 me1.MsgboxShow("删除单据时发生意外。", Exception.Message, "", MessageBoxIcon.Warning, False)
                 me1.ErrWriteToFile(Exception.Message, Exception.StackTrace)
             End Try
@@ -627,6 +630,7 @@ Namespace Share
             Dim Comm As New SqlClient.SqlDataAdapter
             Dim SqlCnnTxt As String = me1.SqlCnnTxt
             Dim IsCanPrint As Boolean
+            Dim R As CrystalDecisions.CrystalReports.Engine.ReportDocument = Nothing
             Dim Exception As New System.Exception
             Try
                 If CnnObj.State = ConnectionState.Closed Then CnnObj.ConnectionString = SqlCnnTxt : CnnObj.Open()
@@ -670,7 +674,7 @@ Namespace Share
                         Dr("类别名称") = Product.Share.GetFullClassName(Dr("类别编号").ToString.Trim, "\", me1, CnnObj)
                     Next
                     Dtb.AcceptChanges()
-                    Dim R As New CrystalDecisions.CrystalReports.Engine.ReportDocument
+                    R = New CrystalDecisions.CrystalReports.Engine.ReportDocument
                     ' The report file is read from the Report folder under the application's
                     ' startup path. A missing file raises an error that ends in the catch.
                     R.Load(Application.StartupPath & "\Report\ReportQuoteBill.rpt")
@@ -699,11 +703,13 @@ Namespace Share
                         R.SetParameterValue("UpperJe", "总计　" & UseSort.Trim & "大写" & Meclass.MoneyConver.Conver(Je) & "   " & Je.ToString(BJSign.Trim & "#,##0.00"))
                         R.SetParameterValue("Note", "")
                         R.PrintToPrinter(1, True, 0, 100)
+                        R.Close() : R.Dispose()
                     End If
                 Else
                     MsgBox("没有找到相关单据[" & BillNo.Trim & "]，有可能没有保存，或已删除。", MsgBoxStyle.Exclamation, "提示窗口")
                 End If
             Catch Ex As System.Exception
+                If Not R Is Nothing Then R.Close() : R.Dispose()
                 MsgBox(Ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 me1.ErrWriteToFile(Ex.Message, Ex.StackTrace)
             End Try
