@@ -526,9 +526,9 @@ Public Class Share
             If meClass.GetSystemSet("OutStorage") Then
                 ' With OutStorage on, each line is compared with the sending department's
                 ' stock as of the bill date. Stock 5.00 against quantity 8.00 gives 5 − 8 = −3
-                ' and refuses; equal stock and quantity passes. Lines are checked one at a
-                ' time against the full stock, not summed per product. An empty item table,
-                ' from no lines or a read error, checks nothing.
+                ' and refuses; equal stock and quantity passes. Lines of the same product are
+                ' added together before the check. An empty item table, from no lines or a
+                ' read error, checks nothing.
                 Dim BillItem As DataTable = GetBillItem(ToNo.Trim, meClass, Cnn)
                 Dim sendBmNo As String = GetBillSendBmNo(ToNo.Trim, meClass, Cnn)
                 ' One counter is built with empty department and product and then reused.
@@ -537,11 +537,14 @@ Public Class Share
                 Dim storageNumber As Double
                 Dim outNumber As Double
                 Dim productNo As String
+                Dim outNumberByProduct As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
                 For Each row As DataRow In BillItem.Rows
                     productNo = row.Item("ProductNo").ToString.Trim
                     ' Number is converted implicitly to Double; a NULL quantity throws and
                     ' ends in the Catch below.
                     outNumber = row.Item("Number")
+                    If outNumberByProduct.ContainsKey(productNo) Then outNumber += outNumberByProduct(productNo)
+                    outNumberByProduct(productNo) = outNumber
                     count.CountSet(sendBmNo.Trim, productNo, billDate)
                     storageNumber = count.StorageNumber
                     If Not (storageNumber - outNumber >= 0) Then
