@@ -231,8 +231,8 @@ Public Class Share
         End Try
     End Function
     ''' <summary>
-    ''' Returns Date's default value (Date.MinValue) when the bill is missing, its date is null, or
-    ''' the query fails. Callers pass that value on to IsInCostCountDate unchanged.
+    ''' When the bill is missing, its date is null, or the query fails, the error is shown, logged
+    ''' and thrown to the caller, so IsInCostCountDate never gets a default date.
     ''' </summary>
     Private Shared Function GetBillDate(ByVal BillNoString As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection) As Date
         Dim myMeClass As Meclass.MeClass = meClassObj
@@ -251,11 +251,13 @@ Public Class Share
             da.Fill(dt)
             If dt.Rows.Count > 0 Then
                 GetBillDate = dt.Rows(0)("date")
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             myMeClass.ErrWriteToFile(ex.Message, ex.StackTrace)
-            Exit Function
+            Throw
         End Try
 
     End Function

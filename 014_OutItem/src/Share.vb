@@ -166,7 +166,7 @@ Public Class Share
                 SqlCnn.Open()
             End If
             ' The bill date sets both the stock cut-off and the costing-period test. When the bill
-            ' is missing or the query fails, GetBillDate returns the default Date value.
+            ' is missing or the query fails, GetBillDate throws into the catch below.
             Dim myBillDate As Date = GetBillDate(OutNo.Trim, myMeClass, SqlCnn)
 
             '20090101 add 判断该单据所在的部门的库存的产品数量是否大于或等于要出货的数量
@@ -339,13 +339,16 @@ Public Class Share
             sqlDa.SelectCommand.Parameters.AddWithValue("@No", BillNoString.Trim)
             sqlDa.Fill(dt)
             If dt.Rows.Count > 0 Then
-                ' A null date cannot be assigned to a Date. It falls to the catch, and the default
-                ' Date value is returned.
+                ' A null date cannot be assigned to a Date. It falls to the catch, which passes
+                ' the error on.
                 tempDate = dt.Rows(0).Item("date")
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             myMeClass.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
         Return tempDate
     End Function

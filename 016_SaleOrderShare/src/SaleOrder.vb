@@ -547,12 +547,10 @@ Public Class SaleOrder
     End Function
 
     ''' <summary>
-    ''' The date is read on the connection passed in. Errors are shown and logged, and are not
-    ''' rethrown.
+    ''' The date is read on the connection passed in. Errors, and a missing bill, are shown,
+    ''' logged and thrown to the caller.
     ''' </summary>
     Private Shared Function GetBillDate(ByVal BillNoString As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlClient.SqlConnection) As DateTime
-        ' This is left at DateTime.MinValue when the bill is missing or the read fails, and
-        ' callers pass that value straight on to IsInCostCountDate.
         Dim retDateTime As DateTime
         Dim mc As Meclass.MeClass = meClassObj '实体化类的实例
         Dim DA As New SqlClient.SqlDataAdapter
@@ -569,10 +567,13 @@ Public Class SaleOrder
             DA.Fill(tb)
             If tb.Rows.Count > 0 Then
                 retDateTime = tb.Rows(0)("date")
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mc.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
 
         End Try
         Return retDateTime

@@ -520,7 +520,7 @@ Public Class Share
             End If
 
             ' The bill date is both the stock cut-off and the date tested against cost
-            ' periods. For a missing bill row, GetBillDate returns the default Date value.
+            ' periods. For a missing bill row, GetBillDate throws into the catch below.
             Dim billDate As Date = GetBillDate(ToNo.Trim, meClass, Cnn)
             'Check OutStorage
             If meClass.GetSystemSet("OutStorage") Then
@@ -648,8 +648,8 @@ Public Class Share
         GetBillItem = ReturnValue
     End Function
     ''' <summary>
-    ''' When no row is found or the read fails, the default Date value is returned. A NULL date
-    ''' column also fails the conversion and ends in the Catch.
+    ''' When no row is found or the read fails, the error is shown, logged and thrown to the
+    ''' caller. A NULL date column also fails the conversion and ends in the Catch.
     ''' </summary>
     Private Shared Function GetBillDate(ByVal BillNoString As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlClient.SqlConnection) As Date
         Dim ReturnValue As Date
@@ -669,10 +669,13 @@ Public Class Share
             SdrAdapter.Fill(dt)
             If dt.Rows.Count > 0 Then
                 ReturnValue = dt.Rows(0).Item("date")
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch e As Exception
             MsgBox(e.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meClass.ErrWriteToFile(e.Message, e.StackTrace)
+            Throw
         End Try
         GetBillDate = ReturnValue
     End Function

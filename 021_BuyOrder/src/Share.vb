@@ -158,8 +158,7 @@ Public Class Share
             If MeClassObj.GetSystemSet("AuditingAndPeriod") Then
                 '如果启用了审核与核算期间安全策略
                 Dim d As Date = GetBillDate(BuyOrderNo.Trim, MeClassObj, cn)
-                ' When the bill cannot be found, d is Date's default value, and the period test
-                ' runs on that.
+                ' When the bill cannot be found, GetBillDate throws and the period test is not run.
                 If ProductCost.Share.Cost.IsInCostCountDate(d, MeClassObj, cn) Then
                     '如果审核的采购定单属于已核算的期间
                     Dim i As Integer = MessageBox.Show("当前单据［" & BuyOrderNo.Trim & "］的日期在已核算过的期间内，启用审核与核算期间安全策略时不充许在已核算过的期间内" _
@@ -292,14 +291,16 @@ Public Class Share
             da.SelectCommand.Parameters.AddWithValue("@No", BillNoString.Trim)
             da.Fill(tb)
             If tb.Rows.Count > 0 Then
-                ' If no row matches, d keeps Date's default value. A null date makes the
-                ' assignment throw, which is caught, so the default value is returned then too.
-                ' Callers test that default against the counted periods.
+                ' A null date makes the assignment throw. That error, and a missing bill, are
+                ' shown, logged and passed on, so no default date meets the counted periods.
                 d = tb.Rows(0).Item("date")
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             objMeClass.ErrWriteToFile(ex.Message, ex.StackTrace)
+            Throw
         End Try
         Return d
     End Function

@@ -570,14 +570,16 @@ Public Class ManufactureOrder
                 sdp.SelectCommand.Parameters.AddWithValue("@No", BillNoString.Trim)
                 sdp.Fill(dt)
                 If dt.Rows.Count > 0 Then
-                    ' If no bill has this number, or the query fails, nothing is returned, so the
-                    ' caller receives the default Date value (1 January of year 1). The period
-                    ' check then runs against that date.
+                    ' If no bill has this number, or the query fails, the error is shown, logged
+                    ' and thrown to the caller, so no period check runs against a default date.
                     Return dt.Rows(0).Item("date")
+                Else
+                    Throw New Exception("［" & BillNoString.Trim & "］不存在。")
                 End If
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 .ErrWriteToFile(ex.Message, ex.StackTrace)
+                Throw
             End Try
         End With
     End Function

@@ -685,8 +685,7 @@ Public Class ShareManufactureUsed
                 cnn.Open()
             End If
 
-            ' If the slip row is missing, GetBillDate returns the default Date, and that value is
-            ' used for the stock and costing checks.
+            ' If the slip row is missing, GetBillDate throws into the catch below.
             Dim billdate As Date = GetBillDate(BillNo.Trim, mc, cnn)
 
             ' Stock is checked only when OutStorage is set; otherwise a slip may be audited
@@ -769,8 +768,8 @@ Public Class ShareManufactureUsed
                                         ByRef meClassObj As Meclass.MeClass, _
                                         ByRef c As SqlConnection) As Date
 
-        ' Returns the default Date when the slip is missing or the query fails; errors are shown
-        ' and logged here, not raised to the caller.
+        ' When the slip is missing or the query fails, the error is shown and logged here, then
+        ' raised to the caller.
         Dim mc As Meclass.MeClass               '处理日志用
 
         mc = meClassObj
@@ -790,10 +789,13 @@ Public Class ShareManufactureUsed
             If ds.Rows.Count > 0 Then
                 ' A Null date makes CDate throw; that error is caught below.
                 GetBillDate = CDate(ds.Rows(0).Item("date"))
+            Else
+                Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             End If
         Catch myerror As Exception
             MsgBox(myerror.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mc.ErrWriteToFile(myerror.Message, myerror.StackTrace)
+            Throw
         End Try
     End Function
 

@@ -559,13 +559,14 @@ Namespace Share
                 DBCmd.SelectCommand = New SqlClient.SqlCommand(SqlTxt, c)
                 DBCmd.SelectCommand.Parameters.AddWithValue("@No", BillNoString.Trim)
                 DBCmd.Fill(DtTbl)
-                ' When no row is found, or on an error, the function returns Date's default value,
-                ' Date.MinValue, which callers pass on to IsInCostCountDate. A NULL date makes
+                ' When no row is found, or on an error, the error is shown, logged and thrown to
+                ' the caller, so IsInCostCountDate never gets a default date. A NULL date makes
                 ' CDate throw, which ends in the catch.
-                If DtTbl.Rows.Count > 0 Then GetBillDate = CDate(DtTbl.Rows(0)("date"))
+                If DtTbl.Rows.Count > 0 Then GetBillDate = CDate(DtTbl.Rows(0)("date")) Else Throw New Exception("［" & BillNoString.Trim & "］不存在。")
             Catch Exception As System.Exception
                 MsgBox(Exception.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 me1.ErrWriteToFile(Exception.Message, Exception.StackTrace)
+                Throw
             End Try
         End Function
         ''' <summary>
