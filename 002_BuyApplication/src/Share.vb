@@ -103,7 +103,7 @@ Public Class Share
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meclassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
-            IsAuditingBuyApplicationBill = False
+            IsAuditingBuyApplicationBill = True
         End Try
 
     End Function

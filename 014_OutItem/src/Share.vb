@@ -120,9 +120,9 @@ Public Class Share
             End If
             '===================
         Catch ex As Exception
-            ' A query error shows the message and returns False, the same answer as "not audited".
-            ' Delete and audit callers then go on to their permission checks.
-            flagIsAuditing = False
+            ' A query error shows the message and returns True, the same answer as "audited", so
+            ' delete and audit callers stop.
+            flagIsAuditing = True
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             myMeClass.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

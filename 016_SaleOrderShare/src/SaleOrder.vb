@@ -80,7 +80,7 @@ Public Class SaleOrder
                 IsAuditingBill = False
             End If
         Catch ex As Exception
-            IsAuditingBill = False '有异常发生时，返回到未审核的状态，提高系统安全
+            IsAuditingBill = True '有异常发生时，返回到已审核的状态，提高系统安全
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mc.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

@@ -52,9 +52,9 @@ Public Class Share
         Return RetSql
     End Function
     ''' <summary>
-    ''' True only when the bill row exists and AuditingDate is not null. A missing bill returns
-    ''' False, and so does any error after its message box, so an error reads the same as an
-    ''' unaudited bill.
+    ''' True when the bill row exists and AuditingDate is not null. A missing bill returns False;
+    ''' any error returns True after its message box, so an error reads the same as an audited
+    ''' bill.
     ''' </summary>
     Public Shared Function IsAuditingToBill(ByVal ToNo As String, ByRef meClassObj As Meclass.MeClass, ByRef c As SqlConnection) As Boolean
         Dim ReturnValue As Boolean = True
@@ -80,7 +80,7 @@ Public Class Share
             End If
             ReturnValue = False
         Catch ex As Exception
-            ReturnValue = False
+            ReturnValue = True
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             meClass.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
@@ -360,8 +360,7 @@ Public Class Share
                 If ShowNoImpower Then MsgBox("您没有权限处理单据［" & ToNo.Trim & "］。", MsgBoxStyle.Exclamation, "提示窗口")
                 Exit Try
             End If
-            ' Only audited bills can be processed. IsAuditingToBill also returns False on
-            ' error, so a failed lookup stops here too.
+            ' Only audited bills can be processed.
             If Not IsAuditingToBill(ToNo, meClass, Cnn) Then
                 ReturnValue = False
                 If ShowIsNotAuditing Then MsgBox("未审核的内部调货单［" & ToNo.Trim & "］不能设置为已处理状态。", MsgBoxStyle.Exclamation, "提示窗口")

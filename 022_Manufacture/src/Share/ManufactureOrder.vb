@@ -73,9 +73,8 @@ Public Class ManufactureOrder
                 End If
 
             Catch ex As Exception
-                ' On any error the bill is reported as not audited. DisposalBill then refuses it,
-                ' but DeleteBill goes on to its permission check.
-                IsAuditing = False
+                ' On any error the bill is reported as audited, so DeleteBill refuses it.
+                IsAuditing = True
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 .ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try

@@ -106,9 +106,9 @@ Public Class ShareManufactureUsed
                 IsAuditingBill = False
             End If
         Catch myerror As Exception
-            ' On a database error the result is False, so callers treat the slip as unaudited and
-            ' go on to their later checks.
-            IsAuditingBill = False
+            ' On a database error the result is True, so callers treat the slip as audited and
+            ' stop.
+            IsAuditingBill = True
             MsgBox(myerror.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mc.ErrWriteToFile(myerror.Message, myerror.StackTrace)
         End Try
@@ -459,8 +459,7 @@ Public Class ShareManufactureUsed
 
         Try
             ' Order: the handling right, then the audit state, then the update, so only audited
-            ' slips can be marked as handled. A database error inside IsAuditingBill returns False
-            ' and so also blocks handling.
+            ' slips can be marked as handled.
             If Not IsCanDisposeBill(LoginInformation, mc) Then
                 DisposalBill = False
                 If ShowNoImpower Then
@@ -889,8 +888,8 @@ Public Class ShareManufactureUsed
         Dim trans As SqlTransaction = Nothing
         DeleteBill = True
         ' Audited slips are never deleted. This check runs before the rights check, so its message
-        ' takes precedence; an error inside IsAuditingBill returns False and lets the deletion go
-        ' on to the rights check.
+        ' takes precedence; an error inside IsAuditingBill returns True and so also blocks the
+        ' deletion.
         Try
 
             '判断单据是否已经审核，如果已经审核，就返回

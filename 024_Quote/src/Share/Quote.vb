@@ -80,9 +80,9 @@ Namespace Share
                     IsAuditingBill = False
                 End If
             Catch Exception
-                ' On a query error the bill is reported as not audited after the message box, so
-                ' callers proceed as they would for an unaudited bill.
-                IsAuditingBill = False
+                ' On a query error the bill is reported as audited after the message box, so
+                ' callers do not change it.
+                IsAuditingBill = True
                 MsgBox(Exception.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 me1.ErrWriteToFile(Exception.Message, Exception.StackTrace)
             End Try
