@@ -15,6 +15,7 @@ Public Class Share
         Dim cnntxt As String
         Dim cn As SqlConnection = c
         Dim da As New SqlDataAdapter
+        Dim tran As SqlTransaction = Nothing
         Dim meCls As New Meclass.MeClass(cn)
         cnntxt = meCls.SqlCnnTxt
         Try
@@ -43,24 +44,26 @@ Public Class Share
                 cn.Open()
             End If
             Dim StrDeleteSql As String
-            ' Item rows go before the header row. The two deletes run as separate commands on the
-            ' caller's connection, and this method starts no transaction, so keeping them together
-            ' rests on the caller's transaction, as the summary requires.
+            ' Item rows go before the header row. The two deletes run in one transaction, so a
+            ' failure on the header delete leaves the items in place.
+            tran = cn.BeginTransaction()
             StrDeleteSql = " delete from c_InItems where InBillNo =@InNo"
-            da.DeleteCommand = New SqlCommand(StrDeleteSql, cn)
+            da.DeleteCommand = New SqlCommand(StrDeleteSql, cn, tran)
             da.DeleteCommand.Parameters.AddWithValue("@InNo", InNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
             ' Each delete is logged right after it runs, so the item delete is logged even if the
-            ' header delete then fails.
+            ' header delete then fails and rolls it back.
             meCls.WriteSqlLog(LoginInformation.UserName, Date.Now(), "删除入库单［" & InNo.Trim & "］的条目。")
             StrDeleteSql = " delete from c_InBill where NO =@InNo"
-            da.DeleteCommand = New SqlCommand(StrDeleteSql, cn)
+            da.DeleteCommand = New SqlCommand(StrDeleteSql, cn, tran)
             da.DeleteCommand.Parameters.AddWithValue("@InNo", InNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
+            tran.Commit()
             meCls.WriteSqlLog(LoginInformation.UserName, Date.Now(), "删除入库单［" & InNo.Trim & "］。")
             DeleteInBill = True
         Catch ex As Exception
             DeleteInBill = False
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             meCls.MsgboxShow("删除单据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             meCls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

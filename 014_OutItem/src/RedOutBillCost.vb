@@ -19,7 +19,7 @@ Public Class RedOutBillCost
   
 
     '功能：删除红冲出库单
-    Public Function DeleteRedCostItem(ByVal RedBillNoString As String) As Boolean
+    Public Function DeleteRedCostItem(ByVal RedBillNoString As String, Optional ByVal tran As SqlTransaction = Nothing) As Boolean
         DeleteRedCostItem = False
         Try
             ' The connection is opened only when Closed and is left open afterwards for the
@@ -30,7 +30,7 @@ Public Class RedOutBillCost
             End If
             Dim myDeleteStr As String
             myDeleteStr = "delete from c_RedOutBillCostList where OutBillNo=@OutBillNo"
-            sqladp.DeleteCommand = New SqlCommand(myDeleteStr, cnn)
+            sqladp.DeleteCommand = New SqlCommand(myDeleteStr, cnn, tran)
             ' A Nothing bill number throws here and ends in the Catch, returning False.
             sqladp.DeleteCommand.Parameters.AddWithValue("@OutBillNo", RedBillNoString.ToString.Trim)
             ' False also covers a bill with no cost lines, so callers cannot tell it from a

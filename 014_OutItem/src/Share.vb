@@ -20,6 +20,7 @@ Public Class Share
                                          ByRef meClassObj As Meclass.MeClass, ByRef c As SqlClient.SqlConnection) As Boolean
         ' Starts True, but every path below sets it explicitly before returning.
         Dim FlagDelete As Boolean = True
+        Dim tran As SqlTransaction = Nothing
 
         Dim SqlCnn As SqlClient.SqlConnection = c
         Dim sqlDa As New SqlClient.SqlDataAdapter
@@ -54,24 +55,26 @@ Public Class Share
                     SqlCnn.Open()
                 End If
                 ' Items go first, then the red cost entries for this bill number, then the header.
-                ' Each statement runs and is logged on its own. An exception part-way returns
-                ' False, with the earlier deletes already executed.
+                ' Each statement is logged on its own; all run in one transaction, so an exception
+                ' part-way returns False with the earlier deletes rolled back.
+                tran = SqlCnn.BeginTransaction()
                 Dim strSql As String = " delete from c_OutItems where OutBillNo =@OutNo"
                 '===================
-                sqlDa.DeleteCommand = New SqlClient.SqlCommand(strSql, SqlCnn)
+                sqlDa.DeleteCommand = New SqlClient.SqlCommand(strSql, SqlCnn, tran)
                 sqlDa.DeleteCommand.Parameters.AddWithValue("@OutNo", OutNo.Trim)
                 sqlDa.DeleteCommand.ExecuteNonQuery()
                 myMeClass.WriteSqlLog(LoginInformation.UserName, Now, "删除出库单［" & OutNo.Trim & "］的条目。")
                 '===================
                 Dim SrcostObjInItem As New RedOutBillCost(LoginInformation, myMeClass, SqlCnn)
                 ' Removes the red cost entries for this bill number.
-                SrcostObjInItem.DeleteRedCostItem(OutNo.Trim)
+                SrcostObjInItem.DeleteRedCostItem(OutNo.Trim, tran)
 
                 strSql = " delete from c_OutBill where NO =@OutNo"
                 '===================
-                sqlDa.DeleteCommand = New SqlClient.SqlCommand(strSql, SqlCnn)
+                sqlDa.DeleteCommand = New SqlClient.SqlCommand(strSql, SqlCnn, tran)
                 sqlDa.DeleteCommand.Parameters.AddWithValue("@OutNo", OutNo.Trim)
                 sqlDa.DeleteCommand.ExecuteNonQuery()
+                tran.Commit()
                 ' The header log entry is written only after the header delete has executed
                 ' without an exception.
                 myMeClass.WriteSqlLog(LoginInformation.UserName, Now, "删除出库单［" & OutNo.Trim & "］。")
@@ -80,6 +83,7 @@ Public Class Share
             End If
         Catch ex As Exception
             FlagDelete = False
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             myMeClass.MsgboxShow("删除单据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             myMeClass.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

@@ -687,6 +687,7 @@ Public Class Share
         Dim Cnn As SqlClient.SqlConnection = c
         Dim meClass As Meclass.MeClass = meClassObj
         Dim SdrAdapter As New SqlClient.SqlDataAdapter
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Dim sql As String
         Dim CnnString As String = meClass.SqlCnnTxt
         Try
@@ -706,21 +707,24 @@ Public Class Share
                 Cnn.Open()
             End If
             ' Lines are deleted before the header so no c_ToItems row is left referring to a
-            ' removed bill number. Each delete is logged on its own.
+            ' removed bill number. Each delete is logged on its own; both run in one transaction.
+            tran = Cnn.BeginTransaction()
             sql = " delete from c_ToItems where ToBillNo =@No"
-            SdrAdapter.DeleteCommand = New SqlClient.SqlCommand(sql, Cnn)
+            SdrAdapter.DeleteCommand = New SqlClient.SqlCommand(sql, Cnn, tran)
             SdrAdapter.DeleteCommand.Parameters.AddWithValue("@No", ToNo.Trim)
             SdrAdapter.DeleteCommand.ExecuteNonQuery()
             meClass.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除内部调货单［" & ToNo.Trim & "］的条目。")
             sql = " delete from c_ToBill where NO =@No"
-            SdrAdapter.DeleteCommand = New SqlClient.SqlCommand(sql, Cnn)
+            SdrAdapter.DeleteCommand = New SqlClient.SqlCommand(sql, Cnn, tran)
             SdrAdapter.DeleteCommand.Parameters.AddWithValue("@No", ToNo.Trim)
             SdrAdapter.DeleteCommand.ExecuteNonQuery()
+            tran.Commit()
             meClass.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除内部调货单［" & ToNo.Trim & "］。")
 
             ReturnValue = True
         Catch ex As Exception
             ReturnValue = False
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             ' Errors here are shown through meClass.MsgboxShow rather than MsgBox.
             meClass.MsgboxShow("删除单据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             meClass.ErrWriteToFile(ex.Message, ex.StackTrace)

@@ -23,6 +23,7 @@ Public Class Share
         Dim sqlcnntxt As String
         Dim cn As SqlConnection = c
         Dim da As New SqlDataAdapter
+        Dim tran As SqlTransaction = Nothing
         Dim MeClassObj As New Meclass.MeClass(cn)
         sqlcnntxt = MeClassObj.SqlCnnTxt
         '判断是否已审核
@@ -52,20 +53,23 @@ Public Class Share
                 cn.Open()
             End If
             ' Item rows are deleted before the header row they belong to, so no item ever points
-            ' at a bill that is already gone.
+            ' at a bill that is already gone. Both deletes run in one transaction.
+            tran = cn.BeginTransaction()
             Dim sqlstr As String = " delete from c_BuyOrderItems where BuyOrderNo =@No"
-            da.DeleteCommand = New SqlCommand(sqlstr, cn)
+            da.DeleteCommand = New SqlCommand(sqlstr, cn, tran)
             da.DeleteCommand.Parameters.AddWithValue("@No", BuyOrderNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
             MeClassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除采购定单［" & BuyOrderNo.Trim & "］的条目。")
             sqlstr = " delete from c_BuyOrderBill where NO =@No"
-            da.DeleteCommand = New SqlCommand(sqlstr, cn)
+            da.DeleteCommand = New SqlCommand(sqlstr, cn, tran)
             da.DeleteCommand.Parameters.AddWithValue("@No", BuyOrderNo.Trim)
             da.DeleteCommand.ExecuteNonQuery()
+            tran.Commit()
             MeClassObj.WriteSqlLog(LoginInformation.UserName, Date.Now, "删除采购定单［" & BuyOrderNo.Trim & "］。")
             k = True
         Catch ex As Exception
             k = False
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MeClassObj.MsgboxShow("删除数据时发生意外。", ex.Message, "", MessageBoxIcon.Exclamation, False)
             MeClassObj.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
