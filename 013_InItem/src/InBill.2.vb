@@ -10,6 +10,7 @@ Partial Public Class InBill
     ''' and any items already written stay in the tables.
     ''' </summary>
     Private Sub SaveInsert()
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
             ' An open connection is reused as it is. The same objcnn is handed to other forms in
             ' RedInsert.
@@ -20,7 +21,8 @@ Partial Public Class InBill
 
             Dim str As String = "INSERT INTO c_InBill (No, BmNo, EmployeeNo,UserNo ,Date, Note, InSortNo, ProvideNo, PayableNo,MoneySortNo,ExchangeRate, RowGuid) " & _
                 "VALUES (@No, @BmNo, @EmployeeNo, @UserNo, @Date, @Note, @InSortNo, @ProvideNo, @PayableNo, @MoneySortNo, @ExchangeRate, NEWID())"
-            objadp.InsertCommand = New SqlClient.SqlCommand(str, objcnn)
+            tran = objcnn.BeginTransaction()
+            objadp.InsertCommand = New SqlClient.SqlCommand(str, objcnn, tran)
             With objadp.InsertCommand.Parameters
                 .AddWithValue("@No", mskNO.Text.ToString.Trim)
                 .AddWithValue("@BmNo", cmbBmNo.SelectedValue.ToString.Trim)
@@ -42,7 +44,7 @@ Partial Public Class InBill
             ' even when the item loop fails.
             mycls.WriteSqlLog(myLogin.UserName, DateTime.Now, "新增入库单［" & mskNO.Text.ToString.Trim & "］。")
 
-            ' Failures past this point show the raw message. The header saved above is not undone.
+            ' Failures past this point show the raw message. The header saved above is rolled back.
             Try
 
                 Dim r As DataGridViewRow
@@ -69,7 +71,7 @@ Partial Public Class InBill
                     ' A new command per row keeps parameters from the previous row from piling up.
                     ' Reusing one command with AddWithValue would add a second @InBillNo and so
                     ' on.
-                    objadp.InsertCommand = New SqlClient.SqlCommand(str, objcnn)
+                    objadp.InsertCommand = New SqlClient.SqlCommand(str, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@InBillNo", mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", r.Cells("产品编号").Value.ToString.Trim)
@@ -82,6 +84,7 @@ Partial Public Class InBill
                    
                 Next
 
+                tran.Commit()
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
 
                 ' From here on the form targets the saved number, so refresh, approve, delete and
@@ -92,11 +95,13 @@ Partial Public Class InBill
                 SetAuditingBtn() '设置工具条的状态
 
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
 
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("入库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

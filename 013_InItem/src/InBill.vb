@@ -538,6 +538,7 @@ Partial Public Class InBill
     End Sub
 
     Private Sub SaveUpdate()
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
             ' An open connection is reused as it is. It is opened with cnnTxt only when closed.
             If objcnn.State = ConnectionState.Closed Then
@@ -565,7 +566,8 @@ Partial Public Class InBill
             "@ProvideNo, PayableNo =@PayableNo" & _
             ",MoneySortNo=@MoneySortNo,UserNo=@UserNo,ExchangeRate=@ExchangeRate" & _
             "  where No=@OldNo"
-            Me.objadp.UpdateCommand = New SqlClient.SqlCommand(CmdText, objcnn)
+            tran = objcnn.BeginTransaction()
+            Me.objadp.UpdateCommand = New SqlClient.SqlCommand(CmdText, objcnn, tran)
             With objadp.UpdateCommand.Parameters
                 .AddWithValue("@No", mskNO.Text.ToString.Trim)
                 .AddWithValue("@BmNo", cmbBmNo.SelectedValue.ToString.Trim)
@@ -588,7 +590,7 @@ Partial Public Class InBill
             Try
                 '增加InBill条件，在修改时，只影响当前单据的条目，不影响其它单据
                 CmdText = "delete from c_InItems where InBillNo=@InBillNo"
-                objadp.DeleteCommand = New SqlClient.SqlCommand(CmdText, objcnn)
+                objadp.DeleteCommand = New SqlClient.SqlCommand(CmdText, objcnn, tran)
                 objadp.DeleteCommand.Parameters.AddWithValue("@InBillNo", Me.CurrentDisplayBillNo.Trim)
                 objadp.DeleteCommand.ExecuteNonQuery()
                 Dim SaveRowSQL As String
@@ -606,7 +608,7 @@ Partial Public Class InBill
                     End If
                     SaveRowSQL = "INSERT INTO c_InItems (InBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
                     "@InBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
-                    objadp.InsertCommand = New SqlClient.SqlCommand(SaveRowSQL, objcnn)
+                    objadp.InsertCommand = New SqlClient.SqlCommand(SaveRowSQL, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@InBillNo", mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", r.Cells("产品编号").Value.ToString.Trim)
@@ -617,6 +619,7 @@ Partial Public Class InBill
                     objadp.InsertCommand.ExecuteNonQuery()
 
                 Next
+                tran.Commit()
                 MsgBox("修改完成。", MsgBoxStyle.Information + MsgBoxStyle.OkOnly, "提示窗口")
                 IsEditView = True
                 ' Later saves on this form must find the header by its new number. That is why the
@@ -625,10 +628,12 @@ Partial Public Class InBill
                 mycls.WriteSqlLog(myLogin.UserName, Date.Now, "修改入库单［" & mskNO.Text.ToString.Trim & "］的条目。")
 
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("入库单号有重复。原因请参考：" & ControlChars.Cr & ControlChars.Cr + ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

@@ -142,6 +142,7 @@ Partial Public Class OutBill
     End Sub
 
     Private Function SaveUpdate() As Boolean
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
             ' The connection is opened only if closed and is left open for the later commands and
             ' forms that share it.
@@ -164,7 +165,8 @@ Partial Public Class OutBill
             ' The WHERE uses CurrentNo, the number the bill was loaded with, so the bill number
             ' itself can be changed here; No takes the value now typed in mskNO.
             Dim SQL As String = "UPDATE c_OutBill set No =@No, BmNo =@BmNo, EmployeeNo = @EmployeeNo, Date =@Date, Note = @Note, OutsortNo =@OutSortNo, ClientNo = @ClientNo, ReceivableNo =@ReceivableNo,MoneySortNo=@MoneySortNo,UserNo=@UserNo,RealSumPrice=@RealSumPrice,ExchangeRate=@ExchangeRate where No=@CurrentNo"
-            Me.objadp.UpdateCommand = New SqlCommand(SQL, Me.objcnn)
+            tran = Me.objcnn.BeginTransaction()
+            Me.objadp.UpdateCommand = New SqlCommand(SQL, Me.objcnn, tran)
             Me.objadp.UpdateCommand.Parameters.AddWithValue("@No", Me.mskNO.Text.ToString.Trim)
             Me.objadp.UpdateCommand.Parameters.AddWithValue("@BmNo", Me.cmbBmNo.SelectedValue.ToString.Trim)
             Me.objadp.UpdateCommand.Parameters.AddWithValue("@EmployeeNo", Me.cmbEmployeeNo.SelectedValue.ToString.Trim)
@@ -184,11 +186,11 @@ Partial Public Class OutBill
 
             Try
                 ' Items are deleted under the old number and re-inserted under the new mskNO
-                ' value, so renaming a bill carries its items over. Each command runs separately:
-                ' a failure inside the loop leaves the rows written so far, and the inner Catch
-                ' reports it.
+                ' value, so renaming a bill carries its items over. All commands run in one
+                ' transaction: a failure inside the loop rolls back the header and the items, and
+                ' the inner Catch reports it.
                 SQL = "delete from c_OutItems where OutBillNo=@OutBillNo"
-                Me.objadp.DeleteCommand = New SqlCommand(SQL, Me.objcnn)
+                Me.objadp.DeleteCommand = New SqlCommand(SQL, Me.objcnn, tran)
                 Me.objadp.DeleteCommand.Parameters.AddWithValue("@OutBillNo", Me.CurrentDisplayBillNo.Trim)
                 Me.objadp.DeleteCommand.ExecuteNonQuery()
                 For Each dtgRow As DataGridViewRow In dtgView.Rows
@@ -199,7 +201,7 @@ Partial Public Class OutBill
                     If dtgRow.Cells("单价").Value Is Nothing OrElse dtgRow.Cells("单价").Value Is System.DBNull.Value Then UnitPrice = "0"
 
                     SQL = "INSERT INTO c_OutItems (OutBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (@OutBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
-                    Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn)
+                    Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn, tran)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@OutBillNo", Me.mskNO.Text.ToString.Trim)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@ProductNo", dtgRow.Cells("产品编号").Value.ToString.Trim())
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@Number", CDec(Num))
@@ -207,6 +209,7 @@ Partial Public Class OutBill
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@Note", dtgRow.Cells("备注").Value.ToString.Trim())
                     Me.objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("修改完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
                 SaveUpdate = True
@@ -216,11 +219,13 @@ Partial Public Class OutBill
 
 
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
 
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             ' Any exception before the item step, not only a duplicate key, is shown with the
             ' duplicate-number text.
             MsgBox("出库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
@@ -230,6 +235,7 @@ Partial Public Class OutBill
     End Function
 
     Private Function SaveInsert() As Boolean
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
 
             If Me.objcnn.State = ConnectionState.Closed Then
@@ -238,7 +244,8 @@ Partial Public Class OutBill
             End If
 
             Dim SQL As String = "INSERT INTO c_OutBill (No, BmNo, EmployeeNo,UserNo ,Date, Note, OutSortNo, ClientNO, ReceivableNo,MoneySortNo,RealSumPrice,ExchangeRate, RowGuid) VALUES (@No, @BmNo, @EmployeeNo, @UserNo, @Date, @Note, @OutSortNo, @ClientNo, @ReceivableNo, @MoneySortNo, @RealSumPrice, @ExchangeRate, NEWID())"
-            Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn)
+            tran = Me.objcnn.BeginTransaction()
+            Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn, tran)
             Me.objadp.InsertCommand.Parameters.AddWithValue("@No", Me.mskNO.Text.ToString.Trim)
             Me.objadp.InsertCommand.Parameters.AddWithValue("@BmNo", Me.cmbBmNo.SelectedValue.ToString.Trim)
             Me.objadp.InsertCommand.Parameters.AddWithValue("@EmployeeNo", Me.cmbEmployeeNo.SelectedValue.ToString.Trim)
@@ -266,7 +273,7 @@ Partial Public Class OutBill
 
 
                     SQL = "INSERT INTO c_OutItems (OutBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (@OutBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
-                    Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn)
+                    Me.objadp.InsertCommand = New SqlCommand(SQL, Me.objcnn, tran)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@OutBillNo", Me.mskNO.Text.ToString.Trim)
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@ProductNo", dtgRow.Cells("产品编号").Value.ToString.Trim())
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@Number", CDec(Num))
@@ -274,6 +281,7 @@ Partial Public Class OutBill
                     Me.objadp.InsertCommand.Parameters.AddWithValue("@Note", dtgRow.Cells("备注").Value.ToString.Trim())
                     Me.objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
                 SaveInsert = True
@@ -284,11 +292,13 @@ Partial Public Class OutBill
                 '设置审核按钮是可用的
                 Call SetAuditingBtn()
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
 
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("出库单号有重复。原因请参考：" & vbCr & vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try
