@@ -36,7 +36,7 @@ Partial Public Class QuoteBill
         Dim Num As String
         Dim objRow As DataGridViewRow
         Dim Num2 As String
-        Dim UnitPrice As String
+        Dim InsertSql As String
         Dim tran As SqlTransaction = Nothing
         Try
             If objcnn.State = ConnectionState.Closed Then
@@ -111,10 +111,10 @@ Partial Public Class QuoteBill
                     If objRow.Cells("单价").Value Is Nothing OrElse objRow.Cells("单价").Value Is DBNull.Value Then
                         Num2 = "0"
                     End If
-                    UnitPrice = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
+                    InsertSql = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
                         "@QuoteBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
-                    objadp.InsertCommand = New SqlCommand(UnitPrice, objcnn, tran)
+                    objadp.InsertCommand = New SqlCommand(InsertSql, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         ' Items are deleted under the old number and inserted under the new one,
                         ' so a renumbered bill keeps its items.
@@ -158,7 +158,7 @@ Partial Public Class QuoteBill
         Dim Num As String
         Dim objRow As DataGridViewRow
         Dim Num2 As String
-        Dim UnitPrice As String
+        Dim InsertSql As String
 
         Try
             If objcnn.State = ConnectionState.Closed Then
@@ -209,10 +209,10 @@ Partial Public Class QuoteBill
                     If objRow.Cells("单价").Value Is Nothing OrElse objRow.Cells("单价").Value Is DBNull.Value Then
                         Num2 = "0"
                     End If
-                    UnitPrice = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
+                    InsertSql = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
                         "@QuoteBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
-                    objadp.InsertCommand = New SqlCommand(UnitPrice, objcnn)
+                    objadp.InsertCommand = New SqlCommand(InsertSql, objcnn)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@QuoteBillNo", Me.mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", CStr(objRow.Cells("产品编号").Value.ToString.Trim))
