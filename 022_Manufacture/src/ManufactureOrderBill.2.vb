@@ -125,6 +125,7 @@ Partial Public Class ManufactureOrderBill
     End Sub
 
     Private Sub SaveInsert()
+        Dim tran As SqlClient.SqlTransaction = Nothing
         Try
             If objcnn.State = ConnectionState.Closed Then
                 objcnn.ConnectionString = cnnTxt
@@ -132,10 +133,11 @@ Partial Public Class ManufactureOrderBill
             End If
             Dim insSQL1 As String
             ' A failure in this header insert, such as a duplicate No, goes to the outer handler.
-            ' An item failure after this point leaves the header row in place.
+            ' An item failure after this point rolls the header row back as well.
             insSQL1 = "INSERT INTO d_ManufactureOrderBill (No,DeliveryAddress,DeliveryDate,ClientOrderNo, BmNo, EmployeeNo,UserNo ,Date, Note, ManufactureSortNo, ClientNO, ReceivableNo,MoneySortNo,ExchangeRate, RowGuid) " & _
                         "VALUES (@No,@DeliveryAddress,@DeliveryDate,@ClientOrderNo, @BmNo, @EmployeeNo,@UserNo,@Date, @Note,@ManufactureSortNo ,@ClientNo, @ReceivableNo,@MoneySortNo,@ExchangeRate, NEWID())"
-            objadp.InsertCommand = New SqlClient.SqlCommand(insSQL1, objcnn)
+            tran = objcnn.BeginTransaction()
+            objadp.InsertCommand = New SqlClient.SqlCommand(insSQL1, objcnn, tran)
             With objadp.InsertCommand.Parameters
                 .AddWithValue("@No", mskNO.Text.ToString.Trim)
                 .AddWithValue("@DeliveryAddress", txtDeliveryAddress.Text.ToString.Trim)
@@ -171,7 +173,7 @@ Partial Public Class ManufactureOrderBill
                     " VALUES (@OrderNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
 
-                    objadp.InsertCommand = New SqlClient.SqlCommand(insSql, objcnn)
+                    objadp.InsertCommand = New SqlClient.SqlCommand(insSql, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@OrderNo", mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", dtgRow.Cells.Item("产品编号").Value.ToString.Trim)
@@ -184,6 +186,7 @@ Partial Public Class ManufactureOrderBill
                 Next
 
 
+                tran.Commit()
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
                 isEditView = True
                 CurrentDisplayBillNo = mskNO.Text.ToString.Trim()
@@ -192,10 +195,12 @@ Partial Public Class ManufactureOrderBill
                 ' reaches the save path.
                 SetAuditingBtn()
             Catch ex As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
             End Try
         Catch ex As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("生产定单号有重复。原因请参考：" & vbCr + vbCr & ex.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(ex.Message, ex.StackTrace)
         End Try

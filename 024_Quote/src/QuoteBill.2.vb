@@ -152,6 +152,7 @@ Partial Public Class QuoteBill
     ''' audit check before writing.
     ''' </summary>
     Private Sub SaveInsert()
+        Dim tran As SqlTransaction = Nothing
         '本函数保存新建的单据信息
         Dim MyDataTime As DateTime
         Dim MsSql As String
@@ -179,7 +180,8 @@ Partial Public Class QuoteBill
                 " VALUES (@No, @ClientNo,@Date,@Note,@BJSortNo ,@QuoteBmNo, @QuoteEmployeeNo,@UserNo," & _
                 "null,@BJPercent,@ReceivableNo,@MoneySortNo,@ExchangeRate, NEWID()) "
             End If
-            objadp.InsertCommand = New SqlCommand(MsSql, objcnn)
+            tran = objcnn.BeginTransaction()
+            objadp.InsertCommand = New SqlCommand(MsSql, objcnn, tran)
             With objadp.InsertCommand.Parameters
                 .AddWithValue("@No", CStr(mskNO.Text.ToString.Trim))
                 .AddWithValue("@ClientNo", CStr(mskClientNo.Text.ToString.Trim))
@@ -212,7 +214,7 @@ Partial Public Class QuoteBill
                     InsertSql = "INSERT INTO c_QuoteItems (QuoteBillNo, ProductNo, Number, UnitPrice, Note, RowGuid) VALUES (" & _
                         "@QuoteBillNo, @ProductNo, @Number, @UnitPrice, @Note, NEWID())"
 
-                    objadp.InsertCommand = New SqlCommand(InsertSql, objcnn)
+                    objadp.InsertCommand = New SqlCommand(InsertSql, objcnn, tran)
                     With objadp.InsertCommand.Parameters
                         .AddWithValue("@QuoteBillNo", Me.mskNO.Text.ToString.Trim)
                         .AddWithValue("@ProductNo", CStr(objRow.Cells("产品编号").Value.ToString.Trim))
@@ -222,6 +224,7 @@ Partial Public Class QuoteBill
                     End With
                     objadp.InsertCommand.ExecuteNonQuery()
                 Next
+                tran.Commit()
                 MsgBox("保存完成。", MsgBoxStyle.Information, "提示窗口")
                 Me.IsEditView = True
                 Me.CurrentDisplayBillNo = CStr(Me.mskNO.Text.ToString.Trim)
@@ -230,12 +233,14 @@ Partial Public Class QuoteBill
                 ' editable and auditable once saved.
                 SetAuditingBtn()
             Catch Myerr As Exception
+                If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
                 MsgBox(Myerr.Message, MsgBoxStyle.Exclamation, "提示窗口")
                 mycls.ErrWriteToFile(Myerr.Message, Myerr.StackTrace)
             End Try
 
 
         Catch myerr As Exception
+            If tran IsNot Nothing AndAlso tran.Connection IsNot Nothing Then tran.Rollback()
             MsgBox("报价单号有重复。原因请参考：" & vbCr & vbCr & myerr.Message, MsgBoxStyle.Exclamation, "提示窗口")
             mycls.ErrWriteToFile(myerr.Message, myerr.StackTrace)
         End Try
