@@ -700,7 +700,7 @@ Public Class ShareManufactureUsed
                 Dim Number As Double
                 Dim ProductNo As String
                 Dim StorageNumber As Double
-                Dim UsedByProduct As New System.Collections.Generic.Dictionary(Of String, Double)
+                Dim UsedByProduct As New Dictionary(Of String, Double)(StringComparer.OrdinalIgnoreCase)
                 ' Lines of the same product are added together before being tested against the
                 ' stock. The loop stops at the first short line, and
                 ' nothing has been written by then.
