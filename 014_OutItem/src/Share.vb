@@ -56,7 +56,8 @@ Public Class Share
                 End If
                 ' Items go first, then the red cost entries for this bill number, then the header.
                 ' Each statement is logged on its own; all run in one transaction, so an exception
-                ' part-way returns False with the earlier deletes rolled back.
+                ' part-way returns False with the earlier deletes rolled back. DeleteRedCostItem
+                ' shows and logs its own errors instead of raising them.
                 tran = SqlCnn.BeginTransaction()
                 Dim strSql As String = " delete from c_OutItems where OutBillNo =@OutNo"
                 '===================
